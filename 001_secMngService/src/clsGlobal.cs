@@ -31,7 +31,7 @@ namespace secMngService
         {
             ShutDown = 1, Restart
         }
-        public enum Type
+        public enum FileLocationType
         {
             Ftp = 1, SharedFolder
         }
@@ -136,7 +136,7 @@ namespace secMngService
                 string[] fileList = Directory.GetFiles(targetAppPath, "*.nam");
                 foreach (var oFile in fileList)
                 {
-                    targetAppName = oFile.Replace(targetAppPath+ @"\", "");
+                    targetAppName = Path.GetFileName(oFile);
                     targetAppName = targetAppName.Replace(".nam", "");
                 }
 

@@ -14,6 +14,12 @@ namespace secMngService
         string keyPathAm5 = @"SOFTWARE\AccessControl\MainApp\";
         string keyRunOnStartup = @"SOFTWARE\Microsoft\Windows\CurrentVersion\Run\";
         public string key = string.Empty;
+        public enum RegistryType
+        {
+            LocalMachine_SoftwareMicrosoftWindowsCurrentVersionUninstallSetupShort32BitR1 = 2,
+            LocalMachine_SoftwareMicrosoftWindowsNTCurrentVersionWinlogon = 3,
+            LocalMachine_SoftwareMicrosoftWindowsCurrentVersionRun = 4
+        }
         #endregion
 
         #region Constructors

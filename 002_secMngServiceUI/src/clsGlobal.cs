@@ -89,7 +89,7 @@ namespace secMngServiceUI
                 foreach (var name in names)
                 {
                     //app name
-                    targetAppName = name.Replace(appPath + @"\", "");
+                    targetAppName = Path.GetFileName(name);
                     targetAppName = targetAppName.Replace(".nam", "");
                 }
 
@@ -289,6 +289,24 @@ namespace secMngServiceUI
         {
             Ftp = 1,
             SharedFolder = 2,
+        }
+
+        public enum actionType
+        {
+            install = 1,
+            sql,
+            deploy,
+            logConglomerator,
+            command,
+        }
+        public enum cmdType
+        {
+            runExe = 1,
+            installMng,
+            downloadFile,
+            doshell,
+            stopSQLServer,
+            lockPc,
         }
 
         public enum Status

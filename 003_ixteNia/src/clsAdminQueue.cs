@@ -571,7 +571,7 @@ namespace ixteNia
         /// RetryCount to 2 and clears the result text. With oAdminID it starts one step, otherwise
         /// every step of the computer. PcID must be above 0.
         /// </summary>
-        public bool executeRemoteUpdate(int oPcID, int? oAdminID)
+        public bool executeRemoteUpdate(int oPcID, int? oAdminID = null)
         {
             bool ret = false;
 
@@ -764,7 +764,7 @@ namespace ixteNia
         /// kept. It works on one step when oAdminID is given, otherwise on all steps of the
         /// computer.
         /// </summary>
-        public bool cancelRemoteUpdate(int oPcID, Boolean oCancel, int? oAdminID)
+        public bool cancelRemoteUpdate(int oPcID, Boolean oCancel, int? oAdminID = null)
         {
             int cPcID = oPcID;
             bool ret = false;

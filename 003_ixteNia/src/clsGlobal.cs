@@ -81,7 +81,7 @@ namespace ixteNia
                 // When several *.nam files exist, the last one enumerated wins.
                 foreach (string ff in files)
                 {
-                    targetAppName = ff.Replace(appPath + "\\", "");
+                    targetAppName = Path.GetFileName(ff);
                     targetAppName = targetAppName.Replace(".nam", "");
                 }
 
