@@ -1,0 +1,143 @@
+/*
+ * Stand-in for the few Windows API functions (user32, kernel32, winmm) that the project calls
+ * through DllImport/Declare, built to libwin32.so and mapped by <dllmap> in the exes' .config.
+ * Each does the plain local equivalent, with the signature its Declare gives (VB Long = 64-bit).
+ * Ws2_32 inet_addr is mapped straight to libc's.
+ */
+#define _GNU_SOURCE
+#include <errno.h>
+#include <signal.h>
+#include <stdint.h>
+#include <stdio.h>
+#include <stdlib.h>
+#include <string.h>
+#include <sys/time.h>
+#include <sys/wait.h>
+#include <time.h>
+#include <unistd.h>
+
+/* user32 LockWorkStation (002 clsApi): lock the X session with the first locker found on PATH. */
+void LockWorkStation(void)
+{
+    static const char *lockers[][2] = { { "xdg-screensaver", "xdg-screensaver lock" },
+                                        { "xscreensaver-command", "xscreensaver-command -lock" } };
+    const char *path = getenv("PATH");
+    for (size_t i = 0; path && i < sizeof lockers / sizeof lockers[0]; i++) {
+        char dirs[4096], file[4200];
+        snprintf(dirs, sizeof dirs, "%s", path);
+        for (char *d = strtok(dirs, ":"); d; d = strtok(NULL, ":")) {
+            snprintf(file, sizeof file, "%s/%s", d, lockers[i][0]);
+            if (access(file, X_OK) == 0) {
+                int rc = system(lockers[i][1]);
+                fprintf(stderr, "LockWorkStation: %s -> %d\n", lockers[i][1], rc);
+                return;
+            }
+        }
+    }
+    fprintf(stderr, "LockWorkStation: no screen locker found, lock request recorded\n");
+}
+
+/* kernel32 OutputDebugStringA: the debugger output goes to stderr. */
+void OutputDebugStringA(const char *text)
+{
+    fputs(text ? text : "", stderr);
+    fflush(stderr);
+}
+
+void Sleep(int32_t ms)
+{
+    struct timespec t = { ms / 1000, (long)(ms % 1000) * 1000000L };
+    while (nanosleep(&t, &t) == -1 && errno == EINTR)
+        ;
+}
+
+/* SYSTEMTIME: eight 16-bit fields, UTC. */
+void GetSystemTime(int16_t *st)
+{
+    struct timeval tv;
+    struct tm tm;
+    gettimeofday(&tv, NULL);
+    gmtime_r(&tv.tv_sec, &tm);
+    st[0] = (int16_t)(tm.tm_year + 1900);
+    st[1] = (int16_t)(tm.tm_mon + 1);
+    st[2] = (int16_t)tm.tm_wday;
+    st[3] = (int16_t)tm.tm_mday;
+    st[4] = (int16_t)tm.tm_hour;
+    st[5] = (int16_t)tm.tm_min;
+    st[6] = (int16_t)tm.tm_sec;
+    st[7] = (int16_t)(tv.tv_usec / 1000);
+}
+
+/* Process "handles" are the process ids themselves. */
+static int exited(pid_t pid)
+{
+    char path[64], state = 0;
+    FILE *f;
+    if (kill(pid, 0) == -1 && errno == ESRCH)
+        return 1;
+    snprintf(path, sizeof path, "/proc/%d/stat", (int)pid);
+    if ((f = fopen(path, "r")) == NULL)
+        return 1;
+    if (fscanf(f, "%*d (%*[^)]) %c", &state) != 1)
+        state = 0;
+    fclose(f);
+    return state == 'Z' || state == 'X';
+}
+
+int64_t OpenProcess(int64_t access, int64_t inherit, int64_t pid)
+{
+    (void)access; (void)inherit;
+    return pid > 0 && !exited((pid_t)pid) ? pid : 0;
+}
+
+/* lpExitCode is where the exit code goes (0 fails, as a null pointer does): 259 while running. */
+int64_t GetExitCodeProcess(int64_t h, int64_t lpExitCode)
+{
+    siginfo_t si;
+    uint32_t code = 259;
+    if (h <= 0 || lpExitCode == 0)
+        return 0;
+    if (exited((pid_t)h)) {
+        memset(&si, 0, sizeof si);
+        code = 0;
+        if (waitid(P_PID, (id_t)h, &si, WEXITED | WNOHANG | WNOWAIT) == 0 && si.si_pid == h)
+            code = si.si_code == CLD_EXITED ? (uint32_t)si.si_status : 1;
+    }
+    *(uint32_t *)(intptr_t)lpExitCode = code;
+    return 1;
+}
+
+/* WAIT_OBJECT_0 when the process has ended, WAIT_TIMEOUT (258) after the milliseconds,
+   WAIT_FAILED (-1) for a bad handle; 0xFFFFFFFF (INFINITE) waits without end. */
+int64_t WaitForSingleObject(int64_t h, int64_t ms)
+{
+    int64_t waited = 0;
+    if (h <= 0)
+        return -1;
+    while (!exited((pid_t)h)) {
+        if ((uint32_t)ms != 0xFFFFFFFFu && waited >= ms)
+            return 258;
+        Sleep(10);
+        waited += 10;
+    }
+    return 0;
+}
+
+int64_t CloseHandle(int64_t h)
+{
+    return h > 0;
+}
+
+/* winmm: milliseconds since the system started; the timer resolution request always succeeds. */
+int64_t timeGetTime(void)
+{
+    struct timespec t;
+    clock_gettime(CLOCK_MONOTONIC, &t);
+    return (int64_t)(uint32_t)(t.tv_sec * 1000 + t.tv_nsec / 1000000);
+}
+
+int64_t timeBeginPeriod(int64_t period)
+{
+    (void)period;
+    return 0;
+}
