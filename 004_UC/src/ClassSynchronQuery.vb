@@ -11,6 +11,7 @@ Friend Class ClassSynchronQuery
     Public nbRetry As Integer '21 july 2011
     Public ToRetry As Boolean
     Public Reconnect As Boolean '22 june 2011
+    Public Answered As Boolean 'set by Notification once Result and AnswerData hold the answer
     Private Event errortrt(ByVal ErrorNumber As String, ByVal ErrDescription As String, ByVal location As String)
 
     Private mvarParams As ClassLoopBuff

@@ -10,6 +10,19 @@ Module ModuleModBus
     ''' </summary>
     Public Const MODBUSDLL_RESPONSE_MSG = 1025
 
+    ''' <summary>
+    ''' TPL command numbers (the register number + 1) that Form1 sends. The controllers' numbers are not
+    ''' known: these are distinct values that fit the code. BAOSetHVAC stays below 128 because Form1 puts it
+    ''' in a high byte (its button is "Send CMD 79").
+    ''' </summary>
+    Public Enum CmdNum As Short
+        BAOEnableCtrRelay = 32
+        daoWriteCounterReset = 33
+        BAOSetSensorList = 34
+        BAOWritePassword = 35
+        BAOSetHVAC = 79
+    End Enum
+
     Structure ModbusMsg
         Dim SlaveId As Byte
         Dim CmdId As Byte

@@ -410,31 +410,31 @@ Partial Public Class UCModbusNet
             data = DirectCast(DirectCast(operationState, UCProgressChangedEvents).Data, SimpleEventClass)
             ' An EventValue not listed below is dropped without notice.
             Select Case data.EventValue
-                Case SimpleEventClass.EventType.erroeventval
+                Case SimpleEventClass.EventType.ErrorTrt
                     onErrorTrt(CType(data, errortrtClass))
-                Case SimpleEventClass.EventType.tplloopevntval
+                Case SimpleEventClass.EventType.TPLLoopPosition
                     onTPLLoopPosition(CType(data, TPLLoopPositionClass))
-                Case SimpleEventClass.EventType.debugevntval
+                Case SimpleEventClass.EventType.UCDebugInfo
                     onUCDebugInfo(CType(data, UCDebugInfoClass))
-                Case SimpleEventClass.EventType.tplerrorloopevntval
+                Case SimpleEventClass.EventType.TPLErrorLoop
                     onTPLErrorLoop(CType(data, TPLErrorLoopclass))
-                Case SimpleEventClass.EventType.sentdebugevntval
+                Case SimpleEventClass.EventType.DebugSent
                     onDebugSent(CType(data, DebugSent))
-                Case SimpleEventClass.EventType.DCevntval
+                Case SimpleEventClass.EventType.DC
                     onDC(CType(data, DCClass))
-                ' The read, extended read, send, write, connect and disconnect kinds all share
-                ' TPLGenericEvent.
-                Case SimpleEventClass.EventType.rtreadevntval
+                ' The write done, loop OK, changed, alarm on bus 2, need polling and got event kinds
+                ' all share TPLGenericEvent.
+                Case SimpleEventClass.EventType.TPLWriteDone
                     TPLGenericEvent(CType(data, TPLGenericEventClass))
-                Case SimpleEventClass.EventType.readexevntval
+                Case SimpleEventClass.EventType.TPLoopOK
                     TPLGenericEvent(CType(data, TPLGenericEventClass))
-                Case SimpleEventClass.EventType.sendevntval
+                Case SimpleEventClass.EventType.TPLChanged
                     TPLGenericEvent(CType(data, TPLGenericEventClass))
-                Case SimpleEventClass.EventType.writeevntval
+                Case SimpleEventClass.EventType.AlarmOnBus2
                     TPLGenericEvent(CType(data, TPLGenericEventClass))
-                Case SimpleEventClass.EventType.connectevntval
+                Case SimpleEventClass.EventType.NeedPolling
                     TPLGenericEvent(CType(data, TPLGenericEventClass))
-                Case SimpleEventClass.EventType.disconnectevntval
+                Case SimpleEventClass.EventType.GotEvent
                     TPLGenericEvent(CType(data, TPLGenericEventClass))
             End Select
         Catch even As Exception
@@ -452,10 +452,10 @@ Partial Public Class UCModbusNet
     Private Sub onErrorTrt(ByVal err As errortrtClass)
         Try
             DebugString("onErrorTrt::Caught onErrorTrt" & vbCrLf, DebugLevelType.Detailed)
-            DebugString("onErrorTrt::Error: " & err.m_Description.ToString & err.m_Description.ToString & " Context " & err.m_WELDAVIKContext & vbCrLf, DebugLevelType.Detailed)
-            RaiseEvent AnError(New ErrorTrt(err.m_Number, err.m_Description, err.m_WELDAVIKContext))
+            DebugString("onErrorTrt::Error: " & err.m_Description.ToString & err.m_Description.ToString & " Context " & err.m_DDSContext & vbCrLf, DebugLevelType.Detailed)
+            RaiseEvent AnError(New ErrorTrt(err.m_Number, err.m_Description, err.m_DDSContext))
         Catch even As Exception
-            DebugString("onErrorTrt::Failed to throw exception: " & err.m_Description.ToString & " Context " & err.m_WELDAVIKContext & vbCrLf, DebugLevelType.Detailed)
+            DebugString("onErrorTrt::Failed to throw exception: " & err.m_Description.ToString & " Context " & err.m_DDSContext & vbCrLf, DebugLevelType.Detailed)
             weldavikErrContext = messageWELDAVIKErrContext & Reflection.MethodBase.GetCurrentMethod().Name
             RaiseEvent errortrt(Runtime.InteropServices.Marshal.GetHRForException(even).ToString, even.Message, weldavikErrContext)
         End Try

@@ -158,7 +158,7 @@ Partial Public Class UCModbusNet
                                 Case ClassEventToRaise.RaiseTypes.GotEvent
                                     RaiseEvent GotEvent(evt.CtrAddress, evt.data, evt.MsgLength)
                                     '***************************************************************************
-                                Case ClassEventToRaise.RaiseTypes.errortrt
+                                Case ClassEventToRaise.RaiseTypes.ErrorEvent
                                     RaiseEvent errortrt(CType(evt.Result, String), evt.MsgID, evt.Location)
                                     '***************************************************************************
                                 Case ClassEventToRaise.RaiseTypes.dc

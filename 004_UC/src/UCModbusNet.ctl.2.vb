@@ -199,15 +199,15 @@ Partial Public Class UCModbusNet
             ' The collection is 1-based. The first entry with this Key fills the ret values, and
             ' every later one overwrites the L values, so the L values always hold the last match.
             For TplIndex = 1 To cl.Count 'Loop until when found the command posizion that has not a retry pending 
-                If cl(TplIndex).Key = Key Then 'The scan will starts from current position waiting for the same Tpl command (not queued by send during the scan)
+                If cl.Item(TplIndex).Key = Key Then 'The scan will starts from current position waiting for the same Tpl command (not queued by send during the scan)
                     If retIndex = 0 Then
                         retIndex = TplIndex
-                        retTpl = cl(TplIndex).TPLCmd
-                        retRetry = cl(TplIndex).ToRetry
+                        retTpl = cl.Item(TplIndex).TPLCmd
+                        retRetry = cl.Item(TplIndex).ToRetry
                     Else
                         TplTPLIndex = TplIndex
-                        retTPlL = cl(TplIndex).TPLCmd
-                        retRetryL = cl(TplIndex).ToRetry
+                        retTPlL = cl.Item(TplIndex).TPLCmd
+                        retRetryL = cl.Item(TplIndex).ToRetry
                     End If
                 End If
             Next

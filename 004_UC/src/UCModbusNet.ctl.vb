@@ -47,22 +47,22 @@ Partial Public Class UCModbusNet
         Try
             DebugString("TPLGenericEvent:: Entered " & vbCrLf, DebugLevelType.Functional)
             Select Case CInt(anEvent.EventValue)
-                Case SimpleEventClass.EventType.AlarmOnBus2Event
+                Case SimpleEventClass.EventType.AlarmOnBus2
                     RaiseEvent AlarmOnBus2(anEvent.m_event.CtrAddress, anEvent.m_event.data, anEvent.m_event.MsgLength)
                     Exit Select
-                Case SimpleEventClass.EventType.GotEventEvent
+                Case SimpleEventClass.EventType.GotEvent
                     RaiseEvent GotEvent(anEvent.m_event.CtrAddress, anEvent.m_event.data, anEvent.m_event.MsgLength)
                     Exit Select
-                Case SimpleEventClass.EventType.NeedPollingEvent
+                Case SimpleEventClass.EventType.NeedPolling
                     RaiseEvent NeedPolling(anEvent.m_event.CtrAddress, anEvent.m_event.data, anEvent.m_event.MsgLength)
                     Exit Select
-                Case SimpleEventClass.EventType.TPLLoopOKEvent
+                Case SimpleEventClass.EventType.TPLoopOK
                     RaiseEvent TPLLoopOK(anEvent.m_event.RaiseKey)
                     Exit Select
-                Case SimpleEventClass.EventType.TPLWriteDoneEvent
+                Case SimpleEventClass.EventType.TPLWriteDone
                     RaiseEvent TPLWriteDone(CInt(anEvent.m_event.Result), anEvent.m_event.MsgId)
                     Exit Select
-                Case SimpleEventClass.EventType.TPLChangedEvent
+                Case SimpleEventClass.EventType.TPLChanged
                     TPLChangedObject = New Object
                     SyncLock TPLChangedObject
                         RaiseEvent TPLChanged(anEvent.m_event.RaiseKey, anEvent.m_event.data)

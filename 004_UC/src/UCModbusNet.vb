@@ -80,7 +80,6 @@ Partial Public Class UCModbusNet
     Public Event AlarmOnBus2 As AlarmOnBus2EventHandler
     Public Event errortrt As errortrtEventHandler
     Public Event UCDebugInfo As UCDebugInfoEventHandler
-    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
     Public Event AnError As AnErrorEventHandler
     Public WithEvents TimerListen As System.Timers.Timer
     Private WithEvents timer1 As System.Timers.Timer
@@ -350,34 +349,6 @@ Partial Public Class UCModbusNet
 
 #Region "InternalProperties"
 
-    ''' <summary>
-    ''' Stored as given. No validation against a valid address range is made here.
-    ''' </summary>
-    Public Property NetID() As Integer
-        Get
-            Try
-                NetID = m_NetID
-            Catch ex As Exception
-                NetID = Nothing
-                ddsErrContext = messageDDSErrContext & System.Reflection.MethodBase.GetCurrentMethod.Name
-
-                RaiseEvent errortrt(System.Runtime.InteropServices.Marshal.GetHRForException(ex).ToString(), ex.Message, ddsErrContext)
-                Exit Property
-            End Try
-
-
-        End Get
-        Set(ByVal Value As Integer)
-            Try
-                m_NetID = value
-            Catch ex As Exception
-                ddsErrContext = messageDDSErrContext & System.Reflection.MethodBase.GetCurrentMethod.Name
-
-                RaiseEvent errortrt(System.Runtime.InteropServices.Marshal.GetHRForException(ex).ToString(), ex.Message, ddsErrContext)
-                Exit Property
-            End Try
-        End Set
-    End Property
 #End Region
 #End Region
 
@@ -385,7 +356,7 @@ Partial Public Class UCModbusNet
 
 #Region "Internal Variables"
     Private m_PingTimeout As Integer
-    Public mycallbackfunc As ModuleModBus.CallbackFunc
+    Friend mycallbackfunc As ModuleModBus.CallbackFunc
     Const MaxColToRaise As Integer = 5
     Dim ToSendasyncOp As System.ComponentModel.AsyncOperation
     '#222
