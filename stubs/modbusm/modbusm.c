@@ -9,8 +9,10 @@
  * are MODBUSM_LINE0, MODBUSM_LINE1, ... = "<name>=<host>:<port>": dialing connects to that
  * loopback address (the telephone network), over which Modbus TCP is spoken.
  * Requests go out on one worker thread per connection; the answer, or the error, is queued for
- * MODBUSResponse and the SetCallback function is called. Results: 0 answer, 0x100 + exception code
- * when the device answered with a Modbus exception, 0x10A link failure, 0x10B no answer (timeout).
+ * MODBUSResponse (a new request drops answers left unread) and the SetCallback function is
+ * called. Results: 0 answer, 0x100 + exception code when the device answered with a Modbus
+ * exception (0x103 also for more registers than a frame holds), 0x10A link failure, 0x10B no
+ * answer (timeout).
  * Register numbers on the wire are the control's TPLCmd - 1.
  * Event mode: the driver reads frames that a controller sends by itself, each one a read-input-
  * registers answer (RTU: slave, 0x04, byte count, words, CRC; TCP: MBAP header + the same PDU),
@@ -120,10 +122,20 @@ static int resultOf(int err)
     return err == ETIMEDOUT ? NO_ANSWER : LINK_FAILED;
 }
 
+/* The control's callback runs on a thread of its own that then ends: Mono attaches a native
+   thread that calls a delegate, and an attached thread still parked here would hold up Mono's exit. */
+static void *callBack(void *cb)
+{
+    ((void (*)(void))cb)();
+    return NULL;
+}
+
 /* Queue an answer (the caller holds c->mu) and tell the control through its callback. */
 static void deliver(Conn *c, Answer *a)
 {
     void (*cb)(void) = c->callback;
+    pthread_t t;
+    pthread_attr_t attr;
     if (c->qCount == MAXQ) {
         c->qHead = (c->qHead + 1) % MAXQ;
         c->qCount--;
@@ -131,10 +143,12 @@ static void deliver(Conn *c, Answer *a)
     c->q[(c->qHead + c->qCount++) % MAXQ] = *a;
     dbg(2, "answer slave %d fc 0x%02X TPLCmd %d length %d result 0x%X", a->msg.SlaveId, a->msg.CmdId,
         a->msg.Address, a->msg.Length, a->result);
-    pthread_mutex_unlock(&c->mu);
-    if (cb)
-        cb();
-    pthread_mutex_lock(&c->mu);
+    if (cb) {
+        pthread_attr_init(&attr);
+        pthread_attr_setdetachstate(&attr, PTHREAD_CREATE_DETACHED);
+        pthread_create(&t, &attr, callBack, (void *)cb);
+        pthread_attr_destroy(&attr);
+    }
 }
 
 static void serialSpeed(modbus_t *ctx, int baud)
@@ -398,6 +412,7 @@ static int request(int id, const ModbusMsg *msg, const int16_t *data)
     if (c == NULL || msg == NULL)
         return -1;
     pthread_mutex_lock(&c->mu);
+    c->qCount = 0; /* answers not read by now are stale */
     memset(&c->job, 0, sizeof c->job);
     c->job.msg = *msg;
     for (int i = 0; data && i < msg->Length && i < MODBUS_MAX_READ_REGISTERS; i++)
