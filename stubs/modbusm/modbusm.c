@@ -9,8 +9,8 @@
  * are MODBUSM_LINE0, MODBUSM_LINE1, ... = "<name>=<host>:<port>": dialing connects to that
  * loopback address (the telephone network), over which Modbus TCP is spoken.
  * Requests go out on one worker thread per connection; the answer, or the error, is queued for
- * MODBUSResponse (a new request drops answers left unread) and the SetCallback function is
- * called. Results: 0 answer, 0x100 + exception code when the device answered with a Modbus
+ * MODBUSResponse (a new request drops answers left unread or still on their way) and the
+ * SetCallback function is called. Results: 0 answer, 0x100 + exception code when the device answered with a Modbus
  * exception (0x103 also for more registers than a frame holds), 0x10A link failure, 0x10B no
  * answer (timeout).
  * Register numbers on the wire are the control's TPLCmd - 1.
@@ -219,7 +219,8 @@ static uint16_t crc16(const uint8_t *p, int n)
     return crc;
 }
 
-/* Event mode: wait up to 100 ms for bytes and take out the first whole event frame, if any. */
+/* Event mode: wait up to 100 ms for bytes and take out the first whole event frame, if any
+   (1), or find the link lost (2). */
 static int listenOnce(Conn *c, Answer *a)
 {
     int fd = modbus_get_socket(c->ctx), hl = c->rtu ? 1 : 7, n;
@@ -232,9 +233,8 @@ static int listenOnce(Conn *c, Answer *a)
         if (n <= 0) {
             memset(a, 0, sizeof *a);
             a->result = LINK_FAILED;
-            c->eventMode = 0;
             dbg(1, "event mode: link lost");
-            return 1;
+            return 2;
         }
         c->evLen += n;
     }
@@ -286,7 +286,8 @@ static void *work(void *arg)
             pthread_mutex_unlock(&c->io);
             pthread_mutex_lock(&c->mu);
             c->evLen = 0;
-            deliver(c, &a);
+            if (!c->hasJob) /* else the control has gone on to a newer request */
+                deliver(c, &a);
         } else if (c->eventMode) {
             int got;
             pthread_mutex_unlock(&c->mu);
@@ -294,8 +295,10 @@ static void *work(void *arg)
             got = listenOnce(c, &a);
             pthread_mutex_unlock(&c->io);
             pthread_mutex_lock(&c->mu);
-            if (got)
+            if (got && c->eventMode && !c->hasJob)
                 deliver(c, &a);
+            if (got == 2)
+                c->eventMode = 0;
         } else
             pthread_cond_wait(&c->cv, &c->mu);
     }
