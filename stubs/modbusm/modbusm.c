@@ -10,9 +10,9 @@
  * loopback address (the telephone network), over which Modbus TCP is spoken.
  * Requests go out on one worker thread per connection; the answer, or the error, is queued for
  * MODBUSResponse (a new request drops answers left unread or still on their way) and the
- * SetCallback function is called. Results: 0 answer, 0x100 + exception code when the device answered with a Modbus
- * exception (0x103 also for more registers than a frame holds), 0x10A link failure, 0x10B no
- * answer (timeout).
+ * SetCallback function is called. Results: 0 answer, 0x100 + exception code when the device
+ * answered with a Modbus exception (0x103 also for more registers than a frame holds), 0x10A link
+ * failure, 0x10B no answer (timeout).
  * Register numbers on the wire are the control's TPLCmd - 1.
  * Event mode: the driver reads frames that a controller sends by itself, each one a read-input-
  * registers answer (RTU: slave, 0x04, byte count, words, CRC; TCP: MBAP header + the same PDU),
