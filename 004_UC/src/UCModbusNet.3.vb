@@ -132,14 +132,14 @@ Partial Public Class UCModbusNet
                 myDialParams.Protocol = Protocol
                 myDialParams.Timeout = Timeout
                 myresult = DialCall(dwDeviceID, myDialParams)
-                'The call state is DIALING or PROCEEDING until the call is CONNECTED; any other state means it failed
+                'The call state reads DIALING until the call is CONNECTED; any other state means it failed
                 Do While myresult <> -1
                     buf = Space(256)
                     GetCallState(buf, Len(buf))
                     buf = Trim(Split(buf, vbNullChar)(0))
                     DebugString("ConnectModem::Call state " & buf & vbCrLf, DebugLevelType.Detailed)
                     If buf = "CONNECTED" Then Exit Do
-                    If buf = "DIALING" Or buf = "PROCEEDING" Then
+                    If buf.StartsWith("DIALING") Then
                         Thread.Sleep(DefaultWaitNextPing)
                     Else
                         AbortTheCall(myresult)
@@ -179,8 +179,7 @@ Partial Public Class UCModbusNet
             StopConnecting()
             StopListen()
             If IdConnect <> 0 Then
-                If isMODEM Then AbortTheCall(IdConnect)
-                CloseConnection(IdConnect)
+                If isMODEM Then AbortTheCall(IdConnect) Else CloseConnection(IdConnect)
                 IdConnect = 0
             End If
             'A request still waiting for its answer gets none now
@@ -371,8 +370,8 @@ Partial Public Class UCModbusNet
     'This code is for writing messages
     '*****************************************************
 
-    'Event mode: the address of a frame that a controller sends by itself tells its kind (any other
-    'address is GotEvent). The controllers' numbers are not known: these are distinct values chosen here
+    'Event mode: the first word of a frame that a controller sends by itself tells its kind (any other
+    'word is GotEvent). The controllers' numbers are not known: these are distinct values chosen here
     Private Const EventAlarmOnBus2 As Short = &HF1
     Private Const EventNeedPolling As Short = &HF2
 
@@ -470,7 +469,7 @@ Partial Public Class UCModbusNet
                         ListenEventReceivedDate = Now
                         ReDim newData(Params.Length - 1)
                         Array.Copy(answer, newData, newData.Length)
-                        Select Case Params.Address
+                        Select Case If(newData.Length > 0, newData(0), 0S)
                             Case EventAlarmOnBus2
                                 AddEventToCollection(ClassEventToRaise.RaiseTypes.AlarmOnBus2, result, "", Params.SlaveId, "", "", "", newData, Params.Length)
                             Case EventNeedPolling
