@@ -78,7 +78,7 @@ def main():
     ap.add_argument('--rtu')
     args = ap.parse_args()
     ctl = Controllers(args.data)
-    sel = selectors.DefaultSelector()
+    sel = selectors.SelectSelector()  # select() also takes a stdin that is /dev/null
     clients = {}
     rtu = None
     rtu_buf = bytearray()
