@@ -61,7 +61,7 @@ namespace secMngService
             // CreateSubKey opens the key or creates it if absent; under LocalMachine this needs
             // write rights.
             RegistryKey sk = baseRegistryKey.CreateSubKey(keyPath);
-            sk.SetValue(key, value, RegistryValueKind.String);
+            sk.SetValue(key, Convert.ToString(value), RegistryValueKind.String);
         }
         /// <summary>
         /// Read

@@ -44,6 +44,8 @@ namespace secMngService
         {
             // secService
             this.ServiceName = "secMngService";
+            this.CanPauseAndContinue = true;
+            this.CanShutdown = true;
         }
         #endregion
 

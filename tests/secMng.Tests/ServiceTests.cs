@@ -1,0 +1,137 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using Microsoft.Win32;
+using NUnit.Framework;
+using Svc = secMngService;
+using static secMng.Tests.TestSupport;
+
+namespace secMng.Tests
+{
+    /// <summary>001 secMngService: start, parameters, service queue and self-update.</summary>
+    public class ServiceTests
+    {
+        static Svc.clsService service;
+
+        /// <summary>One timer tick of the service, run by the test instead of the timer.</summary>
+        public static void Tick()
+        {
+            if (service == null) service = new Svc.clsService();
+            service.TimerEvent(null, null);
+            ((System.Timers.Timer)Field(service, "serviceTimer")).Stop();
+        }
+
+        /// <summary>Runs the action with one line of the main application's .ini changed.</summary>
+        public static void WithIniLine(string key, string value, Action action)
+        {
+            string ini = Path.Combine(Dir, "AccessControl.ini");
+            string saved = File.ReadAllText(ini);
+            File.WriteAllText(ini, System.Text.RegularExpressions.Regex.Replace(saved, "(?m)^" + key + "=.*$", key + "=" + value));
+            try { action(); }
+            finally { File.WriteAllText(ini, saved); }
+        }
+
+        [Test]
+        public void ReloadParamsReadsNamAndIniAndCleansConnectString()
+        {
+            Assert.IsTrue(Svc.clsGlobal.reloadParams());
+            Assert.AreEqual("AccessControl", Svc.clsGlobal.targetAppName);
+            Assert.AreEqual("Data Source=127.0.0.1,11433;Initial Catalog=AccessControl;User ID=sa;Password=AccessControl1!;Application Name=AccessControl;pooling=false;", Svc.clsGlobal.connectString);
+            Assert.AreEqual((int)Svc.clsGlobal.DBType.SqlServer, Svc.clsGlobal.dbTypeID);
+        }
+
+        [Test]
+        public void TimerIntervalFromIniIsClampedToOneMinute()
+        {
+            WithIniLine("mngServiceTimerIntervalSeconds", "90", () => { Svc.clsGlobal.reloadParams(); Assert.AreEqual("90000", Svc.clsGlobal.adminQueueInterval); });
+            WithIniLine("mngServiceTimerIntervalSeconds", "30", () => { Svc.clsGlobal.reloadParams(); Assert.AreEqual("60000", Svc.clsGlobal.adminQueueInterval); });
+            WithIniLine("mngServiceTimerIntervalSeconds", "soon", () => { Svc.clsGlobal.reloadParams(); Assert.AreEqual("60000", Svc.clsGlobal.adminQueueInterval); });
+        }
+
+        [Test]
+        public void StartUnderMonoServiceLogsParametersAndEveryControlCommand()
+        {
+            int pcID = MyPcID();
+            Registry.LocalMachine.CreateSubKey(@"SOFTWARE\AccessControl\SecMngService\").DeleteValue("path", false);
+            ((System.Timers.Timer)Field(new Svc.clsService(), "serviceTimer")).Stop();
+            Assert.AreEqual(Dir, Registry.LocalMachine.OpenSubKey(@"SOFTWARE\AccessControl\SecMngService\").GetValue("path"));
+
+            int logged = Log("secMngServiceLog").Length;
+            string lockFile = Path.Combine(Path.GetTempPath(), "secMngServiceTest.lock");
+            File.Delete(lockFile);
+            Process host = Start("mono-service", "--no-daemon -l:" + lockFile + " -d:" + Dir + " secMngService.exe");
+            Func<string> newLog = () => Log("secMngServiceLog").Substring(logged);
+            try
+            {
+                Assert.IsTrue(WaitFor(() => newLog().Contains("-- Start\n") || newLog().Contains("-- Start\r"), 60), newLog());
+                StringAssert.Contains("Start in:" + Dir + "  targetAppName:AccessControl", newLog());
+                StringAssert.Contains("PcID:" + pcID, newLog());
+                StringAssert.Contains("Password=*****;", newLog());
+                Signal(host, "USR1");
+                Assert.IsTrue(WaitFor(() => newLog().Contains("-- Pause"), 10));
+                Signal(host, "USR2");
+                Assert.IsTrue(WaitFor(() => newLog().Contains("-- Continue"), 10));
+            }
+            finally
+            {
+                Signal(host, "TERM");
+                host.WaitForExit(20000);
+            }
+            StringAssert.Contains("-- Stop", newLog());
+        }
+
+        [Test]
+        public void QueueFileDeleteAutoLogonClearsWinlogonValues()
+        {
+            RegistryKey winlogon = Registry.LocalMachine.CreateSubKey(@"SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon");
+            winlogon.SetValue("DefaultUsername", "someone");
+            winlogon.SetValue("AutoAdminLogon", "1");
+            string file = QueueFile("serviceTest1.toDo", "\r\ndeleteAutoLogon\r\n", 11);
+
+            Tick();
+
+            Assert.IsFalse(File.Exists(file));
+            Assert.IsTrue(File.Exists(Path.Combine(Dir, "serviceQueueIn", "filesDone", "servicetest1_Succeeded.Done")));
+            winlogon = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon");
+            Assert.AreEqual("", winlogon.GetValue("DefaultUsername"));
+            Assert.AreEqual("0", winlogon.GetValue("AutoAdminLogon"));
+        }
+
+        [Test]
+        public void QueueFileWaitsTenMinutesAndUnknownCommandFails()
+        {
+            string file = QueueFile("serviceTest2.toDo", "deleteAutoLogon", 9);
+            Tick();
+            Assert.IsTrue(File.Exists(file));
+            File.Delete(file);
+
+            file = QueueFile("serviceTest3.toDo", "formatDisk", 11);
+            Tick();
+            Assert.IsTrue(File.Exists(Path.Combine(Dir, "serviceQueueIn", "filesDone", "servicetest3_Failed.Done")));
+        }
+
+        [Test]
+        public void FirstTickCopiesNewIxteNia()
+        {
+            string newExe = Path.Combine(Dir, "newSecMngService", "ixteNia.exe");
+            Directory.CreateDirectory(Path.GetDirectoryName(newExe));
+            File.Copy(Path.Combine(Dir, "ixteNia.exe"), newExe, true);
+            File.SetLastWriteTime(newExe, new DateTime(2020, 1, 2));
+            Svc.clsGlobal.runOnce = false;
+
+            Tick();
+
+            Assert.AreEqual(new DateTime(2020, 1, 2), File.GetLastWriteTime(Path.Combine(Dir, "ixteNia.exe")));
+            Directory.Delete(Path.GetDirectoryName(newExe), true);
+        }
+
+        static string QueueFile(string name, string text, int minutesOld)
+        {
+            string file = Path.Combine(Dir, "serviceQueueIn", name);
+            Directory.CreateDirectory(Path.GetDirectoryName(file));
+            File.WriteAllText(file, text);
+            File.SetLastWriteTime(file, DateTime.Now.AddMinutes(-minutesOld));
+            return file;
+        }
+    }
+}

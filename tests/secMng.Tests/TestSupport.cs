@@ -1,0 +1,89 @@
+using System;
+using System.Data.SqlClient;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Threading;
+
+namespace secMng.Tests
+{
+    /// <summary>
+    /// The test folder is the install folder: the three programs, AccessControl.nam/.ini, and the
+    /// queue and Log folders that they share.
+    /// </summary>
+    static class TestSupport
+    {
+        public static readonly string Dir = Path.GetDirectoryName(typeof(TestSupport).Assembly.Location);
+        public const string Connect = "Data Source=127.0.0.1,11433;Initial Catalog=AccessControl;User ID=sa;Password=AccessControl1!;pooling=false";
+
+        /// <summary>Runs parameterized SQL (@p0, @p1, ...) and returns the first value.</summary>
+        public static object Sql(string sql, params object[] values)
+        {
+            using (SqlConnection cnn = new SqlConnection(Connect))
+            using (SqlCommand cmd = new SqlCommand(sql, cnn))
+            {
+                for (int i = 0; i < values.Length; i++) cmd.Parameters.AddWithValue("@p" + i, values[i] ?? DBNull.Value);
+                cnn.Open();
+                return cmd.ExecuteScalar();
+            }
+        }
+
+        /// <summary>This machine's row in table PC, as the programs look it up by name.</summary>
+        public static int MyPcID()
+        {
+            object id = Sql("select ID from PC where PC_Name=@p0", Environment.MachineName);
+            if (id != null) return Convert.ToInt32(id);
+            return Convert.ToInt32(Sql("insert into PC (PC_Name, IPaddress) values (@p0, '127.0.0.1'); select SCOPE_IDENTITY()", Environment.MachineName));
+        }
+
+        public static bool WaitFor(Func<bool> condition, int seconds)
+        {
+            DateTime end = DateTime.Now.AddSeconds(seconds);
+            while (DateTime.Now < end)
+            {
+                if (condition()) return true;
+                Thread.Sleep(200);
+            }
+            return condition();
+        }
+
+        /// <summary>Today's log lines of one program (Log/&lt;prefix&gt;_*.txt).</summary>
+        public static string Log(string prefix)
+        {
+            string path = Path.Combine(Dir, "Log");
+            if (!Directory.Exists(path)) return "";
+            return string.Join("\n", Directory.GetFiles(path, prefix + "_*.txt").Select(f =>
+            {
+                using (var s = new FileStream(f, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+                    return new StreamReader(s).ReadToEnd();
+            }));
+        }
+
+        public static object Call(object target, string method, params object[] args)
+        {
+            Type type = target as Type ?? target.GetType();
+            MethodInfo m = type.GetMethod(method, BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.Static);
+            return m.Invoke(target is Type ? null : target, args);
+        }
+
+        public static object Field(object target, string name)
+        {
+            return target.GetType().GetField(name, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(target);
+        }
+
+        /// <summary>Starts one of the programs with mono in the test folder, as its README line does.</summary>
+        public static Process Start(string fileName, string arguments)
+        {
+            ProcessStartInfo psi = new ProcessStartInfo(fileName, arguments) { UseShellExecute = false, WorkingDirectory = Dir };
+            psi.EnvironmentVariables["MONO_IOMAP"] = "all";
+            return Process.Start(psi);
+        }
+
+        /// <summary>SIGTERM (or another signal), as the service host is told to stop.</summary>
+        public static void Signal(Process p, string signal)
+        {
+            Process.Start("kill", "-" + signal + " " + p.Id).WaitForExit();
+        }
+    }
+}
