@@ -137,6 +137,20 @@ Public Class NetworkTests
     End Sub
 
     <Test>
+    Public Sub ModemDialsTheLineDeviceByItsName()
+        'The driver stand-in's line devices: the telephone network is a loopback address
+        Environment.SetEnvironmentVariable("MODBUSM_LINE0", "Other Modem=127.0.0.1:1")
+        Environment.SetEnvironmentVariable("MODBUSM_LINE1", "Test Modem=127.0.0.1:" & port)
+        Assert.IsFalse(uc.ConnectModem("No Modem", "212", 500, 64))
+        Assert.IsTrue(uc.ConnectModem("Test Modem", "212", 500, 64))
+        Dim values() As Short = Nothing
+        Assert.AreEqual(0, uc.ReadSync(2, 4, 130, 1, "r", values, False, ""))
+        Assert.AreEqual(&H70, values(0))
+        uc.Deconnect()
+        Assert.IsFalse(uc.ConnectModem("Other Modem", "212", 500, 64), "nobody answers")
+    End Sub
+
+    <Test>
     Public Sub StopConnectingEndsTheReconnectLoop()
         Dim closed = FreePort()
         Assert.IsFalse(uc.ConnectTCP("127.0.0.1", closed, 300, 64))
