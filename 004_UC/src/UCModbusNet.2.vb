@@ -8,7 +8,7 @@ Partial Public Class UCModbusNet
 
     'Event Definition
     ''' <summary>
-    ''' In this part only Delay, RetryDelay, ShouldPause and ResetTibbo raise this.
+    ''' Raised by Delay, RetryDelay, ShouldPause and ResetTibbo here, and by NetID (UCModbusNet.3.vb).
     ''' </summary>
     Public Event PropertyChanged As PropertyChangedEventHandler _
            Implements INotifyPropertyChanged.PropertyChanged
