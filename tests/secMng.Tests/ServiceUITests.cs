@@ -28,7 +28,7 @@ namespace secMng.Tests
                 Assert.IsTrue(WaitFor(() => Log("secMngServiceUILog").Substring(logged).Contains("QueuePath  -- " + Dir + @"\serviceUIQueueIn"), 30));
                 Assert.IsFalse(helper.WaitForExit(2000));
             }
-            finally { helper.Kill(); }
+            finally { helper.Kill(); helper.WaitForExit(); }
         }
 
         /// <summary>

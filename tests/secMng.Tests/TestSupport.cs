@@ -48,6 +48,12 @@ namespace secMng.Tests
             return condition();
         }
 
+        public static bool Listening(int port)
+        {
+            try { using (var client = new System.Net.Sockets.TcpClient("127.0.0.1", port)) return true; }
+            catch (System.Net.Sockets.SocketException) { return false; }
+        }
+
         /// <summary>Today's log lines of one program (Log/&lt;prefix&gt;_*.txt).</summary>
         public static string Log(string prefix)
         {

@@ -1,0 +1,163 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Threading;
+using Microsoft.Win32;
+using NUnit.Framework;
+using static secMng.Tests.TestSupport;
+
+namespace secMng.Tests
+{
+    /// <summary>001 secMngService: the AdminQueue rows of this PC, run by the service's timer tick.</summary>
+    public class ServiceQueueTests
+    {
+        public static int pcID;
+        static string sourceDir = Path.Combine(Path.GetTempPath(), "setupSource");
+
+        [SetUp]
+        public void ClearQueue()
+        {
+            pcID = MyPcID();
+            Sql("delete from AdminQueue where PcID=@p0", pcID);
+            Sql("delete from Param where ID=@p0", 1000000 + pcID);
+            File.Delete(Path.Combine(Dir, "setupTest.out"));
+            Directory.CreateDirectory(sourceDir);
+            File.Copy(Path.Combine(Dir, "setupTest.exe"), Path.Combine(sourceDir, "setupTest.exe"), true);
+        }
+
+        /// <summary>A requested ToDo row of this PC, with two retries; more columns as name/value pairs.</summary>
+        public static int AddRow(int execOrder, int actionID, string cmdText, string cmdArguments, params object[] more)
+        {
+            string cols = "ExecOrder, ActionID, CmdText, CmdArguments, PcID, StatusID, RequesterID, RetryCount, WaitOnCompletion, CreationDate";
+            string vals = "@p0, @p1, @p2, @p3, @p4, 2, 1, 2, 1, getdate()";
+            object[] values = new object[5 + more.Length / 2];
+            values[0] = execOrder; values[1] = actionID; values[2] = cmdText; values[3] = cmdArguments; values[4] = pcID;
+            for (int i = 0; i < more.Length; i += 2)
+            {
+                cols += ", " + more[i];
+                vals += ", @p" + (5 + i / 2);
+                values[5 + i / 2] = more[i + 1];
+            }
+            return Convert.ToInt32(Sql("insert into AdminQueue (" + cols + ") values (" + vals + "); select SCOPE_IDENTITY()", values));
+        }
+
+        public static object Column(int id, string column)
+        {
+            return Sql("select " + column + " from AdminQueue where ID=@p0", id);
+        }
+
+        static string Ran()
+        {
+            string file = Path.Combine(Dir, "setupTest.out");
+            return File.Exists(file) ? File.ReadAllText(file) : "";
+        }
+
+        [Test]
+        public void InstallNewVersionFromFtpResumesAsksMainAppToShutDownAndEndsDone()
+        {
+            string target = Path.Combine(Dir, "installNewVersion", "setupTest.exe");
+            Directory.CreateDirectory(Path.GetDirectoryName(target));
+            byte[] setup = File.ReadAllBytes(Path.Combine(sourceDir, "setupTest.exe"));
+            File.WriteAllBytes(target, setup.Take(1000).ToArray());
+            Process ftp = Process.Start("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p 2121 -u ftpuser -P ftppass -d " + sourceDir);
+            string mainAppDir = Path.Combine(Path.GetTempPath(), "mainApp");
+            Directory.CreateDirectory(mainAppDir);
+            // The main application stands here as a native program of that name (Mono names other
+            // Mono processes after the runtime, so a .NET stand-in would not be seen).
+            File.Copy("/bin/sleep", Path.Combine(mainAppDir, "AccessControl"), true);
+            Process.Start("chmod", "+x " + Path.Combine(mainAppDir, "AccessControl")).WaitForExit();
+            Process mainApp = Process.Start(Path.Combine(mainAppDir, "AccessControl"), "120");
+            object request = null;
+            // The main application answers the shut-down request in Param by ending.
+            Thread mainAppWatch = new Thread(() =>
+            {
+                WaitFor(() => (request = Sql("select Value from Param where ID=@p0", 1000000 + pcID)) != null, 60);
+                mainApp.Kill();
+                mainApp.WaitForExit();
+            });
+            mainAppWatch.Start();
+            try
+            {
+                WaitFor(() => Listening(2121), 10);
+                int id = AddRow(1, 1, "setupTest.exe", "/VERYSILENT", "TypeID", 1, "SourceIP", "127.0.0.1", "SourcePort", "2121",
+                    "UserName", "ftpuser", "UserPassword", "ftppass", "Info1", ";log=5;");
+
+                ServiceTests.Tick();
+
+                CollectionAssert.AreEqual(setup, File.ReadAllBytes(target));
+                Assert.AreEqual("1", request);
+                Assert.IsNull(Sql("select Value from Param where ID=@p0", 1000000 + pcID));
+                StringAssert.Contains("/VERYSILENT", Ran());
+                Assert.AreEqual(4, Column(id, "StatusID"));
+                Assert.AreEqual(-1, Column(id, "RetryCount"));
+                StringAssert.Contains("#$Setup End$#", (string)Column(id, "ShortInfo"));
+                StringAssert.Contains("Setup log of /VERYSILENT", (string)Column(id, "Info2"));
+                Assert.AreEqual(5, ((string)Column(id, "Info")).Split('\n').Length - 1);
+                Assert.AreEqual(Dir, Registry.LocalMachine.OpenSubKey(@"SOFTWARE\" + (IntPtr.Size == 4 ? "" : @"Wow6432Node\") + @"Microsoft\Windows\CurrentVersion\Uninstall\{code:setname}_is1").GetValue("Inno Setup: App Path"));
+            }
+            finally
+            {
+                ftp.Kill();
+                ftp.WaitForExit();
+                mainAppWatch.Join();
+            }
+        }
+
+        [Test]
+        public void FailedSetupCountsDownRetriesThenFailsAndStopsTheQueue()
+        {
+            int id = AddRow(1, 1, "setupTest.exe", "/FAIL", "TypeID", 2, "SourcePath", sourceDir);
+            int next = AddRow(2, 2, "setupTest.exe", "/next");
+
+            ServiceTests.Tick();
+            Assert.AreEqual(2, Column(id, "StatusID"));
+            Assert.AreEqual(1, Column(id, "RetryCount"));
+            ServiceTests.Tick();
+            ServiceTests.Tick();
+            Assert.AreEqual(5, Column(id, "StatusID"));
+            Assert.AreEqual(-1, Column(id, "RetryCount"));
+
+            ServiceTests.Tick();
+            Assert.AreEqual(2, Column(next, "StatusID"));
+            StringAssert.DoesNotContain("/next", Ran());
+        }
+
+        [Test]
+        public void AppStartRunsRowsInExecOrderAndWaitsForCompletion()
+        {
+            int second = AddRow(2, 2, "setupTest.exe", "/second");
+            int first = AddRow(1, 2, "setupTest.exe", "/WAIT first");
+
+            ServiceTests.Tick();
+            Assert.AreEqual("/WAIT first" + Environment.NewLine, Ran());
+            Assert.AreEqual(4, Column(first, "StatusID"));
+            Assert.AreEqual(2, Column(second, "StatusID"));
+
+            ServiceTests.Tick();
+            Assert.AreEqual(4, Column(second, "StatusID"));
+            StringAssert.EndsWith("/second" + Environment.NewLine, Ran());
+        }
+
+        [Test]
+        public void AppStartRequestsGoToTheRegistryAndTheUiQueue()
+        {
+            string uiQueue = Path.Combine(Dir, "serviceUIQueueIn");
+            if (Directory.Exists(uiQueue)) foreach (string f in Directory.GetFiles(uiQueue)) File.Delete(f);
+            int onStartup = AddRow(1, 2, "AccessControl.exe", "", "RunOnStartup", true, "FileNotInDir", true);
+            int withUI = AddRow(2, 2, "setupTest.exe", "/ui", "RunWithUI", true);
+            int noLock = AddRow(3, 6, "", "", "Info1", ";nolock;");
+            int withLock = AddRow(4, 6, "", "", "Info1", ";lock;");
+
+            for (int i = 0; i < 4; i++) ServiceTests.Tick();
+
+            foreach (int id in new[] { onStartup, withUI, noLock, withLock }) Assert.AreEqual(4, Column(id, "StatusID"), "row " + id);
+            RegistryKey run = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Microsoft\Windows\CurrentVersion\Run\");
+            Assert.AreEqual(Dir + @"\AccessControl.exe", run.GetValue("AccessControl"));
+            Assert.AreEqual(Dir + @"\secMngServiceUI.exe", run.GetValue("secMngServiceUI"));
+            string[] files = Directory.GetFiles(uiQueue, "serviceUI*.toDo");
+            Assert.AreEqual(2, files.Length);
+            StringAssert.DoesNotContain("/ui", Ran());
+        }
+    }
+}
