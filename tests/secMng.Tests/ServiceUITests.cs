@@ -6,9 +6,79 @@ using static secMng.Tests.TestSupport;
 
 namespace secMng.Tests
 {
-    /// <summary>002 secMngServiceUI: start, parameters and the service watchdog.</summary>
+    /// <summary>002 secMngServiceUI: start, parameters, the queue that the service fills, and the service watchdog.</summary>
     public class ServiceUITests
     {
+        static string queue = Path.Combine(Dir, "serviceUIQueueIn");
+
+        /// <summary>The service's rows of this PC run by its ticks, which hand them to the UI queue.</summary>
+        static string[] ServiceWritesUiQueue(params object[][] rows)
+        {
+            new ServiceQueueTests().ClearQueue();
+            Directory.CreateDirectory(Path.Combine(queue, "filesDone"));
+            foreach (string f in Directory.GetFiles(queue)) File.Delete(f);
+            foreach (string f in Directory.GetFiles(Path.Combine(queue, "filesDone"))) File.Delete(f);
+            foreach (object[] row in rows)
+            {
+                object[] more = new object[row.Length - 3];
+                Array.Copy(row, 3, more, 0, more.Length);
+                ServiceQueueTests.AddRow(Array.IndexOf(rows, row), (int)row[0], (string)row[1], (string)row[2], more);
+                ServiceTests.Tick();
+            }
+            return Directory.GetFiles(queue, "serviceUI*.toDo");
+        }
+
+        /// <summary>The helper's queue timer ticks, run by the test instead of the timer.</summary>
+        static void UiTicks(int count)
+        {
+            var main = new UI.clsMain();
+            main.init();
+            UI.clsGlobal.runOnceBeginDate = DateTime.Now;
+            for (int i = 0; i < count; i++)
+            {
+                ((System.Timers.Timer)Field(main, "queueTimer")).Stop();
+                main.queueEvent(null, null);
+            }
+            ((System.Timers.Timer)Field(main, "queueTimer")).Stop();
+        }
+
+        static string Done(string toDo, string result)
+        {
+            return Path.Combine(queue, "filesDone", Path.GetFileNameWithoutExtension(toDo).ToLower() + "_" + result + ".Done");
+        }
+
+        [Test]
+        public void QueueRunsAppStartAndLocksThePc()
+        {
+            string[] files = ServiceWritesUiQueue(new object[] { 2, "setupTest.exe", "/ui", "RunWithUI", true },
+                                                  new object[] { 6, "", "", "Info1", ";lock;" });
+            Assert.AreEqual(2, files.Length);
+
+            UiTicks(2);
+
+            foreach (string f in files) Assert.IsTrue(File.Exists(Done(f, "Succeeded")), f);
+            StringAssert.Contains("/ui", File.ReadAllText(Path.Combine(Dir, "setupTest.out")));
+            StringAssert.Contains("Lock PC", Log("secMngServiceUILog"));
+        }
+
+        [Test]
+        public void QueueMovesInstallBatBeforeItRunsAndFailsAMissingProgram()
+        {
+            string bat = Path.Combine(Dir, "InstallMngServiceUI.bat");
+            File.WriteAllText(bat, "#!/bin/sh\nls serviceUIQueueIn/filesDone > installBat.out\n");
+            System.Diagnostics.Process.Start("chmod", "+x " + bat).WaitForExit();
+            string[] files = ServiceWritesUiQueue(new object[] { 2, "InstallMngServiceUI.bat", "", "RunWithUI", true },
+                                                  new object[] { 2, "missingProgram.exe", "", "RunWithUI", true, "FileNotInDir", true });
+            Array.Sort(files);
+
+            UiTicks(2);
+
+            Assert.IsTrue(WaitFor(() => File.Exists(Path.Combine(Dir, "installBat.out")), 10));
+            StringAssert.Contains(Path.GetFileName(Done(files[0], "Succeeded")), File.ReadAllText(Path.Combine(Dir, "installBat.out")));
+            Assert.IsTrue(File.Exists(Done(files[1], "Failed")));
+            StringAssert.Contains("ERROR executeProcess", Log("secMngServiceUILog"));
+        }
+
         [Test]
         public void TimerIntervalFromIniIsClampedAndDefaultsToNinetySeconds()
         {
