@@ -124,6 +124,22 @@ namespace secMng.Tests
         }
 
         [Test]
+        public void ActiveRowIsRunAgainWhileRetriesRemain()
+        {
+            int id = AddRow(1, 2, "setupTest.exe", "/again");
+            Sql("update AdminQueue set StatusID=3, RetryCount=1 where ID=@p0", id);
+            ServiceTests.Tick();
+            Assert.AreEqual(4, Column(id, "StatusID"));
+            StringAssert.Contains("/again", Ran());
+
+            File.Delete(Path.Combine(Dir, "setupTest.out"));
+            Sql("update AdminQueue set StatusID=3, RetryCount=-1 where ID=@p0", id);
+            ServiceTests.Tick();
+            Assert.AreEqual(3, Column(id, "StatusID"));
+            Assert.AreEqual("", Ran());
+        }
+
+        [Test]
         public void AppStartRunsRowsInExecOrderAndWaitsForCompletion()
         {
             int second = AddRow(2, 2, "setupTest.exe", "/second");

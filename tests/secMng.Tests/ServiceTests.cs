@@ -32,12 +32,16 @@ namespace secMng.Tests
         }
 
         [Test]
-        public void ReloadParamsReadsNamAndIniAndCleansConnectString()
+        public void ServiceAndAdminReloadParamsReadNamAndIniAndCleanConnectString()
         {
             Assert.IsTrue(Svc.clsGlobal.reloadParams());
             Assert.AreEqual("AccessControl", Svc.clsGlobal.targetAppName);
             Assert.AreEqual("Data Source=127.0.0.1,11433;Initial Catalog=AccessControl;User ID=sa;Password=AccessControl1!;Application Name=AccessControl;pooling=false;", Svc.clsGlobal.connectString);
             Assert.AreEqual((int)Svc.clsGlobal.DBType.SqlServer, Svc.clsGlobal.dbTypeID);
+
+            Assert.IsTrue(ixteNia.clsGlobal.reloadParams());
+            Assert.AreEqual(Svc.clsGlobal.connectString, ixteNia.clsGlobal.connectString);
+            Assert.AreEqual(MyPcID(), ixteNia.clsGlobal.myPcID);
         }
 
         [Test]
