@@ -129,6 +129,23 @@ namespace secMng.Tests
             Directory.Delete(Path.GetDirectoryName(newExe), true);
         }
 
+        [Test]
+        public void ActionRulesReadInfo1ParamsAndLastLogLines()
+        {
+            var action = new Svc.clsAction();
+            typeof(Svc.clsAction).GetField("Info1", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).SetValue(action, "begin;passive;log=3;end");
+            Assert.IsTrue((bool)Call(action, "paramInString", "passive"));
+            Assert.IsFalse((bool)Call(action, "paramInString", "log"));
+            Assert.AreEqual(3, Call(action, "paramValueFromString", "log", 25));
+            Assert.AreEqual(25, Call(action, "paramValueFromString", "lock", 25));
+
+            string file = Path.Combine(Dir, "lastLines.txt");
+            File.WriteAllText(file, "one\ntwo\n\nthree\nfour\n");
+            Assert.AreEqual("two" + Environment.NewLine + "three" + Environment.NewLine + "four" + Environment.NewLine, Call(action, "getTextLastLines", file, 4));
+            Assert.AreEqual("", Call(action, "getTextLastLines", file + ".missing", 4));
+            Assert.AreEqual("", Svc.clsGlobal.getInstallLogFileName(file));
+        }
+
         static string QueueFile(string name, string text, int minutesOld)
         {
             string file = Path.Combine(Dir, "serviceQueueIn", name);
