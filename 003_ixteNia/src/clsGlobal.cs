@@ -338,7 +338,8 @@ namespace ixteNia
 
         /// <summary>
         /// True when another process with this assembly's name exists, ignoring the current
-        /// process. The ".exe" comparison covers process names that carry the extension.
+        /// process. The ".exe" comparison covers process names that carry the extension; under Mono
+        /// other processes carry the runtime's name, so their command line (/proc) names the exe.
         /// </summary>
         public static bool IsAppRunning()
         {
@@ -346,8 +347,21 @@ namespace ixteNia
             int myID = Process.GetCurrentProcess().Id;
             foreach (Process otherProcess in Process.GetProcesses())
             {
-                if ((otherProcess.ProcessName.ToUpper().Equals(appName1.ToUpper()))
-                    || (otherProcess.ProcessName.ToUpper().Equals((appName1 + ".exe").ToUpper())))
+                bool found;
+                // Mono reads the name and the command line only now: a process that has ended
+                // since the list was taken is skipped.
+                try
+                {
+                    found = (otherProcess.ProcessName.ToUpper().Equals(appName1.ToUpper()))
+                        || (otherProcess.ProcessName.ToUpper().Equals((appName1 + ".exe").ToUpper()))
+                        || (File.Exists("/proc/" + otherProcess.Id + "/cmdline") && Array.Exists(File.ReadAllText("/proc/" + otherProcess.Id + "/cmdline").Split('\0'), a => Path.GetFileName(a).ToUpper() == (appName1 + ".exe").ToUpper()));
+                }
+                catch (Exception)
+                {
+                    continue;
+                }
+
+                if (found)
                 {
                     if (otherProcess.Id != myID)
                     {
@@ -413,7 +427,7 @@ namespace ixteNia
                         {
                             name = connectString.Substring(catPos).Trim();
                         }
-                        name = name.Replace("=", "");
+                        name = name.Replace("=", "").Trim();
                     }
                 }
             }
@@ -450,7 +464,11 @@ namespace ixteNia
                     ftpUrl = "ftp://" + oFrmMain.FtpIP.Trim() + portNoStr;
                 }
 
-                System.Diagnostics.Process.Start(ftpUrl);
+                // Mono 6.8 hands no URL or folder on to xdg-open by itself, so there it is named.
+                if (Environment.OSVersion.Platform == PlatformID.Unix)
+                    Process.Start("xdg-open", "\"" + ftpUrl + "\"");
+                else
+                    System.Diagnostics.Process.Start(ftpUrl);
                 return true;
             }
             catch (Exception ex)
@@ -592,7 +610,10 @@ namespace ixteNia
                 MessageBox.Show("Ftp OK", "Ftp OK", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
 
                 // Browse the directory where the file is downloaded
-                Process.Start(targetPath);
+                if (Environment.OSVersion.Platform == PlatformID.Unix)
+                    Process.Start("xdg-open", "\"" + targetPath + "\"");
+                else
+                    Process.Start(targetPath);
             }
             catch (Exception ex)
             {

@@ -223,17 +223,15 @@ namespace ixteNia
                                 int dbPcID = 0;
                                 if (clsGlobal.showAllRows)
                                 {
-                                    // Convert.ToInt32 is used here, not oTi. A PC with no queue
-                                    // rows has a DBNull AdminID after the left join, and
-                                    // converting it throws. The catch below then logs the error
-                                    // and stops the refresh.
-                                    dbPcID = Convert.ToInt32(dr["AdminID"]);
+                                    // A PC with no queue rows has a DBNull AdminID after the left
+                                    // join; it reads as 0 and matches no grid row.
+                                    dbPcID = clsGlobal.oTi(dr["AdminID"]);
                                 }
                                 else
                                 {
                                     dbPcID = Convert.ToInt32(dr["ID"]);
                                 }
-                                if (dbPcID == pcOrAdminID)
+                                if (dbPcID == pcOrAdminID && dbPcID > 0)
                                 {
                                     foreach (DataColumn dc in acDataSet.Tables[0].Columns)
                                     {

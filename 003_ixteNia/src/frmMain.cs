@@ -1114,7 +1114,8 @@ namespace ixteNia
 
                 if (File.Exists(clsGlobal.appPath + "\\" + fileName))
                 {
-                    Process.Start("notepad.exe", clsGlobal.appPath + "\\" + fileName);
+                    // Quoted, so that Mono keeps the backslash of the path in the argument.
+                    Process.Start("notepad.exe", "\"" + clsGlobal.appPath + "\\" + fileName + "\"");
                 }
             }
         }
