@@ -303,6 +303,7 @@ Public Class Form1
     End Sub
     Sub ShowTCP()
         ListBox1.Visible = False
+        TextBox2.Visible = True
         Label1.Text = "Address"
         Label2.Visible = True
         TextBox3.Visible = True
@@ -314,6 +315,8 @@ Public Class Form1
         RadioButton2.Checked = True
         ListBox1.Visible = False
         Label1.Text = "Phone"
+        ' The address field lies over the phone field.
+        TextBox2.Visible = False
         Label2.Visible = False
         TextBox3.Visible = False
         TxtPhone.Visible = True

@@ -161,12 +161,14 @@ Partial Public Class UCModbusNet
 
     '*****************************************************************
     'End of Connect, ConnectTCP and ConnectModem: the debug level goes to the new link, a serial or
-    'TCP link that did not open is reopened by ToSend, and ToSend is woken up
+    'TCP link that did not open (or that the keep-alive closes) is reopened by ToSend, even after
+    'RemoveALLLoop, and ToSend is woken up
     '*****************************************************************
     Private Function ConnectDone(ByVal myresult As Integer) As Boolean
         ConnectDone = (myresult <> -1)
         If ConnectDone Then SetDebugLevel(m_DebugLevel)
         ShouldReconnect = Not ConnectDone And Not isMODEM
+        m_bRemoveAllLoopCalled = False
         ConditionalToSend(False)
     End Function
 
@@ -1146,10 +1148,10 @@ Partial Public Class UCModbusNet
                     ' TimerListen is switched off here and is not switched back on in this method.
                     TimerListen.Enabled = False
 
-                    ShouldReconnect = True
-
                     StopListen()
                     res = CloseConnection(IdConnect)
+                    'Only now, so that ToSend reopens a closed link and this thread closes no new one
+                    ShouldReconnect = True
                     StartListen("")
                     ' Because this is a ManualResetEvent, every thread waiting on
                     ' NotificationMutex is released once the link is reopened.

@@ -299,6 +299,7 @@ Partial Public Class UCModbusNet
             End If
 
             Params.BaudRate = 0
+            NotificationMutex.Reset() 'a Set left from an earlier answer must not end the wait for this one
             If clb.ModBusFunction = &H10 Then
                 ReadData = ModuleModBus.WriteMODBUS(IdConnect, Params, readArray(0))
             Else
@@ -389,6 +390,7 @@ Partial Public Class UCModbusNet
             ' out-of-range connection id or return code ends in the Catch and WriteData returns
             ' -1.
             sendInt = CShort(IdConnect)
+            NotificationMutex.Reset() 'as in ReadData
             retCode = CShort(ModuleModBus.WriteMODBUS(sendInt, Params, WriteArray(0))) 'new parameter Command, that's WriteArray(0) just a starting point of the array
             DebugString("Writing data , WriteArray(0): " & WriteArray(0) & " threadID:" & threadID & vbCrLf, DebugLevelType.Detailed)
             ' A failed write is reported here, but retCode is still returned to the caller and

@@ -83,6 +83,7 @@ def main():
     rtu = None
     rtu_buf = bytearray()
     rtu_time = 0.0
+    stdin_buf = b''
     if args.tcp:
         server = socket.socket()
         server.setsockopt(socket.SOL_SOCKET, socket.SO_REUSEADDR, 1)
@@ -107,7 +108,10 @@ def main():
                 sel.register(conn, selectors.EVENT_READ, 'tcp')
             elif key.data == 'tcp':
                 conn = key.fileobj
-                data = conn.recv(4096)
+                try:
+                    data = conn.recv(4096)
+                except OSError:  # reset by the client
+                    data = b''
                 if not data:
                     sel.unregister(conn)
                     del clients[conn]
@@ -122,7 +126,10 @@ def main():
                     answer = ctl.handle(unit, bytes(buf[7:6 + length]))
                     del buf[:6 + length]
                     if answer:
-                        conn.sendall(struct.pack('>HHHB', tid, 0, len(answer) + 1, unit) + answer)
+                        try:
+                            conn.sendall(struct.pack('>HHHB', tid, 0, len(answer) + 1, unit) + answer)
+                        except OSError:
+                            break
             elif key.data == 'rtu':
                 rtu_buf += os.read(rtu, 4096)
                 rtu_time = time.monotonic()
@@ -141,21 +148,27 @@ def main():
                         out = bytes([frame[0]]) + answer
                         os.write(rtu, out + crc16(out))
             else:
-                line = sys.stdin.readline()
-                if not line:
+                data = os.read(sys.stdin.fileno(), 4096)  # all lines that came, not only the first
+                if not data:
                     sel.unregister(sys.stdin)
                     continue
-                nums = [int(x, 0) for x in line.split()]
-                if not nums:
-                    continue
-                slave, words = nums[0], [w & 0xFFFF for w in nums[1:]]
-                pdu = bytes([4, 2 * len(words)]) + struct.pack('>%dH' % len(words), *words)
-                for conn in clients:
-                    conn.sendall(struct.pack('>HHHB', 0, 0, len(pdu) + 1, slave) + pdu)
-                if rtu is not None:
-                    out = bytes([slave]) + pdu
-                    os.write(rtu, out + crc16(out))
-                log('slave %d event: %s' % (slave, ' '.join('%04X' % w for w in words)))
+                stdin_buf += data
+                *lines, stdin_buf = stdin_buf.split(b'\n')
+                for line in lines:
+                    nums = [int(x, 0) for x in line.split()]
+                    if not nums:
+                        continue
+                    slave, words = nums[0], [w & 0xFFFF for w in nums[1:]]
+                    pdu = bytes([4, 2 * len(words)]) + struct.pack('>%dH' % len(words), *words)
+                    for conn in clients:
+                        try:
+                            conn.sendall(struct.pack('>HHHB', 0, 0, len(pdu) + 1, slave) + pdu)
+                        except OSError:  # gone; its recv ends it
+                            pass
+                    if rtu is not None:
+                        out = bytes([slave]) + pdu
+                        os.write(rtu, out + crc16(out))
+                    log('slave %d event: %s' % (slave, ' '.join('%04X' % w for w in words)))
 
 
 if __name__ == '__main__':
