@@ -481,6 +481,8 @@ Partial Public Class UCModbusNet
                         End Select
                         'The controller is alive: its loops in COM error are verified again
                         CheckForComError(Params.SlaveId)
+                        'Frames that came together woke this wait once: look again before waiting
+                        SetNotificationMutex()
                     End If
             End Select
         Catch ex As Exception

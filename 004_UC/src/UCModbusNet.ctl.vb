@@ -331,7 +331,10 @@ skip2:
 Error_ToSend:
         ddsErrContext = messageDDSErrContext & Reflection.MethodBase.GetCurrentMethod.Name
         RaiseEventAsync(New errortrtClass(Err.Number, Err.Description, ddsErrContext & " - m_NetID = " & m_NetID), ToSendasyncOp)
-        GoTo jump
+        'Nothing went out: come round again soon for what waits (Resume keeps this handler armed)
+        result = -1
+        SetTimeout(200)
+        Resume jump
 
     End Sub
 

@@ -12,7 +12,7 @@
  * MODBUSResponse (a new request drops answers left unread or still on their way) and the
  * SetCallback function is called. Results: 0 answer, 0x100 + exception code when the device
  * answered with a Modbus exception (0x103 also for more registers than a frame holds), 0x10A link
- * failure, 0x10B no answer (timeout).
+ * failure, 0x10B no answer (timeout). PollMODBUS/WriteMODBUS return 0 when sent, else 0x10A.
  * Register numbers on the wire are the control's TPLCmd - 1.
  * Event mode: the driver reads frames that a controller sends by itself, each one a read-input-
  * registers answer (RTU: slave, 0x04, byte count, words, CRC; TCP: MBAP header + the same PDU),
@@ -413,7 +413,7 @@ static int request(int id, const ModbusMsg *msg, const int16_t *data)
 {
     Conn *c = get(id);
     if (c == NULL || msg == NULL)
-        return -1;
+        return LINK_FAILED; /* not sent: no link (the control takes -1 for "nothing sent") */
     pthread_mutex_lock(&c->mu);
     c->qCount = 0; /* answers not read by now are stale */
     memset(&c->job, 0, sizeof c->job);

@@ -1,5 +1,8 @@
+Imports System.Reflection
+
 ''' <summary>
-''' M9: the public helpers of COM and modGeneral, one test per group of related rules.
+''' M9: the public helpers of COM and modGeneral, one test per group of related rules; the clock
+''' that modGeneral.Pause and UCModbusNet's polling delay take from the win32 stand-in.
 ''' </summary>
 <TestFixture>
 Public Class HelperTests
@@ -79,6 +82,22 @@ Public Class HelperTests
         Assert.AreEqual(1, IIfTrue(True))
         Assert.IsTrue(IsInt("2.5"), "CInt rounds")
         Assert.IsFalse(IsInt("x"))
+    End Sub
+
+    <Test>
+    Public Sub PauseAndPollingDelayGoByTheClock()
+        Dim t0 = Now
+        Pause(1)
+        Assert.That((Now - t0).TotalMilliseconds, [Is].InRange(900, 1500), "Sleep of the win32 stand-in")
+        'EllapsedMs: time since the last poll, as Notification stamps it (GetSystemTime's milliseconds)
+        Dim uc As New UCModbusNet
+        Dim st As SYSTEMTIME
+        GetSystemTime(st)
+        Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
+        GetType(UCModbusNet).GetField("LastPollingDate", flags).SetValue(uc, Now)
+        GetType(UCModbusNet).GetField("LastPollingDateMs", flags).SetValue(uc, CDbl(st.wMilliseconds))
+        Thread.Sleep(300)
+        Assert.That(CDbl(GetType(UCModbusNet).GetMethod("EllapsedMs", flags).Invoke(uc, Nothing)), [Is].InRange(250, 700))
     End Sub
 
 End Class
