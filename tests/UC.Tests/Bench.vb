@@ -20,6 +20,7 @@ Public Class Bench
     Private Shared cable As Process
     Private Shared host As Control
     Private Shared ui As Thread
+    Private Shared dir As String
 
     <OneTimeSetUp>
     Public Sub Start()
@@ -33,7 +34,7 @@ Public Class Bench
         ui.Start()
         ready.WaitOne()
         Dim root = Path.GetFullPath(Path.Combine(TestContext.CurrentContext.TestDirectory, "..", "..", ".."))
-        Dim dir = Path.Combine(Path.GetTempPath(), "uc_tests_" & Process.GetCurrentProcess().Id)
+        dir = Path.Combine(Path.GetTempPath(), "uc_tests_" & Process.GetCurrentProcess().Id)
         Directory.CreateDirectory(dir)
         Dim com = Path.Combine(dir, "com1"), dev = Path.Combine(dir, "dev1")
         cable = Process.Start(New ProcessStartInfo("socat", String.Format("pty,raw,echo=0,link={0} pty,raw,echo=0,link={1}", com, dev)) With {.UseShellExecute = False})
@@ -61,6 +62,7 @@ Public Class Bench
         For Each p In {device, cable}
             If Not p.HasExited Then p.Kill()
         Next
+        Directory.Delete(dir, True)
     End Sub
 
     Public Shared Function OnUI(Of T)(ByVal work As Func(Of T)) As T
