@@ -65,34 +65,11 @@ namespace secMng.Tests
             Sql("delete from PC where PC_Name like 'ADMTEST%'");
         }
 
-        static DataTable Rows(string sql, params object[] values)
-        {
-            var table = new DataTable();
-            using (var cmd = new SqlCommand(sql, new SqlConnection(Connect)))
-            {
-                for (int i = 0; i < values.Length; i++) cmd.Parameters.AddWithValue("@p" + i, values[i]);
-                new SqlDataAdapter(cmd).Fill(table);
-            }
-            return table;
-        }
-
-        static int AddPc(string name)
-        {
-            return Convert.ToInt32(Sql("insert into PC (PC_Name, IPaddress) values (@p0, '127.0.0.1'); select SCOPE_IDENTITY()", name));
-        }
-
         /// <summary>One queue row, not requested; more columns as name/value pairs.</summary>
         static int AddRow(int pcID, int execOrder, int actionID, int statusID, params object[] more)
         {
-            string cols = "PcID, ExecOrder, ActionID, StatusID, RequesterID, RetryCount", vals = "@p0, @p1, @p2, @p3, 0, 2";
-            var values = new List<object> { pcID, execOrder, actionID, statusID };
-            for (int i = 0; i < more.Length; i += 2)
-            {
-                cols += ", " + more[i];
-                vals += ", @p" + values.Count;
-                values.Add(more[i + 1]);
-            }
-            return Convert.ToInt32(Sql("insert into AdminQueue (" + cols + ") values (" + vals + "); select SCOPE_IDENTITY()", values.ToArray()));
+            object[] row = { "PcID", pcID, "ExecOrder", execOrder, "ActionID", actionID, "StatusID", statusID, "RequesterID", 0, "RetryCount", 2 };
+            return Insert("AdminQueue", row.Concat(more).ToArray());
         }
 
         static frmMain Open()

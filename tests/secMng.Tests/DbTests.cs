@@ -6,6 +6,7 @@ using System.IO;
 using System.Linq;
 using System.Windows.Forms;
 using NUnit.Framework;
+using static secMng.Tests.TestSupport;
 
 namespace secMng.Tests
 {
@@ -32,60 +33,15 @@ namespace secMng.Tests
             Sql("delete from AdminQueue where PcID in (select ID from PC where PC_Name like 'DBTEST%') "
                 + "or -PcID - 1000000 in (select ID from PC where PC_Name like 'DBTEST%') or CmdText = 'dbtest'");
             Sql("delete from PC where PC_Name like 'DBTEST%'");
-            Sql("delete from Param where ID = @a0", ParamID);
-        }
-
-        static int Sql(string sql, params object[] args)
-        {
-            using (var cn = new SqlConnection(ixteNia.clsGlobal.connectString))
-            using (var cmd = Command(cn, sql, args))
-            {
-                cn.Open();
-                return cmd.ExecuteNonQuery();
-            }
-        }
-
-        static DataTable Query(string sql, params object[] args)
-        {
-            var table = new DataTable();
-            using (var cn = new SqlConnection(ixteNia.clsGlobal.connectString))
-            using (var cmd = Command(cn, sql, args))
-            {
-                new SqlDataAdapter(cmd).Fill(table);
-            }
-            return table;
-        }
-
-        static SqlCommand Command(SqlConnection cn, string sql, object[] args)
-        {
-            var cmd = new SqlCommand(sql, cn);
-            for (int i = 0; i < args.Length; i++)
-            {
-                cmd.Parameters.AddWithValue("@a" + i, args[i] ?? DBNull.Value);
-            }
-            return cmd;
-        }
-
-        static int AddPc(string name)
-        {
-            Sql("insert into PC (PC_Name, IPaddress) values (@a0, '127.0.0.1')", name);
-            return Convert.ToInt32(Query("select ID from PC where PC_Name = @a0", name).Rows[0][0]);
+            Sql("delete from Param where ID = @p0", ParamID);
         }
 
         static int AddQueueRow(int pcID, int order, int actionID, int statusID, int requesterID, bool wait)
         {
             DateTime t = new DateTime(2024, 5, 6, 7, 8, 9, 123);
-            Sql("insert into AdminQueue (PcID, ExecOrder, ActionID, StatusID, RequesterID, WaitOnCompletion, RetryCount, "
-                + "CmdText, ExpirationDate, CreationDate, LastUpdateDate, RestartBeforeExecute, RunWithUI) "
-                + "values (@a0, @a1, @a2, @a3, @a4, @a5, 2, 'dbtest', @a6, @a7, @a8, 0, 0)",
-                pcID, order, actionID, statusID, requesterID, wait, t.AddMinutes(30), t, t.AddMilliseconds(2));
-            return Convert.ToInt32(Query("select ID from AdminQueue where PcID = @a0 and ExecOrder = @a1", pcID, order).Rows[0][0]);
-        }
-
-        static string LogText(string prefix)
-        {
-            string dir = Path.Combine(Path.GetDirectoryName(typeof(DbTests).Assembly.Location), "Log");
-            return string.Concat(Directory.GetFiles(dir, prefix + "*").Select(File.ReadAllText));
+            return Insert("AdminQueue", "PcID", pcID, "ExecOrder", order, "ActionID", actionID, "StatusID", statusID, "RequesterID", requesterID,
+                "WaitOnCompletion", wait, "RetryCount", 2, "CmdText", "dbtest", "ExpirationDate", t.AddMinutes(30), "CreationDate", t,
+                "LastUpdateDate", t.AddMilliseconds(2), "RestartBeforeExecute", false, "RunWithUI", false);
         }
 
         [Test]
@@ -103,12 +59,12 @@ namespace secMng.Tests
             Assert.AreEqual("1", q.value);
             q.value = "2";
             q.update();
-            Assert.AreEqual("2", Query("select Value from Param where ID = @a0", ParamID).Rows[0][0]);
+            Assert.AreEqual("2", Rows("select Value from Param where ID = @p0", ParamID).Rows[0][0]);
 
             var r = new ixteNia.clsParam();
             r.init(ParamID);
             r.delete();
-            Assert.AreEqual(0, Query("select * from Param where ID = @a0", ParamID).Rows.Count);
+            Assert.AreEqual(0, Rows("select * from Param where ID = @p0", ParamID).Rows.Count);
         }
 
         [Test]
@@ -134,7 +90,7 @@ namespace secMng.Tests
                 Assert.IsTrue(adm.createRemoteUpdateRecords(pcID, form));
             }
 
-            DataTable rows = Query("select * from AdminQueue where PcID = @a0 order by ExecOrder", pcID);
+            DataTable rows = Rows("select * from AdminQueue where PcID = @p0 order by ExecOrder", pcID);
             Assert.AreEqual(new[] { 1, 2, 3, 4, 5 }, rows.Rows.Cast<DataRow>().Select(x => (int)x["ExecOrder"]).ToArray());
             Assert.AreEqual(new[] { 1, 2, 2, 6, 2 }, rows.Rows.Cast<DataRow>().Select(x => (int)x["ActionID"]).ToArray());
             Assert.IsTrue(rows.Rows.Cast<DataRow>().All(x => (int)x["StatusID"] == 1 && (int)x["RequesterID"] == 0));
@@ -155,16 +111,16 @@ namespace secMng.Tests
                 Assert.IsTrue(form.EnableLockPc);
             }
 
-            Sql("update AdminQueue set RetryCount = 0, ShortInfo = 'old' where PcID = @a0", pcID);
+            Sql("update AdminQueue set RetryCount = 0, ShortInfo = 'old' where PcID = @p0", pcID);
             Assert.IsTrue(new ixteNia.clsAdminQueue().executeRemoteUpdate(pcID));
-            rows = Query("select * from AdminQueue where PcID = @a0 order by ExecOrder", pcID);
+            rows = Rows("select * from AdminQueue where PcID = @p0 order by ExecOrder", pcID);
             Assert.IsTrue(rows.Rows.Cast<DataRow>().All(x => (int)x["RequesterID"] == ixteNia.clsGlobal.myPcID
                 && (int)x["StatusID"] == 2 && (int)x["RetryCount"] == 2 && x["ShortInfo"] == DBNull.Value));
 
             Assert.IsTrue(new ixteNia.clsAdminQueue().cancelRemoteUpdate(pcID, true));
             int thirdID = (int)rows.Rows[2]["ID"];
             Assert.IsTrue(new ixteNia.clsAdminQueue().cancelRemoteUpdate(pcID, false, thirdID));
-            rows = Query("select ID, RequesterID, StatusID from AdminQueue where PcID = @a0 order by ExecOrder", pcID);
+            rows = Rows("select ID, RequesterID, StatusID from AdminQueue where PcID = @p0 order by ExecOrder", pcID);
             Assert.AreEqual(new[] { 0, 0, ixteNia.clsGlobal.myPcID, 0, 0 },
                 rows.Rows.Cast<DataRow>().Select(x => (int)x["RequesterID"]).ToArray());
             Assert.IsTrue(rows.Rows.Cast<DataRow>().All(x => (int)x["StatusID"] == 2));
@@ -177,7 +133,7 @@ namespace secMng.Tests
             AddPc("DBTEST-B");
             AddQueueRow(doneID, 1, 1, 4, 0, true);
             AddQueueRow(doneID, 4, 6, 2, 0, false);
-            Sql("insert into AdminQueue (PcID, ActionID, Info1) values (@a0, -1, '1.2.3')", -(doneID + 1000000));
+            Sql("insert into AdminQueue (PcID, ActionID, Info1) values (@p0, -1, '1.2.3')", -(doneID + 1000000));
 
             using (var form = new Form())
             using (var grid = new DataGridView())
@@ -228,9 +184,7 @@ namespace secMng.Tests
         [Test]
         public void ServiceActionPicksRequestedRowInOrderAndSavesStatus()
         {
-            string me = secMngService.clsGlobal.getMyName();
-            bool added = Query("select ID from PC where PC_Name = @a0", me).Rows.Count == 0;
-            int pcID = added ? AddPc(me) : Convert.ToInt32(Query("select ID from PC where PC_Name = @a0", me).Rows[0][0]);
+            int pcID = MyPcID();
             try
             {
                 // ExecOrder below 0 puts these rows before any other test's rows of this PC.
@@ -245,7 +199,7 @@ namespace secMng.Tests
                 Assert.AreEqual(todo, action.id);
 
                 action.updateExecutionProgressAndStatus(secMngService.clsGlobal.Status.Done);
-                DataRow row = Query("select * from AdminQueue where ID = @a0", todo).Rows[0];
+                DataRow row = Rows("select * from AdminQueue where ID = @p0", todo).Rows[0];
                 Assert.AreEqual(4, row["StatusID"]);
                 Assert.AreEqual(-1, row["RetryCount"]);
                 Assert.That((DateTime)row["LastUpdateDate"], Is.EqualTo(DateTime.Now).Within(TimeSpan.FromMinutes(1)));
@@ -258,8 +212,7 @@ namespace secMng.Tests
             }
             finally
             {
-                Sql("delete from AdminQueue where PcID = @a0 and CmdText = 'dbtest'", pcID);
-                if (added) Sql("delete from PC where ID = @a0", pcID);
+                Sql("delete from AdminQueue where PcID = @p0 and CmdText = 'dbtest'", pcID);
             }
         }
 
@@ -273,7 +226,7 @@ namespace secMng.Tests
                 if (from.Length > 0) ixteNia.clsGlobal.connectString = connect.Replace(from, to);
                 DataSet ds = new ixteNia.clsDB().getDataSetBySql(sql);
                 Assert.AreEqual(0, ds.Tables.Count);
-                StringAssert.Contains("ERROR getDataSetBySql -- " + message, LogText("remoteUpdtManagerLog_"));
+                StringAssert.Contains("ERROR getDataSetBySql -- " + message, Log("remoteUpdtManagerLog"));
             }
             finally
             {

@@ -29,17 +29,9 @@ namespace secMng.Tests
         /// <summary>A requested ToDo row of this PC, with two retries; more columns as name/value pairs.</summary>
         public static int AddRow(int execOrder, int actionID, string cmdText, string cmdArguments, params object[] more)
         {
-            string cols = "ExecOrder, ActionID, CmdText, CmdArguments, PcID, StatusID, RequesterID, RetryCount, WaitOnCompletion, CreationDate";
-            string vals = "@p0, @p1, @p2, @p3, @p4, 2, 1, 2, 1, getdate()";
-            object[] values = new object[5 + more.Length / 2];
-            values[0] = execOrder; values[1] = actionID; values[2] = cmdText; values[3] = cmdArguments; values[4] = pcID;
-            for (int i = 0; i < more.Length; i += 2)
-            {
-                cols += ", " + more[i];
-                vals += ", @p" + (5 + i / 2);
-                values[5 + i / 2] = more[i + 1];
-            }
-            return Convert.ToInt32(Sql("insert into AdminQueue (" + cols + ") values (" + vals + "); select SCOPE_IDENTITY()", values));
+            object[] row = { "ExecOrder", execOrder, "ActionID", actionID, "CmdText", cmdText, "CmdArguments", cmdArguments, "PcID", pcID,
+                "StatusID", 2, "RequesterID", 1, "RetryCount", 2, "WaitOnCompletion", true, "CreationDate", DateTime.Now };
+            return Insert("AdminQueue", row.Concat(more).ToArray());
         }
 
         public static object Column(int id, string column)

@@ -1,4 +1,5 @@
 using System;
+using System.Data;
 using System.Data.SqlClient;
 using System.Diagnostics;
 using System.IO;
@@ -17,24 +18,58 @@ namespace secMng.Tests
         public static readonly string Dir = Path.GetDirectoryName(typeof(TestSupport).Assembly.Location);
         public const string Connect = "Data Source=127.0.0.1,11433;Initial Catalog=AccessControl;User ID=sa;Password=AccessControl1!;pooling=false";
 
+        static SqlCommand Command(string sql, object[] values)
+        {
+            SqlCommand cmd = new SqlCommand(sql, new SqlConnection(Connect));
+            for (int i = 0; i < values.Length; i++) cmd.Parameters.AddWithValue("@p" + i, values[i] ?? DBNull.Value);
+            return cmd;
+        }
+
         /// <summary>Runs parameterized SQL (@p0, @p1, ...) and returns the first value.</summary>
         public static object Sql(string sql, params object[] values)
         {
-            using (SqlConnection cnn = new SqlConnection(Connect))
-            using (SqlCommand cmd = new SqlCommand(sql, cnn))
+            using (SqlCommand cmd = Command(sql, values))
+            using (cmd.Connection)
             {
-                for (int i = 0; i < values.Length; i++) cmd.Parameters.AddWithValue("@p" + i, values[i] ?? DBNull.Value);
-                cnn.Open();
+                cmd.Connection.Open();
                 return cmd.ExecuteScalar();
             }
+        }
+
+        /// <summary>The rows of a parameterized query.</summary>
+        public static DataTable Rows(string sql, params object[] values)
+        {
+            DataTable table = new DataTable();
+            using (SqlCommand cmd = Command(sql, values))
+            using (cmd.Connection)
+                new SqlDataAdapter(cmd).Fill(table);
+            return table;
+        }
+
+        /// <summary>Inserts one row, given as column name/value pairs, and returns its identity.</summary>
+        public static int Insert(string table, params object[] columnsAndValues)
+        {
+            string cols = "", vals = "";
+            object[] values = new object[columnsAndValues.Length / 2];
+            for (int i = 0; i < values.Length; i++)
+            {
+                cols += (i > 0 ? ", " : "") + columnsAndValues[2 * i];
+                vals += (i > 0 ? ", " : "") + "@p" + i;
+                values[i] = columnsAndValues[2 * i + 1];
+            }
+            return Convert.ToInt32(Sql("insert into " + table + " (" + cols + ") values (" + vals + "); select SCOPE_IDENTITY()", values));
+        }
+
+        public static int AddPc(string name)
+        {
+            return Insert("PC", "PC_Name", name, "IPaddress", "127.0.0.1");
         }
 
         /// <summary>This machine's row in table PC, as the programs look it up by name.</summary>
         public static int MyPcID()
         {
             object id = Sql("select ID from PC where PC_Name=@p0", Environment.MachineName);
-            if (id != null) return Convert.ToInt32(id);
-            return Convert.ToInt32(Sql("insert into PC (PC_Name, IPaddress) values (@p0, '127.0.0.1'); select SCOPE_IDENTITY()", Environment.MachineName));
+            return id != null ? Convert.ToInt32(id) : AddPc(Environment.MachineName);
         }
 
         public static bool WaitFor(Func<bool> condition, int seconds)
