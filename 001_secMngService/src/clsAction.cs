@@ -637,7 +637,7 @@ namespace secMngService
 
                 foreach (string fileName in fileEntries)
                 {
-                    exeName = fileName.Replace(clsGlobal.targetAppPath + "\\", "");
+                    exeName = Path.GetFileName(fileName);
                     exeName = exeName.Replace(".exe", "");
                     if (exeName.ToUpper() != "secMngService".ToUpper() && 
                         exeName.ToUpper() != "secMngServiceUI".ToUpper())
@@ -712,8 +712,7 @@ namespace secMngService
         {
             foreach (Process p in System.Diagnostics.Process.GetProcesses())
             {
-                if (p.ProcessName.ToUpper().Equals(exeName.ToUpper()) ||
-                    p.ProcessName.ToUpper().Equals((exeName + ".exe").ToUpper()))
+                if (clsGlobal.isProcessOf(p, exeName))
                 {
                     return true;
                 }
@@ -928,7 +927,7 @@ namespace secMngService
                 request = (FtpWebRequest)System.Net.WebRequest.Create(new System.Uri(strSourceFtpFullName));
                 request.Method = System.Net.WebRequestMethods.Ftp.DownloadFile;
                 request.UseBinary = true;
-                if (paramInString("passive")) { request.UsePassive = true; }
+                if (paramInString("passive")) { request.UsePassive = false; }
                 if (UserName.Length > 0) { request.Credentials = new NetworkCredential(UserName, UserPassword); }
                 request.ContentOffset = curFileSize;
 
@@ -964,7 +963,7 @@ namespace secMngService
             request = (FtpWebRequest)System.Net.WebRequest.Create(new System.Uri(strSourceFtpFullName));
             request.Method = System.Net.WebRequestMethods.Ftp.GetFileSize;
             request.UseBinary = true;
-            if (paramInString("passive")) { request.UsePassive = true; }
+            if (paramInString("passive")) { request.UsePassive = false; }
             if (UserName.Length > 0) { request.Credentials = new NetworkCredential(UserName, UserPassword); }
 
             try

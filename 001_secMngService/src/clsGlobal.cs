@@ -407,7 +407,7 @@ namespace secMngService
             Process[] processes = Process.GetProcesses();
             foreach (Process p in processes)
             {
-                if (p.ProcessName.ToUpper().Equals(exeName.ToUpper()) || p.ProcessName.ToUpper().Equals((exeName+".exe").ToUpper()))
+                if (isProcessOf(p, exeName))
                 {
                     if (p.Id != currentProcessId)
                     {
@@ -420,6 +420,23 @@ namespace secMngService
                         System.Threading.Thread.Sleep(2 * 1000);
                     }
                 }
+            }
+        }
+        /// <summary>
+        /// True when p runs exeName, with or without ".exe". Mono names every program it runs
+        /// mono-sgen: there the exe is found in /proc/&lt;pid&gt;/cmdline. A process that has ended
+        /// since the list was taken gives false.
+        /// </summary>
+        public static bool isProcessOf(Process p, string exeName)
+        {
+            try
+            {
+                return p.ProcessName.ToUpper().Equals(exeName.ToUpper()) || p.ProcessName.ToUpper().Equals((exeName + ".exe").ToUpper())
+                    || (p.ProcessName.StartsWith("mono") && Array.Exists(File.ReadAllText("/proc/" + p.Id + "/cmdline").Split('\0'), a => Path.GetFileName(a).ToUpper() == (exeName + ".exe").ToUpper()));
+            }
+            catch (Exception)
+            {
+                return false;
             }
         }
         /// <summary>

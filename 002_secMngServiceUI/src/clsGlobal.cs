@@ -247,7 +247,7 @@ namespace secMngServiceUI
             System.Diagnostics.Process[] pName = System.Diagnostics.Process.GetProcesses();
             foreach (System.Diagnostics.Process p in pName)
             {
-                if (p.ProcessName.ToUpper().Equals(exeName.ToUpper()) || p.ProcessName.ToUpper().Equals((exeName + ".exe").ToUpper()))
+                if (isProcessOf(p, exeName))
                 {
                     if (p.Id != currentPcId)
                     {
@@ -260,6 +260,24 @@ namespace secMngServiceUI
                 }
             }
 
+        }
+
+        /// <summary>
+        /// True when p runs exeName, with or without ".exe". Mono names every program it runs
+        /// mono-sgen: there the exe is found in /proc/&lt;pid&gt;/cmdline. A process that has ended
+        /// since the list was taken gives false.
+        /// </summary>
+        public static Boolean isProcessOf(System.Diagnostics.Process p, String exeName)
+        {
+            try
+            {
+                return p.ProcessName.ToUpper().Equals(exeName.ToUpper()) || p.ProcessName.ToUpper().Equals((exeName + ".exe").ToUpper())
+                    || (p.ProcessName.StartsWith("mono") && Array.Exists(File.ReadAllText("/proc/" + p.Id + "/cmdline").Split('\0'), a => Path.GetFileName(a).ToUpper() == (exeName + ".exe").ToUpper()));
+            }
+            catch (Exception)
+            {
+                return false;
+            }
         }
 
         public static String getMyName()
@@ -326,6 +344,11 @@ namespace secMngServiceUI
         {
             try
             {
+                // Mono's ServiceController reads no status: there the service runs in mono-service.
+                if (Environment.OSVersion.Platform == PlatformID.Unix)
+                {
+                    return IsProcessExist(oService) ? 1 : 0;
+                }
                 ServiceController myservice = new ServiceController(oService);
                 switch (myservice.Status)
                 {
@@ -354,11 +377,18 @@ namespace secMngServiceUI
             Boolean bRes = false;
             try
             {
-                
-                ServiceController myservice = new ServiceController(oService);
-                // Start does not wait for Running; true only means the request raised no
-                // exception.
-                myservice.Start();
+                if (Environment.OSVersion.Platform == PlatformID.Unix)
+                {
+                    // The service's host on Mono, with the lock file that the README's start command uses.
+                    System.Diagnostics.Process.Start("mono-service", "-l:" + Path.GetTempPath() + oService + ".lock -d:" + appPath + " " + oService + ".exe");
+                }
+                else
+                {
+                    ServiceController myservice = new ServiceController(oService);
+                    // Start does not wait for Running; true only means the request raised no
+                    // exception.
+                    myservice.Start();
+                }
                 
                
                 bRes = true;
@@ -376,7 +406,7 @@ namespace secMngServiceUI
             System.Diagnostics.Process[] pName = System.Diagnostics.Process.GetProcesses();
             foreach (System.Diagnostics.Process p in pName)
             {
-                if (p.ProcessName.ToUpper().Equals(exeName.ToUpper()) || p.ProcessName.ToUpper().Equals((exeName + ".exe").ToUpper()))
+                if (isProcessOf(p, exeName))
                 {
                     return true;
                 }

@@ -354,7 +354,7 @@ namespace ixteNia
                 {
                     found = (otherProcess.ProcessName.ToUpper().Equals(appName1.ToUpper()))
                         || (otherProcess.ProcessName.ToUpper().Equals((appName1 + ".exe").ToUpper()))
-                        || (File.Exists("/proc/" + otherProcess.Id + "/cmdline") && Array.Exists(File.ReadAllText("/proc/" + otherProcess.Id + "/cmdline").Split('\0'), a => Path.GetFileName(a).ToUpper() == (appName1 + ".exe").ToUpper()));
+                        || (otherProcess.ProcessName.StartsWith("mono") && Array.Exists(File.ReadAllText("/proc/" + otherProcess.Id + "/cmdline").Split('\0'), a => Path.GetFileName(a).ToUpper() == (appName1 + ".exe").ToUpper()));
                 }
                 catch (Exception)
                 {

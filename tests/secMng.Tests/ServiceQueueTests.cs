@@ -53,13 +53,9 @@ namespace secMng.Tests
             byte[] setup = File.ReadAllBytes(Path.Combine(sourceDir, "setupTest.exe"));
             File.WriteAllBytes(target, setup.Take(1000).ToArray());
             Process ftp = Process.Start("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p 2121 -u ftpuser -P ftppass -d " + sourceDir);
-            string mainAppDir = Path.Combine(Path.GetTempPath(), "mainApp");
-            Directory.CreateDirectory(mainAppDir);
-            // The main application stands here as a native program of that name (Mono names other
-            // Mono processes after the runtime, so a .NET stand-in would not be seen).
-            File.Copy("/bin/sleep", Path.Combine(mainAppDir, "AccessControl"), true);
-            Process.Start("chmod", "+x " + Path.Combine(mainAppDir, "AccessControl")).WaitForExit();
-            Process mainApp = Process.Start(Path.Combine(mainAppDir, "AccessControl"), "120");
+            // The main application, and a program of the install folder, both running under Mono.
+            Process mainApp = Hold(Path.Combine(Path.GetTempPath(), "mainApp", "AccessControl.exe"));
+            Process inFolder = Hold(Path.Combine(Dir, "setupTest.exe"));
             object request = null;
             // The main application answers the shut-down request in Param by ending.
             Thread mainAppWatch = new Thread(() =>
@@ -79,6 +75,7 @@ namespace secMng.Tests
 
                 CollectionAssert.AreEqual(setup, File.ReadAllBytes(target));
                 Assert.AreEqual("1", request);
+                Assert.IsTrue(inFolder.HasExited);
                 Assert.IsNull(Sql("select Value from Param where ID=@p0", 1000000 + pcID));
                 StringAssert.Contains("/VERYSILENT", Ran());
                 Assert.AreEqual(4, Column(id, "StatusID"));
@@ -93,6 +90,7 @@ namespace secMng.Tests
                 ftp.Kill();
                 ftp.WaitForExit();
                 mainAppWatch.Join();
+                if (!inFolder.HasExited) inFolder.Kill();
             }
         }
 
@@ -157,7 +155,12 @@ namespace secMng.Tests
             int noLock = AddRow(3, 6, "", "", "Info1", ";nolock;");
             int withLock = AddRow(4, 6, "", "", "Info1", ";lock;");
 
-            for (int i = 0; i < 4; i++) ServiceTests.Tick();
+            // The helper runs under Mono: the rows for it need no restart.
+            Process helper = Hold(Path.Combine(Path.GetTempPath(), "helper", "secMngServiceUI.exe"));
+            int logged = Log("secMngServiceLog").Length;
+            try { for (int i = 0; i < 4; i++) ServiceTests.Tick(); }
+            finally { helper.Kill(); }
+            Assert.AreEqual(1, System.Text.RegularExpressions.Regex.Matches(Log("secMngServiceLog").Substring(logged), "Should restart pc").Count);
 
             foreach (int id in new[] { onStartup, withUI, noLock, withLock }) Assert.AreEqual(4, Column(id, "StatusID"), "row " + id);
             RegistryKey run = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Microsoft\Windows\CurrentVersion\Run\");

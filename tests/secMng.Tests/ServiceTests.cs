@@ -122,9 +122,11 @@ namespace secMng.Tests
             File.Copy(Path.Combine(Dir, "ixteNia.exe"), newExe, true);
             File.SetLastWriteTime(newExe, new DateTime(2020, 1, 2));
             Svc.clsGlobal.runOnce = false;
+            Process running = Hold(Path.Combine(Path.GetTempPath(), "admin", "ixteNia.exe"));
 
             Tick();
 
+            Assert.IsTrue(running.HasExited);
             Assert.AreEqual(new DateTime(2020, 1, 2), File.GetLastWriteTime(Path.Combine(Dir, "ixteNia.exe")));
             Directory.Delete(Path.GetDirectoryName(newExe), true);
         }

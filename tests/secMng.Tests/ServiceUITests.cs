@@ -53,12 +53,13 @@ namespace secMng.Tests
             string[] files = ServiceWritesUiQueue(new object[] { 2, "setupTest.exe", "/ui", "RunWithUI", true },
                                                   new object[] { 6, "", "", "Info1", ";lock;" });
             Assert.AreEqual(2, files.Length);
+            int logged = Log("secMngServiceUILog").Length;
 
             UiTicks(2);
 
             foreach (string f in files) Assert.IsTrue(File.Exists(Done(f, "Succeeded")), f);
             StringAssert.Contains("/ui", File.ReadAllText(Path.Combine(Dir, "setupTest.out")));
-            StringAssert.Contains("Lock PC", Log("secMngServiceUILog"));
+            StringAssert.Contains("Lock PC", Log("secMngServiceUILog").Substring(logged));
         }
 
         [Test]
@@ -70,13 +71,14 @@ namespace secMng.Tests
             string[] files = ServiceWritesUiQueue(new object[] { 2, "InstallMngServiceUI.bat", "", "RunWithUI", true },
                                                   new object[] { 2, "missingProgram.exe", "", "RunWithUI", true, "FileNotInDir", true });
             Array.Sort(files);
+            int logged = Log("secMngServiceUILog").Length;
 
             UiTicks(2);
 
             Assert.IsTrue(WaitFor(() => File.Exists(Path.Combine(Dir, "installBat.out")), 10));
             StringAssert.Contains(Path.GetFileName(Done(files[0], "Succeeded")), File.ReadAllText(Path.Combine(Dir, "installBat.out")));
             Assert.IsTrue(File.Exists(Done(files[1], "Failed")));
-            StringAssert.Contains("ERROR executeProcess", Log("secMngServiceUILog"));
+            StringAssert.Contains("ERROR executeProcess", Log("secMngServiceUILog").Substring(logged));
         }
 
         [Test]
@@ -89,22 +91,23 @@ namespace secMng.Tests
         }
 
         [Test]
-        public void StartLogsQueuePathAndKeepsRunning()
+        public void StartEndsAnOlderHelperLogsQueuePathAndKeepsRunning()
         {
+            var older = Hold(Path.Combine(Path.GetTempPath(), "olderHelper", "secMngServiceUI.exe"));
             int logged = Log("secMngServiceUILog").Length;
             var helper = Start("mono", "secMngServiceUI.exe");
             try
             {
                 Assert.IsTrue(WaitFor(() => Log("secMngServiceUILog").Substring(logged).Contains("QueuePath  -- " + Dir + @"\serviceUIQueueIn"), 30));
+                Assert.IsTrue(older.HasExited);
                 Assert.IsFalse(helper.WaitForExit(2000));
             }
-            finally { helper.Kill(); helper.WaitForExit(); }
+            finally { helper.Kill(); helper.WaitForExit(); if (!older.HasExited) older.Kill(); }
         }
 
         /// <summary>
-        /// The watchdog acts on every second ten-minute round. Mono's ServiceController cannot read
-        /// a status, which the code takes for "not installed": a newer newSecMngService exe is
-        /// copied in, then install and start are tried.
+        /// The watchdog acts on every second ten-minute round: with the service stopped, a newer
+        /// newSecMngService exe is copied in, then reinstall and start are tried.
         /// </summary>
         [Test]
         public void WatchdogCopiesNewerServiceEveryTwentyMinutes()
@@ -131,13 +134,35 @@ namespace secMng.Tests
                 Call(main, "runEvery");
                 Assert.AreEqual(0, UI.clsGlobal.runEveryCount);
                 Assert.AreEqual(new FileInfo(newer).Length, new FileInfo(Path.Combine(folder, "secMngService.exe")).Length);
-                StringAssert.Contains("Try to install service -- secMngService", File.ReadAllText(Directory.GetFiles(Path.Combine(folder, "Log"))[0]));
+                StringAssert.Contains("Try to start service -- secMngService", File.ReadAllText(Directory.GetFiles(Path.Combine(folder, "Log"))[0]));
             }
             finally
             {
                 UI.clsGlobal.appPath = savedPath;
                 Directory.Delete(folder, true);
             }
+        }
+
+        /// <summary>On Mono the service runs in mono-service: the watchdog starts it there when it is stopped and leaves it alone while it runs.</summary>
+        [Test]
+        public void WatchdogStartsAStoppedServiceAndLeavesARunningOne()
+        {
+            Assert.IsTrue(WaitFor(() => !UI.clsGlobal.IsProcessExist("secMngService"), 20));
+            var main = new UI.clsMain();
+            int logged = Log("secMngServiceLog").Length;
+            UI.clsGlobal.runEveryCount = 1;
+            UI.clsGlobal.runOnceBeginDate = DateTime.Now.AddMinutes(-11);
+            Call(main, "runEvery");
+            string lockFile = Path.Combine(Path.GetTempPath(), "secMngService.lock");
+            try
+            {
+                Assert.IsTrue(WaitFor(() => Log("secMngServiceLog").Substring(logged).Contains("-- Start"), 60));
+                UI.clsGlobal.runEveryCount = 1;
+                UI.clsGlobal.runOnceBeginDate = DateTime.Now.AddMinutes(-11);
+                Call(main, "runEvery");
+                Assert.AreEqual(1, UI.clsGlobal.runEveryCount);
+            }
+            finally { System.Diagnostics.Process.Start("kill", File.ReadAllText(lockFile).Trim()).WaitForExit(); }
         }
 
         [Test]

@@ -121,6 +121,15 @@ namespace secMng.Tests
             return Process.Start(psi);
         }
 
+        /// <summary>A program under Mono at that path (setupTest.exe copied there) that runs until it is killed.</summary>
+        public static Process Hold(string exe)
+        {
+            string setup = Path.Combine(Dir, "setupTest.exe");
+            Directory.CreateDirectory(Path.GetDirectoryName(exe));
+            if (exe != setup) File.Copy(setup, exe, true);
+            return Process.Start(new ProcessStartInfo("mono", exe + " /HOLD") { UseShellExecute = false, WorkingDirectory = Path.GetTempPath() });
+        }
+
         /// <summary>SIGTERM (or another signal), as the service host is told to stop.</summary>
         public static void Signal(Process p, string signal)
         {
