@@ -5,6 +5,7 @@
 // checked; host name, application name and database kept per session), SQL batches and
 // sp_executesql RPCs with typed parameters, result sets with row counts, ERROR tokens, and for
 // CommandBehavior.KeyInfo the base-table, key and identity information of SqlCommandBuilder.
+// Types: those of the schema (int, bit, datetime, nvarchar), for columns and parameters alike.
 // It translates the T-SQL the code sends (top N, bit = 'True', with (nolock), len, DB_NAME, ...)
 // and serves master.dbo.sysprocesses from its own live sessions.
 // Start: dotnet bin/sqlserver.dll --port 11433 --db file.db --schema db/schema.sql --user sa --password '...'
@@ -18,8 +19,8 @@ using Microsoft.Data.Sqlite;
 
 class Column
 {
-    public string Name, Type, Table, BaseName; // Type: int, bigint, bit, datetime, float, nvarchar, varbinary
-    public int Size;                           // characters or bytes, -1 for max
+    public string Name, Type, Table, BaseName; // Type: int, bit, datetime, nvarchar
+    public int Size;                           // characters, -1 for max
     public bool Identity, Key, Nullable = true;
 }
 
@@ -89,7 +90,7 @@ static class Program
             var cols = new List<Column>();
             foreach (string d in defs)
             {
-                var c = Regex.Match(d.Trim(), @"^\[?(\w+)\]?\s+(\w+)\s*(?:\(\s*(\w+)\s*(?:,\s*\d+\s*)?\))?(.*)$", RegexOptions.Singleline);
+                var c = Regex.Match(d.Trim(), @"^\[?(\w+)\]?\s+(\w+)\s*(?:\(\s*(\w+)\s*\))?(.*)$", RegexOptions.Singleline);
                 string rest = c.Groups[4].Value.ToUpperInvariant();
                 var col = new Column { Name = c.Groups[1].Value, Identity = rest.Contains("IDENTITY"), Key = rest.Contains("PRIMARY KEY") };
                 col.Nullable = !(col.Identity || col.Key || rest.Contains("NOT NULL"));
@@ -105,13 +106,9 @@ static class Program
         c.Size = size.Equals("max", StringComparison.OrdinalIgnoreCase) ? -1 : size.Length > 0 ? int.Parse(size) : 1;
         switch (type)
         {
-            case "int": case "smallint": case "tinyint": c.Type = "int"; break;
-            case "bigint": c.Type = "bigint"; break;
+            case "int": c.Type = "int"; break;
             case "bit": c.Type = "bit"; break;
-            case "datetime": case "smalldatetime": case "datetime2": case "date": c.Type = "datetime"; break;
-            case "float": case "real": case "decimal": case "numeric": case "money": c.Type = "float"; break;
-            case "text": case "ntext": c.Type = "nvarchar"; c.Size = -1; break;
-            case "varbinary": case "binary": case "image": c.Type = "varbinary"; break;
+            case "datetime": c.Type = "datetime"; break;
             default: c.Type = "nvarchar"; break;
         }
     }
@@ -119,8 +116,7 @@ static class Program
     static string CreateTableSql(string name, List<Column> cols)
     {
         var parts = cols.Select(c => $"[{c.Name}] " + (c.Identity ? "INTEGER PRIMARY KEY AUTOINCREMENT" :
-            c.Type switch { "int" or "bigint" => "INTEGER", "bit" => "BIT", "datetime" => "DATETIME", "float" => "REAL",
-                            "varbinary" => "BLOB", _ => "NVARCHAR COLLATE NOCASE" }
+            c.Type switch { "int" => "INTEGER", "bit" => "BIT", "datetime" => "DATETIME", _ => "NVARCHAR COLLATE NOCASE" }
             + (c.Key ? " PRIMARY KEY" : "") + (c.Nullable ? "" : " NOT NULL")));
         return $"CREATE TABLE [{name}] ({string.Join(", ", parts)})";
     }
@@ -297,45 +293,17 @@ static class Program
         byte t = m[p++];
         switch (t)
         {
-            case 0x30: return (long)m[p++];                                            // tinyint
-            case 0x32: return (long)(m[p++] != 0 ? 1 : 0);                             // bit
-            case 0x34: p += 2; return (long)BitConverter.ToInt16(m, p - 2);
-            case 0x38: p += 4; return (long)BitConverter.ToInt32(m, p - 4);
-            case 0x7F: p += 8; return BitConverter.ToInt64(m, p - 8);
-            case 0x3E: p += 8; return BitConverter.ToDouble(m, p - 8);
-            case 0x3B: p += 4; return (double)BitConverter.ToSingle(m, p - 4);
-            case 0x3D: p += 8; return DateText(BitConverter.ToInt32(m, p - 8), BitConverter.ToUInt32(m, p - 4));
-            case 0x24: case 0x26: case 0x68: case 0x6D: case 0x6E: case 0x6F:       // guid, intn, bitn, fltn, moneyn, datetimn
+            case 0x26: case 0x68: case 0x6F:                                           // intn, bitn, datetimn
             {
                 p++; // max length
                 int len = m[p++];
                 p += len;
-                return len == 0 ? null : Fixed(t, m, p - len, len);
+                return len == 0 ? null : Fixed(t, m, p - len);
             }
-            case 0x6A: case 0x6C:                                                      // decimal, numeric
-            {
-                p++; p++; int scale = m[p++]; int len = m[p++];
-                if (len == 0) return null;
-                decimal v = 0;
-                for (int i = len - 1; i >= 1; i--) v = v * 256 + m[p + i];
-                double d = (double)v / Math.Pow(10, scale) * (m[p] == 1 ? 1 : -1);
-                p += len;
-                return d;
-            }
-            case 0x28: case 0x2A:                                                      // date, datetime2
-            {
-                int scale = t == 0x2A ? m[p++] : 0, len = m[p++];
-                if (len == 0) return null;
-                long units = 0;
-                for (int i = len - 4; i >= 0 && t == 0x2A; i--) units = units * 256 + m[p + i];
-                int days = m[p + len - 3] | m[p + len - 2] << 8 | m[p + len - 1] << 16;
-                p += len;
-                return DateText(new DateTime(1, 1, 1).AddDays(days).AddTicks(units * (long)Math.Pow(10, 7 - scale)));
-            }
-            case 0xA5: case 0xA7: case 0xAD: case 0xAF: case 0xE7: case 0xEF:       // (n)var/char, varbinary
+            case 0xE7:                                                                 // nvarchar
             {
                 int max = BitConverter.ToUInt16(m, p); p += 2;
-                if (t != 0xA5 && t != 0xAD) p += 5; // collation
+                p += 5; // collation
                 byte[] data;
                 if (max == 0xFFFF) data = ReadPlp(m, ref p);
                 else
@@ -344,24 +312,11 @@ static class Program
                     data = len == 0xFFFF ? null : m[p..(p + len)];
                     if (data != null) p += len;
                 }
-                return Bytes(t, data);
-            }
-            case 0x22: case 0x23: case 0x63:                                           // image, text, ntext
-            {
-                p += 4;
-                if (t != 0x22) p += 5;
-                int len = BitConverter.ToInt32(m, p); p += 4;
-                if (len < 0) return null;
-                p += len;
-                return Bytes(t, m[(p - len)..p]);
+                return data == null ? null : Encoding.Unicode.GetString(data);
             }
             default: throw new NotSupportedException($"parameter type 0x{t:X2}");
         }
     }
-
-    static object Bytes(byte t, byte[] data) =>
-        data == null ? null : t is 0xE7 or 0xEF or 0x63 ? Encoding.Unicode.GetString(data)
-        : t is 0xA7 or 0xAF or 0x23 ? Encoding.Latin1.GetString(data) : data;
 
     static byte[] ReadPlp(byte[] m, ref int p)
     {
@@ -373,15 +328,11 @@ static class Program
         return data.ToArray();
     }
 
-    static object Fixed(byte t, byte[] m, int p, int len) => t switch
+    static object Fixed(byte t, byte[] m, int p) => t switch
     {
-        0x24 => new Guid(m[p..(p + len)]).ToString(),
-        0x26 => len switch { 1 => (long)m[p], 2 => BitConverter.ToInt16(m, p), 4 => BitConverter.ToInt32(m, p), _ => BitConverter.ToInt64(m, p) },
+        0x26 => BitConverter.ToInt32(m, p),
         0x68 => m[p] != 0 ? 1L : 0L,
-        0x6D => len == 4 ? BitConverter.ToSingle(m, p) : BitConverter.ToDouble(m, p),
-        0x6E => len == 4 ? BitConverter.ToInt32(m, p) / 10000.0 : ((long)BitConverter.ToInt32(m, p) << 32 | BitConverter.ToUInt32(m, p + 4)) / 10000.0,
-        _ => len == 4 ? DateText(BitConverter.ToUInt16(m, p), (uint)(BitConverter.ToUInt16(m, p + 2) * 60 * 300))
-                      : DateText(BitConverter.ToInt32(m, p), BitConverter.ToUInt32(m, p + 4)),
+        _ => DateText(BitConverter.ToInt32(m, p), BitConverter.ToUInt32(m, p + 4)),
     };
 
     // ---- datetime: stored as text with the 1/300 s of SQL Server, so values round-trip exactly ----
@@ -548,11 +499,8 @@ static class Program
             {
                 // a column that allows no NULL goes as its fixed-length type, without length bytes
                 case "int": o.W.Write(c.Nullable ? new byte[] { 0x26, 4 } : new byte[] { 0x38 }); break;
-                case "bigint": o.W.Write(c.Nullable ? new byte[] { 0x26, 8 } : new byte[] { 0x7F }); break;
                 case "bit": o.W.Write(c.Nullable ? new byte[] { 0x68, 1 } : new byte[] { 0x32 }); break;
                 case "datetime": o.W.Write(c.Nullable ? new byte[] { 0x6F, 8 } : new byte[] { 0x3D }); break;
-                case "float": o.W.Write(c.Nullable ? new byte[] { 0x6D, 8 } : new byte[] { 0x3E }); break;
-                case "varbinary": o.W.Write((byte)0xA5); o.W.Write((ushort)(c.Size < 0 ? 0xFFFF : c.Size)); break;
                 default: o.W.Write((byte)0xE7); o.W.Write((ushort)(c.Size < 0 ? 0xFFFF : c.Size * 2)); o.W.Write(Collation); break;
             }
             Tokens.BVarChar(o.W, c.Name);
@@ -588,9 +536,7 @@ static class Program
             c.Type = "nvarchar";
             c.Size = values.Any(v => Convert.ToString(v, Inv).Length > 4000) ? -1 : 4000;
         }
-        else if (values.Any(v => v is double)) c.Type = "float";
-        else if (values.Any(v => v is byte[])) { c.Type = "varbinary"; c.Size = 8000; }
-        else if (values.Count > 0) c.Type = values.All(v => (long)v >= int.MinValue && (long)v <= int.MaxValue) ? "int" : "bigint";
+        else if (values.Count > 0) c.Type = "int";
         else { c.Type = "nvarchar"; c.Size = 4000; }
     }
 
@@ -599,12 +545,10 @@ static class Program
         bool isNull = v is DBNull || v == null;
         switch (c.Type)
         {
-            case "int": case "bigint": case "bit": case "float": case "datetime":
+            case "int": case "bit": case "datetime":
                 if (isNull) { w.Write((byte)0); return; }
                 if (c.Nullable) w.Write((byte)(c.Type == "int" ? 4 : c.Type == "bit" ? 1 : 8));
                 if (c.Type == "int") w.Write(Convert.ToInt32(v, Inv));
-                else if (c.Type == "bigint") w.Write(Convert.ToInt64(v, Inv));
-                else if (c.Type == "float") w.Write(Convert.ToDouble(v, Inv));
                 else if (c.Type == "bit")
                 {
                     w.Write((byte)(v is string b ? (b == "1" || b.Equals("true", StringComparison.OrdinalIgnoreCase) ? 1 : 0) : Convert.ToDouble(v, Inv) != 0 ? 1 : 0));
@@ -616,7 +560,7 @@ static class Program
                 }
                 return;
         }
-        byte[] data = isNull ? null : v is byte[] bytes ? bytes : Encoding.Unicode.GetBytes(Convert.ToString(v, Inv));
+        byte[] data = isNull ? null : Encoding.Unicode.GetBytes(Convert.ToString(v, Inv));
         if (c.Size >= 0)
         {
             w.Write((ushort)(data == null ? 0xFFFF : data.Length));
