@@ -807,14 +807,15 @@ Partial Public Class UCModbusNet
 
     '*****************************************************************
     'THREAD CODE (ToSend): the reconnection loop. myConnect is tried at once, then again every
-    'WaitNextPing seconds until the link opens, StopConnecting or UserControl_Terminate
+    'WaitNextPing seconds until the link opens, StopConnecting or UserControl_Terminate.
+    'A modem link is not reopened (as in ConnectDone): the loop is left at once
     '*****************************************************************
     Private Sub ToSendReconnect()
         Dim dStart As Date
         Try
             TryingToConnect = True
             DuringReconnection = True
-            ShouldReconnect = True
+            ShouldReconnect = Not isMODEM
             DebugString("ToSendReconnect::Entered" & vbNewLine, DebugLevelType.Functional)
             Do While ShouldReconnect And Not bStopConnecting And Not TryingToTerminate
                 TCPReconnectCount += 1

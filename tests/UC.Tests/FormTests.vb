@@ -71,6 +71,11 @@ Public Class FormTests
         Assert.AreEqual("Connected", Ask(Function() f.Label7.Text))
         Click(f.Button9)
         Assert.AreEqual(2, CountOf("FFFF8802/1234/00 0000"))
+        'Polling: the sensor lists' writes ask for a reconnect, which a modem link does not take
+        Click(f.Button5)
+        WaitForNoMessage()
+        WaitFor("UcModbus1_TPLChanged: Key : IOCTR2 Data: ")
+        Click(f.Button7)
         OnForm(Sub() f.txtModem.Text = "Other Modem")
         Click(f.Button1)
         Assert.AreEqual("Connection Failed", Ask(Function() f.Label7.Text), "nobody answers the call")
@@ -121,11 +126,7 @@ Public Class FormTests
         Click(f.cmd79)
         Click(f.Button5)
         Click(f.Button7)
-        Dim t0 = Now
-        Do Until Ask(Function() f.lblMSGCounter.Text) = "0" Or Now > t0.AddSeconds(10)
-            Thread.Sleep(20)
-        Loop
-        Assert.AreEqual("0", Ask(Function() f.lblMSGCounter.Text))
+        WaitForNoMessage()
         Assert.AreEqual(7, CountOf("Adding key "), "relay on, relay off, HVAC, 4 sensor lists")
         Assert.AreEqual(7, CountOf("UcModbus1::TPLWriteDone: Result : 0 MsgDdscomID: "))
         For Each id In {"1003", "1015", "1016", "1017", "1018"}
@@ -258,6 +259,15 @@ Public Class FormTests
         Dim all = Log()
         Return (all.Length - all.Replace(text, "").Length) \ text.Length
     End Function
+
+    'Every write came back (TPLWriteDone): Form1's message counter is down to 0
+    Private Sub WaitForNoMessage()
+        Dim t0 = Now
+        Do Until Ask(Function() f.lblMSGCounter.Text) = "0" Or Now > t0.AddSeconds(10)
+            Thread.Sleep(20)
+        Loop
+        Assert.AreEqual("0", Ask(Function() f.lblMSGCounter.Text), "messages left")
+    End Sub
 
     Private Sub WaitFor(ByVal text As String, Optional ByVal why As String = "", Optional ByVal seconds As Integer = 10, Optional ByVal times As Integer = 1)
         Dim t0 = Now
