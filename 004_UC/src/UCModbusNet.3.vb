@@ -418,7 +418,6 @@ Partial Public Class UCModbusNet
                     If Not clb Is Nothing Then
                         ld = cl.loopData(clb.Key)
                         If result = 0 Then
-                            IncrementCurrentIndex()
                             'The loop answers again after its COM error was raised
                             If ld.isErrorRaised Then AddEventToCollection(ClassEventToRaise.RaiseTypes.TPLLoopOK, 0, clb.Key, clb.CtlAddr, "", "", "")
                             ld.NoError()
@@ -430,6 +429,8 @@ Partial Public Class UCModbusNet
                                 AddEventToCollection(ClassEventToRaise.RaiseTypes.TPLLoopPosition, GetLoopPosition(clb.Key), clb.Key, clb.CtlAddr, "", "", "")
                                 AddEventToCollection(ClassEventToRaise.RaiseTypes.TPLChanged, 0, clb.Key, clb.CtlAddr, "", "", "", newData, clb.Length)
                             End If
+                            'Only now, so that GetLoopPosition sees the request that answered (not the next one)
+                            IncrementCurrentIndex()
                             clb.ToRetry = False
                         Else
                             'Read again after RetryDelay until maxRetry errors, then go on with the next request;

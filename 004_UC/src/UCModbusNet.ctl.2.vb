@@ -221,11 +221,11 @@ Partial Public Class UCModbusNet
                 Exit Function
             End If
 
-            ' When neither match has a retry pending, the first match wins only if it sits just
-            ' before currentIndex, otherwise the last match is returned. With one match away from
-            ' currentIndex - 1, retTPlL is still 0, so 0 comes back, the same as when nothing
-            ' matches.
-            If retIndex = currentIndex - 1 Then
+            ' When neither match has a retry pending, the first match wins only if it sits at
+            ' currentIndex, the request that just answered, otherwise the last match is returned.
+            ' With one match away from currentIndex, retTPlL is still 0, so 0 comes back, the same
+            ' as when nothing matches.
+            If retIndex = currentIndex Then
                 GetLoopPosition = retTpl
             Else
                 GetLoopPosition = retTPlL

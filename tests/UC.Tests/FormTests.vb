@@ -101,13 +101,14 @@ Public Class FormTests
         Click(f.Button1)
         Click(f.Button5)
         WaitFor("UcModbus1_TPLChanged: Key : IOCTR2 Data: 101 202 303 404 505 606 707 808 909 A0A B0B C0C D0D E0E F0F 1010 1111 1212 1313 ")
-        'Both requests of CTR2 share its data: each brings its own word, after its TPL command
+        'Both requests of CTR2 share its data: each brings its own word, after its TPL command;
+        'IOCTR2, the last loop, after its own
         WaitFor("UcModbus1_TPLChanged: Key : CTR2 Data: 70 ")
         Click(f.Button7)
         Dim lines = Log().Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
-        For Each pair In {({"194", "60"}), ({"130", "70"})}
-            Dim position = "TPLLoopPosition: Key:CTR2 position: " & pair(0)
-            Assert.IsTrue(Enumerable.Range(1, lines.Length - 1).Any(Function(i) lines(i) = position And lines(i - 1) = "UcModbus1_TPLChanged: Key : CTR2 Data: " & pair(1) & " "), position)
+        For Each loopData In {({"CTR2", "194", "60 "}), ({"CTR2", "130", "70 "}), ({"IOCTR2", "780", "101 "})}
+            Dim position = "TPLLoopPosition: Key:" & loopData(0) & " position: " & loopData(1)
+            Assert.IsTrue(Enumerable.Range(1, lines.Length - 1).Any(Function(i) lines(i) = position And lines(i - 1).StartsWith("UcModbus1_TPLChanged: Key : " & loopData(0) & " Data: " & loopData(2))), position)
         Next
         Do While Net.ColEventsToRaise.Count > 0
             Thread.Sleep(20)
