@@ -527,9 +527,11 @@ Partial Public Class UCModbusNet
     End Function
 
     '*****************************************************************
-    'Baud rate of the TCP module's serial side, the other settings unchanged
+    'Baud rate of the TCP module's serial side, the other settings unchanged (the defaults where
+    'none were kept: only Connect and SetSerialCfg keep them)
     '*****************************************************************
     Public Function SetTibboBaudRate(ByVal BaudRate As Integer, ByVal KeepForReconnect As Boolean) As Integer
+        If myDatabits = 0 Then Return SetSerialCfg(BaudRate, DefaultParity, DefaultDataBits, DefaultStopBits, KeepForReconnect)
         SetTibboBaudRate = SetSerialCfg(BaudRate, myParity, myDatabits, myStopBits, KeepForReconnect)
     End Function
 

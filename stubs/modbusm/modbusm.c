@@ -510,14 +510,20 @@ int setTimeout(int id, int timeoutMs)
     return 0;
 }
 
-/* New settings for a serial link: the port is reopened with them. */
+/* New settings for a serial link: the port is reopened with them. On a TCP link they are for
+   the serial side of the module behind it: only written to the debug output here. */
 int16_t setSerialCfg(int id, const SerialConfig *cfg)
 {
     Conn *c = get(id);
     modbus_t *ctx;
     int rc = -1;
-    if (c == NULL || !c->rtu || cfg == NULL)
+    if (c == NULL || cfg == NULL)
         return -1;
+    if (!c->rtu) {
+        dbg(1, "connection %d module serial %d baud, parity %d, %d data bits, stop bits %d", id, cfg->dwBaudRate,
+            cfg->bParity, cfg->bDataBits, cfg->bStopBits);
+        return 0;
+    }
     pthread_mutex_lock(&c->io);
     modbus_close(c->ctx);
     if ((ctx = newRtu(c->dev, cfg)) != NULL) {
