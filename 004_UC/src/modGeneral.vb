@@ -169,6 +169,8 @@ ErrPlace:
 
             End If
 
+            'A number is the OLE Automation day count that Date2Str writes
+            If IsNumeric(s) Then Return Date.FromOADate(CDbl(s))
             Return CDate(s)
 
         Catch ex As Exception

@@ -74,6 +74,7 @@ Public Class HelperTests
         Assert.AreEqual(#1/2/2024 10:00:30 AM#, Str2Date("2024-01-02 10:00:30"))
         Assert.AreEqual(New Date, Str2Date("no date"), "no exception, the empty date")
         Assert.AreEqual(CStr(0.5), Date2Str(#12/30/1899 12:00:00 PM#), "OLE Automation day count")
+        Assert.AreEqual(#1/2/2024 10:00:30 AM#, Str2Date(Date2Str(#1/2/2024 10:00:30 AM#)), "read back")
         Assert.AreEqual(30, StrCmpDate("2024-01-02 10:00:30", "2024-01-02 10:00:00"))
         Assert.AreEqual(DBNull.Value, IIfEmpty(""))
         Assert.AreEqual("", IIfNull(DBNull.Value))
