@@ -1151,7 +1151,7 @@ Partial Public Class UCModbusNet
                     ' Resetting the date first makes the next check measure from this reopen,
                     ' instead of firing again at once.
                     ListenEventReceivedDate = Now
-                    ' TimerListen is switched off here and is not switched back on in this method.
+                    ' TimerListen is switched off here; StartListen below switches it back on.
                     TimerListen.Enabled = False
 
                     StopListen()
