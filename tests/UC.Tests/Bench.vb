@@ -1,9 +1,3 @@
-Imports System.Diagnostics
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Windows.Forms
-
 ''' <summary>
 ''' What the UC tests share, started once: the controller stand-in (stubs/modbusdevice) with its
 ''' sample registers (controllers.dat, made for Form1) on Modbus TCP at a free port of 15050-15059 and

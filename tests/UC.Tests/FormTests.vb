@@ -1,6 +1,3 @@
-Imports System.Reflection
-Imports System.Windows.Forms
-
 ''' <summary>
 ''' Jobs M1-M8 as Form1's users run them: its buttons clicked, its log box read, against the
 ''' controller stand-in (Bench). Form1's network 1 talks to controller 2 (its controller ID 1).

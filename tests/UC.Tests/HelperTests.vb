@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>
 ''' M9: the public helpers of COM and modGeneral, one test per group of related rules; the clock
 ''' that modGeneral.Pause and UCModbusNet's polling delay take from the win32 stand-in.

@@ -1,5 +1,3 @@
-Imports IXRIRIX
-
 ''' <summary>
 ''' The scan loop's data (CollectionLoop, ClassLoopData) and the choice of the next query (ClassQueuesHandler).
 ''' </summary>

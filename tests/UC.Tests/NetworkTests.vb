@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>
 ''' Rules and error paths of UCModbusNet's queues and replies (ToSend, Notification, SendEvents)
 ''' that Form1's runs (FormTests) do not take, against the driver stand-in and the controller
