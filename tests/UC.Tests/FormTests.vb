@@ -218,8 +218,6 @@ Public Class FormTests
         WaitFor("UcModbus1_dc: 02 10 00 C1 00")
         WaitFor("UcModbus1_UCDebugInfo:ControllerID1 Info:", "DBCOM4: TPLChanged trace")
         Click(f.Button7)
-        'Pause's debug lines: OutputDebugString of the win32 stand-in
-        OnForm(Sub() GetType(Form1).GetMethod("DebugString", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {"FormTests" & vbCrLf}))
     End Sub
 
     Private Function Read(ByVal ctl As Byte, ByVal cmd As Short, ByVal n As Short) As Short()

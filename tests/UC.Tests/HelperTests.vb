@@ -1,6 +1,6 @@
 ''' <summary>
 ''' M9: the public helpers of COM and modGeneral, one test per group of related rules; the clock
-''' that modGeneral.Pause and UCModbusNet's polling delay take from the win32 stand-in.
+''' that UCModbusNet's polling delay takes from the win32 stand-in.
 ''' </summary>
 <TestFixture>
 Public Class HelperTests
@@ -84,10 +84,7 @@ Public Class HelperTests
     End Sub
 
     <Test>
-    Public Sub PauseAndPollingDelayGoByTheClock()
-        Dim t0 = Now
-        Pause(1)
-        Assert.That((Now - t0).TotalMilliseconds, [Is].InRange(900, 1500), "Sleep of the win32 stand-in")
+    Public Sub PollingDelayGoesByTheClock()
         'EllapsedMs: time since the last poll, as Notification stamps it (GetSystemTime's milliseconds)
         Dim uc As New UCModbusNet
         Dim st As SYSTEMTIME

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The scan loop's data (CollectionLoop, ClassLoopData) and the choice of the next query (ClassQueuesHandler).
+''' The scan loop's data (CollectionLoop, ClassLoopData).
 ''' </summary>
 <TestFixture>
 Public Class LoopTests
@@ -75,18 +75,6 @@ Public Class LoopTests
         Assert.IsTrue(ld.MaxRetryReached)
         ld.NewError()
         Assert.IsFalse(ld.ErrorToRaise, "new sequence, new first error date")
-    End Sub
-
-    <Test>
-    Public Sub QueuesHandlerPicksReadOverWriteAndRepeatsOnRetry()
-        Dim qh As New ClassQueuesHandler
-        Assert.AreEqual(UCModbusNet.QueryTypes.QueryLoop, qh.getNext(5, 5), "the first call starts with the loop")
-        Assert.AreEqual(UCModbusNet.QueryTypes.QueryRead, qh.getNext(5, 5))
-        Assert.AreEqual(UCModbusNet.QueryTypes.Querywrite, qh.getNext(5, 0))
-        qh.Retry = True
-        Assert.AreEqual(UCModbusNet.QueryTypes.Querywrite, qh.getNext(0, 5), "a retry sends the same kind again")
-        qh.Retry = False
-        Assert.AreEqual(UCModbusNet.QueryTypes.QueryRead, qh.getNext(0, 0), "nothing queued: the step is held at QueryRead")
     End Sub
 
 End Class

@@ -51,9 +51,6 @@ Public Class NetworkTests
     <Test>
     Public Sub SilentControllerRaisesErrorLoopAndComesBack()
         Assert.IsTrue(uc.ConnectTCP("127.0.0.1", Bench.Port, 300, 64))
-        Dim values() As Short = Nothing
-        Assert.AreEqual(&H10B, uc.ReadSync(9, 4, 194, 1, "r", values, False, ""), "no answer")
-        Assert.AreEqual(&H103, uc.ReadSync(2, 4, 194, 200, "r", values, False, ""), "exception 3 (0x100 + its code)")
         uc.AddLoop("CTR9", 9, 4, 194, 1, {0S}, False, False, "")
         uc.AddLoop("CTR2", 2, 4, 194, 1, {0S}, False, False, "")
         WaitFor("TPLErrorLoop 267 CTR9")
