@@ -1,5 +1,5 @@
 /*
- * Stand-in for the few Windows API functions (user32, kernel32, winmm) that the project calls
+ * Stand-in for the few Windows API functions (user32, kernel32) that the project calls
  * through DllImport/Declare, built to libwin32.so and mapped by <dllmap> in the exes' .config.
  * Each does the plain local equivalent, with the signature its Declare gives (VB Long = 64-bit).
  * Ws2_32 inet_addr is mapped straight to libc's.
@@ -107,37 +107,7 @@ int64_t GetExitCodeProcess(int64_t h, int64_t lpExitCode)
     return 1;
 }
 
-/* WAIT_OBJECT_0 when the process has ended, WAIT_TIMEOUT (258) after the milliseconds,
-   WAIT_FAILED (-1) for a bad handle; 0xFFFFFFFF (INFINITE) waits without end. */
-int64_t WaitForSingleObject(int64_t h, int64_t ms)
-{
-    int64_t waited = 0;
-    if (h <= 0)
-        return -1;
-    while (!exited((pid_t)h)) {
-        if ((uint32_t)ms != 0xFFFFFFFFu && waited >= ms)
-            return 258;
-        Sleep(10);
-        waited += 10;
-    }
-    return 0;
-}
-
 int64_t CloseHandle(int64_t h)
 {
     return h > 0;
-}
-
-/* winmm: milliseconds since the system started; the timer resolution request always succeeds. */
-int64_t timeGetTime(void)
-{
-    struct timespec t;
-    clock_gettime(CLOCK_MONOTONIC, &t);
-    return (int64_t)(uint32_t)(t.tv_sec * 1000 + t.tv_nsec / 1000000);
-}
-
-int64_t timeBeginPeriod(int64_t period)
-{
-    (void)period;
-    return 0;
 }
