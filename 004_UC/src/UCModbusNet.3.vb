@@ -418,7 +418,6 @@ Partial Public Class UCModbusNet
                     If Not clb Is Nothing Then
                         ld = cl.loopData(clb.Key)
                         If result = 0 Then
-                            IncrementCurrentIndex()
                             'The loop answers again after its COM error was raised
                             If ld.isErrorRaised Then AddEventToCollection(ClassEventToRaise.RaiseTypes.TPLLoopOK, 0, clb.Key, clb.CtlAddr, "", "", "")
                             ld.NoError()
@@ -430,6 +429,8 @@ Partial Public Class UCModbusNet
                                 AddEventToCollection(ClassEventToRaise.RaiseTypes.TPLLoopPosition, GetLoopPosition(clb.Key), clb.Key, clb.CtlAddr, "", "", "")
                                 AddEventToCollection(ClassEventToRaise.RaiseTypes.TPLChanged, 0, clb.Key, clb.CtlAddr, "", "", "", newData, clb.Length)
                             End If
+                            'Only now, so that GetLoopPosition sees the request that answered (not the next one)
+                            IncrementCurrentIndex()
                             clb.ToRetry = False
                         Else
                             'Read again after RetryDelay until maxRetry errors, then go on with the next request;
@@ -526,9 +527,11 @@ Partial Public Class UCModbusNet
     End Function
 
     '*****************************************************************
-    'Baud rate of the TCP module's serial side, the other settings unchanged
+    'Baud rate of the TCP module's serial side, the other settings unchanged (the defaults where
+    'none were kept: only Connect and SetSerialCfg keep them)
     '*****************************************************************
     Public Function SetTibboBaudRate(ByVal BaudRate As Integer, ByVal KeepForReconnect As Boolean) As Integer
+        If myDatabits = 0 Then Return SetSerialCfg(BaudRate, DefaultParity, DefaultDataBits, DefaultStopBits, KeepForReconnect)
         SetTibboBaudRate = SetSerialCfg(BaudRate, myParity, myDatabits, myStopBits, KeepForReconnect)
     End Function
 
@@ -807,14 +810,15 @@ Partial Public Class UCModbusNet
 
     '*****************************************************************
     'THREAD CODE (ToSend): the reconnection loop. myConnect is tried at once, then again every
-    'WaitNextPing seconds until the link opens, StopConnecting or UserControl_Terminate
+    'WaitNextPing seconds until the link opens, StopConnecting or UserControl_Terminate.
+    'A modem link is not reopened (as in ConnectDone): the loop is left at once
     '*****************************************************************
     Private Sub ToSendReconnect()
         Dim dStart As Date
         Try
             TryingToConnect = True
             DuringReconnection = True
-            ShouldReconnect = True
+            ShouldReconnect = Not isMODEM
             DebugString("ToSendReconnect::Entered" & vbNewLine, DebugLevelType.Functional)
             Do While ShouldReconnect And Not bStopConnecting And Not TryingToTerminate
                 TCPReconnectCount += 1
@@ -1147,7 +1151,7 @@ Partial Public Class UCModbusNet
                     ' Resetting the date first makes the next check measure from this reopen,
                     ' instead of firing again at once.
                     ListenEventReceivedDate = Now
-                    ' TimerListen is switched off here and is not switched back on in this method.
+                    ' TimerListen is switched off here; StartListen below switches it back on.
                     TimerListen.Enabled = False
 
                     StopListen()

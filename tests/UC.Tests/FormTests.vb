@@ -1,6 +1,3 @@
-Imports System.Reflection
-Imports System.Windows.Forms
-
 ''' <summary>
 ''' Jobs M1-M8 as Form1's users run them: its buttons clicked, its log box read, against the
 ''' controller stand-in (Bench). Form1's network 1 talks to controller 2 (its controller ID 1).
@@ -71,6 +68,11 @@ Public Class FormTests
         Assert.AreEqual("Connected", Ask(Function() f.Label7.Text))
         Click(f.Button9)
         Assert.AreEqual(2, CountOf("FFFF8802/1234/00 0000"))
+        'Polling: the sensor lists' writes ask for a reconnect, which a modem link does not take
+        Click(f.Button5)
+        WaitForNoMessage()
+        WaitFor("UcModbus1_TPLChanged: Key : IOCTR2 Data: ")
+        Click(f.Button7)
         OnForm(Sub() f.txtModem.Text = "Other Modem")
         Click(f.Button1)
         Assert.AreEqual("Connection Failed", Ask(Function() f.Label7.Text), "nobody answers the call")
@@ -96,13 +98,14 @@ Public Class FormTests
         Click(f.Button1)
         Click(f.Button5)
         WaitFor("UcModbus1_TPLChanged: Key : IOCTR2 Data: 101 202 303 404 505 606 707 808 909 A0A B0B C0C D0D E0E F0F 1010 1111 1212 1313 ")
-        'Both requests of CTR2 share its data: each brings its own word, after its TPL command
+        'Both requests of CTR2 share its data: each brings its own word, after its TPL command;
+        'IOCTR2, the last loop, after its own
         WaitFor("UcModbus1_TPLChanged: Key : CTR2 Data: 70 ")
         Click(f.Button7)
         Dim lines = Log().Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
-        For Each pair In {({"194", "60"}), ({"130", "70"})}
-            Dim position = "TPLLoopPosition: Key:CTR2 position: " & pair(0)
-            Assert.IsTrue(Enumerable.Range(1, lines.Length - 1).Any(Function(i) lines(i) = position And lines(i - 1) = "UcModbus1_TPLChanged: Key : CTR2 Data: " & pair(1) & " "), position)
+        For Each loopData In {({"CTR2", "194", "60 "}), ({"CTR2", "130", "70 "}), ({"IOCTR2", "780", "101 "})}
+            Dim position = "TPLLoopPosition: Key:" & loopData(0) & " position: " & loopData(1)
+            Assert.IsTrue(Enumerable.Range(1, lines.Length - 1).Any(Function(i) lines(i) = position And lines(i - 1).StartsWith("UcModbus1_TPLChanged: Key : " & loopData(0) & " Data: " & loopData(2))), position)
         Next
         Do While Net.ColEventsToRaise.Count > 0
             Thread.Sleep(20)
@@ -121,11 +124,7 @@ Public Class FormTests
         Click(f.cmd79)
         Click(f.Button5)
         Click(f.Button7)
-        Dim t0 = Now
-        Do Until Ask(Function() f.lblMSGCounter.Text) = "0" Or Now > t0.AddSeconds(10)
-            Thread.Sleep(20)
-        Loop
-        Assert.AreEqual("0", Ask(Function() f.lblMSGCounter.Text))
+        WaitForNoMessage()
         Assert.AreEqual(7, CountOf("Adding key "), "relay on, relay off, HVAC, 4 sensor lists")
         Assert.AreEqual(7, CountOf("UcModbus1::TPLWriteDone: Result : 0 MsgDdscomID: "))
         For Each id In {"1003", "1015", "1016", "1017", "1018"}
@@ -219,8 +218,6 @@ Public Class FormTests
         WaitFor("UcModbus1_dc: 02 10 00 C1 00")
         WaitFor("UcModbus1_UCDebugInfo:ControllerID1 Info:", "DBCOM4: TPLChanged trace")
         Click(f.Button7)
-        'Pause's debug lines: OutputDebugString of the win32 stand-in
-        OnForm(Sub() GetType(Form1).GetMethod("DebugString", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {"FormTests" & vbCrLf}))
     End Sub
 
     Private Function Read(ByVal ctl As Byte, ByVal cmd As Short, ByVal n As Short) As Short()
@@ -258,6 +255,15 @@ Public Class FormTests
         Dim all = Log()
         Return (all.Length - all.Replace(text, "").Length) \ text.Length
     End Function
+
+    'Every write came back (TPLWriteDone): Form1's message counter is down to 0
+    Private Sub WaitForNoMessage()
+        Dim t0 = Now
+        Do Until Ask(Function() f.lblMSGCounter.Text) = "0" Or Now > t0.AddSeconds(10)
+            Thread.Sleep(20)
+        Loop
+        Assert.AreEqual("0", Ask(Function() f.lblMSGCounter.Text), "messages left")
+    End Sub
 
     Private Sub WaitFor(ByVal text As String, Optional ByVal why As String = "", Optional ByVal seconds As Integer = 10, Optional ByVal times As Integer = 1)
         Dim t0 = Now

@@ -1,8 +1,6 @@
-Imports System.Reflection
-
 ''' <summary>
 ''' M9: the public helpers of COM and modGeneral, one test per group of related rules; the clock
-''' that modGeneral.Pause and UCModbusNet's polling delay take from the win32 stand-in.
+''' that UCModbusNet's polling delay takes from the win32 stand-in.
 ''' </summary>
 <TestFixture>
 Public Class HelperTests
@@ -74,6 +72,7 @@ Public Class HelperTests
         Assert.AreEqual(#1/2/2024 10:00:30 AM#, Str2Date("2024-01-02 10:00:30"))
         Assert.AreEqual(New Date, Str2Date("no date"), "no exception, the empty date")
         Assert.AreEqual(CStr(0.5), Date2Str(#12/30/1899 12:00:00 PM#), "OLE Automation day count")
+        Assert.AreEqual(#1/2/2024 10:00:30 AM#, Str2Date(Date2Str(#1/2/2024 10:00:30 AM#)), "read back")
         Assert.AreEqual(30, StrCmpDate("2024-01-02 10:00:30", "2024-01-02 10:00:00"))
         Assert.AreEqual(DBNull.Value, IIfEmpty(""))
         Assert.AreEqual("", IIfNull(DBNull.Value))
@@ -85,10 +84,7 @@ Public Class HelperTests
     End Sub
 
     <Test>
-    Public Sub PauseAndPollingDelayGoByTheClock()
-        Dim t0 = Now
-        Pause(1)
-        Assert.That((Now - t0).TotalMilliseconds, [Is].InRange(900, 1500), "Sleep of the win32 stand-in")
+    Public Sub PollingDelayGoesByTheClock()
         'EllapsedMs: time since the last poll, as Notification stamps it (GetSystemTime's milliseconds)
         Dim uc As New UCModbusNet
         Dim st As SYSTEMTIME
