@@ -12,6 +12,27 @@ namespace ixteNia
         public frmMain()
         {
             InitializeComponent();
+
+            // Mono 6.8 gives a clicked MaskedTextBox no keyboard after a focused one was removed
+            // (showControl) or had the focus when a message box was shown; so the click gives it here.
+            if (Environment.OSVersion.Platform == PlatformID.Unix)
+            {
+                foreach (Control box in this.Controls)
+                {
+                    foreach (Control field in box.Controls)
+                    {
+                        if (field is MaskedTextBox)
+                        {
+                            field.MouseDown += new MouseEventHandler(this.maskedTextBox_MouseDown);
+                        }
+                    }
+                }
+            }
+        }
+
+        private void maskedTextBox_MouseDown(object sender, MouseEventArgs e)
+        {
+            ((Control)sender).Focus();
         }
 
         public string SetupFileName

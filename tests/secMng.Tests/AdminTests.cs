@@ -104,6 +104,15 @@ namespace secMng.Tests
             Click(form, "nextToolStripButton_Click");
         }
 
+        /// <summary>A mouse click on a field, as the window system hands it to the control.</summary>
+        static MaskedTextBox ClickField(frmMain form, string name)
+        {
+            var field = Ctl<MaskedTextBox>(form, name);
+            Call(field, "WndProc", Message.Create(field.Handle, 0x201, (IntPtr)1, IntPtr.Zero));   // WM_LBUTTONDOWN
+            Call(field, "WndProc", Message.Create(field.Handle, 0x202, IntPtr.Zero, IntPtr.Zero));  // WM_LBUTTONUP
+            return field;
+        }
+
         static string HostRequests() { return File.Exists(HostLog) ? File.ReadAllText(HostLog) : ""; }
 
         /// <summary>
@@ -197,7 +206,10 @@ namespace secMng.Tests
                 form.SetupArguments = "/prm=1";
                 form.AppNameToStart = "app.exe";
                 form.AppArgumentsToStart = "/run";
-                for (int i = 0; i < 5; i++) next();
+                next();
+                // The focused setup name went with its step; a field clicked on the new one takes the keyboard.
+                Assert.IsTrue(ClickField(form, "setupFileArgumentsMaskedTextBox").Focused);
+                for (int i = 0; i < 4; i++) next();
                 Assert.AreEqual(6, clsGlobal.wizardStep);
                 Assert.AreEqual(new[] { "PCListGroupBox", "FTPgroupBox", "FTPgroupBox", "setUpParamsGroupBox", "applicationGroupBox",
                     "winLoginGroupBox", "executePasswordGroupBox", "PCListGroupBox" }, shown);
@@ -273,12 +285,14 @@ namespace secMng.Tests
             {
                 AllFormMode(form);
                 Choose(form, "ADMTEST-A");
-                Ctl<MaskedTextBox>(form, "execPassMaskedTextBox").Text = "1!";
+                ClickField(form, "execPassMaskedTextBox").Text = "1!";
                 Click(form, "ExecuteToolStripButton_Click");
                 Assert.AreEqual(new[] { "Password is required!" }, boxes.Texts);
                 Assert.AreEqual(0, Rows("select ID from AdminQueue where PcID=@p0 and RequesterID<>0", a).Rows.Count);
 
+                // After the message box, the clicked password field takes the keyboard again.
                 boxes.Texts.Clear();
+                Assert.IsTrue(ClickField(form, "execPassMaskedTextBox").Focused);
                 Ctl<MaskedTextBox>(form, "execPassMaskedTextBox").Text = Grid(form).Rows.Count + "!";
                 Click(form, "ExecuteToolStripButton_Click");
                 Assert.AreEqual(new[] { "Are you sure you want to execute remote update on:" + Environment.NewLine + "ADMTEST-A", "Execute started" }, boxes.Texts);
