@@ -869,6 +869,7 @@ namespace ixteNia
                 if (isStarted)
                 {
                     this.cancelToolStripButton.Text = "Stop execution";
+                    this.canceled = true;
                     clsParam cParam = new clsParam();
                     cParam.init(Convert.ToInt32(clsGlobal.Param.LockOnStartup));
                     cParam.descr = clsGlobal.getMyName();
@@ -940,6 +941,7 @@ namespace ixteNia
             if (!oEnabled)
             {
                 this.cancelToolStripButton.Text = "Stop execution";
+                this.canceled = true;
             }
         }
 

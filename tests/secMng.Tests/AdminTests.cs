@@ -318,29 +318,48 @@ namespace secMng.Tests
         public void A6_StopAndRestartExecutionForPcsAndForOneQueueRow()
         {
             int a = AddPc("ADMTEST-A");
-            for (int order = 1; order <= 3; order++) AddRow(a, order, order == 1 ? 1 : 2, 2);
-            Sql("update AdminQueue set RequesterID=@p0 where PcID=@p1", clsGlobal.myPcID, a);
+            for (int order = 1; order <= 3; order++) AddRow(a, order, order == 1 ? 1 : 2, 4);
             Func<object[]> requesters = () => Rows("select RequesterID from AdminQueue where PcID=@p0 order by ExecOrder", a).Rows.Cast<DataRow>().Select(r => r[0]).ToArray();
             using (var form = Open())
             using (var boxes = new Boxes())
             {
+                object me = clsGlobal.myPcID;
+                var button = Ctl<ToolStripItem>(form, "cancelToolStripButton");
                 AllFormMode(form);
                 Choose(form, "ADMTEST-A");
                 Click(form, "cancelToolStripButton_Click");
+                Assert.AreEqual("Restart execution", button.Text);
+
+                // Execute puts "Stop execution" back, and the button then stops.
+                Ctl<MaskedTextBox>(form, "execPassMaskedTextBox").Text = Grid(form).Rows.Count + "!";
+                Click(form, "ExecuteToolStripButton_Click");
+                Assert.AreEqual(new[] { me, me, me }, requesters());
+                Assert.AreEqual("Stop execution", button.Text);
+                Click(form, "cancelToolStripButton_Click");
                 Assert.AreEqual(new object[] { 0, 0, 0 }, requesters());
-                Assert.AreEqual("Restart execution", Ctl<ToolStripItem>(form, "cancelToolStripButton").Text);
+                Assert.AreEqual("Restart execution", button.Text);
 
                 Click(form, "cancelToolStripButton_Click");
-                Assert.AreEqual(new object[] { clsGlobal.myPcID, clsGlobal.myPcID, clsGlobal.myPcID }, requesters());
-                Assert.AreEqual("Stop execution", Ctl<ToolStripItem>(form, "cancelToolStripButton").Text);
-                Assert.AreEqual(4, boxes.Texts.Count(t => t == "Saved successfully" || t.StartsWith("Are you sure you want to cancel")));
+                Assert.AreEqual(new[] { me, me, me }, requesters());
+                Assert.AreEqual("Stop execution", button.Text);
+                Assert.AreEqual(6, boxes.Texts.Count(t => t == "Saved successfully" || t.StartsWith("Are you sure you want to cancel")));
 
                 // With every queue row shown, only the selected row stops.
-                Ctl<CheckBox>(form, "showAllRowsCheckBox").Checked = true;
+                var detailed = Ctl<CheckBox>(form, "showAllRowsCheckBox");
+                detailed.Checked = true;
                 Choose(form);
                 Row(form, "ADMTEST-A", 1).Selected = true;
                 Click(form, "cancelToolStripButton_Click");
-                Assert.AreEqual(new object[] { clsGlobal.myPcID, 0, clsGlobal.myPcID }, requesters());
+                Assert.AreEqual(new[] { me, 0, me }, requesters());
+
+                // Turning that view off and on shows "Stop execution" again, which stops.
+                detailed.Checked = false;
+                detailed.Checked = true;
+                Assert.AreEqual("Stop execution", button.Text);
+                Choose(form);
+                Row(form, "ADMTEST-A", 2).Selected = true;
+                Click(form, "cancelToolStripButton_Click");
+                Assert.AreEqual(new[] { me, 0, 0 }, requesters());
             }
         }
 
