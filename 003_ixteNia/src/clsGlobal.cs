@@ -611,7 +611,7 @@ namespace ixteNia
 
                 // Browse the directory where the file is downloaded
                 if (Environment.OSVersion.Platform == PlatformID.Unix)
-                    Process.Start("xdg-open", "\"" + targetPath + "\"");
+                    Process.Start("xdg-open", "\"" + targetPath.Replace('\\', '/') + "\"");
                 else
                     Process.Start(targetPath);
             }

@@ -483,7 +483,7 @@ namespace secMng.Tests
 
                 Click(form, "cmdIE_Click");
                 Assert.IsTrue(WaitFor(() => HostRequests().Contains("xdg-open ftp://127.0.0.1:" + FtpPort), 10), HostRequests());
-                StringAssert.Contains("xdg-open " + Dir + "\\ftpTest", HostRequests());
+                StringAssert.Contains("xdg-open " + Path.Combine(Dir, "ftpTest"), HostRequests());
             }
             File.Delete(target);
         }
