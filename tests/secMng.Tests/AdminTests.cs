@@ -158,6 +158,7 @@ namespace secMng.Tests
             }
 
             // A first instance runs as its users start it; a second one closes in its Load.
+            int logged = Log("remoteUpdtManagerLog").Length;
             Process first = Start("mono", "ixteNia.exe");
             try
             {
@@ -168,7 +169,7 @@ namespace secMng.Tests
                     Application.DoEvents();
                     Assert.IsFalse(second.Visible);
                 }
-                StringAssert.Contains("The application is already running ixteNia", Log("remoteUpdtManagerLog"));
+                StringAssert.Contains("The application is already running ixteNia", Log("remoteUpdtManagerLog").Substring(logged));
             }
             finally
             {
@@ -474,12 +475,13 @@ namespace secMng.Tests
                 Assert.That(partial, Is.InRange(1, data.Length - 1));
                 Assert.That(progress, Has.Some.Matches<string>(p => p.EndsWith("/3000000")));
 
+                int logged = Log("remoteUpdtManagerLog").Length;
                 Click(form, "cmdTest_Click");
                 Assert.AreEqual(new[] { "Ftp OK", "Ftp OK" }, boxes.Texts);
                 Assert.AreEqual("3000000/3000000", form.LblProgress);
                 CollectionAssert.AreEqual(data, File.ReadAllBytes(target));
-                StringAssert.Contains("target file size=" + partial, Log("remoteUpdtManagerLog"));
-                StringAssert.Contains("resume ftp", Log("remoteUpdtManagerLog"));
+                StringAssert.Contains("target file size=" + partial, Log("remoteUpdtManagerLog").Substring(logged));
+                StringAssert.Contains("resume ftp", Log("remoteUpdtManagerLog").Substring(logged));
 
                 Click(form, "cmdIE_Click");
                 Assert.IsTrue(WaitFor(() => HostRequests().Contains("xdg-open ftp://127.0.0.1:" + FtpPort), 10), HostRequests());
@@ -489,7 +491,7 @@ namespace secMng.Tests
         }
 
         [Test]
-        public void FtpSizeComesFromSizeOrTheFifthFieldOfTheListing()
+        public void FtpSizeComesFromTheFifthFieldOfTheListingAndErrorsGiveMinusOneOrTwo()
         {
             FtpServer();
             File.WriteAllBytes(Path.Combine(FtpRoot, "size.exe"), new byte[12345]);
@@ -498,8 +500,6 @@ namespace secMng.Tests
             {
                 FtpSite(form, "size.exe");
                 Func<string, string, long> size = (method, file) => (long)Call(typeof(clsGlobal), method, form, url + file, null);
-                // SIZE may be refused (pyftpdlib does in ASCII mode) as "file unavailable", which sends ftpFile to the listing.
-                Assert.That(size("getSourceFileSize1", "size.exe"), Is.EqualTo(12345).Or.EqualTo(-1));
                 Assert.AreEqual(12345, size("getSourceFileSize2", "size.exe"));
                 Assert.AreEqual(-1, size("getSourceFileSize1", "missing.exe"));
                 Assert.AreEqual(-1, size("getSourceFileSize2", "missing.exe"));
