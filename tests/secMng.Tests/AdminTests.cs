@@ -194,11 +194,13 @@ namespace secMng.Tests
                 next();
                 Assert.IsTrue(clsGlobal.pcSelectedListCol.ContainsKey("ADMTEST-B"));
 
-                // An empty setup name holds the wizard on the FTP step.
+                // An empty or wrong setup name holds the wizard on the FTP step.
                 form.SetupFileName = "";
                 next();
+                form.SetupFileName = "setup.msi";
+                next();
                 Assert.AreEqual(1, clsGlobal.wizardStep);
-                Assert.AreEqual(new[] { "Missing value" }, boxes.Texts);
+                Assert.AreEqual(new[] { "Missing value", "Missing value" }, boxes.Texts);
                 Assert.AreEqual(Color.Aqua, Ctl<MaskedTextBox>(form, "setupNameMaskedTextBox").BackColor);
 
                 form.SetupFileName = "setup.exe";
@@ -212,7 +214,7 @@ namespace secMng.Tests
                 Assert.IsTrue(ClickField(form, "setupFileArgumentsMaskedTextBox").Focused);
                 for (int i = 0; i < 4; i++) next();
                 Assert.AreEqual(6, clsGlobal.wizardStep);
-                Assert.AreEqual(new[] { "PCListGroupBox", "FTPgroupBox", "FTPgroupBox", "setUpParamsGroupBox", "applicationGroupBox",
+                Assert.AreEqual(new[] { "PCListGroupBox", "FTPgroupBox", "FTPgroupBox", "FTPgroupBox", "setUpParamsGroupBox", "applicationGroupBox",
                     "winLoginGroupBox", "executePasswordGroupBox", "PCListGroupBox" }, shown);
                 Assert.AreEqual("Execution progress", Ctl<Label>(form, "descLabel").Text);
                 Assert.AreEqual(Color.White, Ctl<MaskedTextBox>(form, "setupNameMaskedTextBox").BackColor);
@@ -222,7 +224,7 @@ namespace secMng.Tests
                 Assert.AreEqual(0, clsGlobal.wizardStep);
                 StringAssert.StartsWith("Please select the pc", Ctl<Label>(form, "descLabel").Text);
                 Assert.AreEqual(new[] { "ADMTEST-B" }, Grid(form).SelectedRows.Cast<DataGridViewRow>().Select(r => r.Cells["PC name"].Value).ToArray());
-                Assert.AreEqual(1, boxes.Texts.Count);
+                Assert.AreEqual(2, boxes.Texts.Count);
             }
         }
 
@@ -261,7 +263,10 @@ namespace secMng.Tests
                 form.AppNameToStart = "app.exe";
                 form.AppArgumentsToStart = "/run";
                 Click(form, "saveToolStripButton_Click");
-                Assert.AreEqual(new[] { "Saved successfully" }, boxes.Texts);
+                // Saving again replaces the queue.
+                Click(form, "EditToolStripButton_Click");
+                Click(form, "saveToolStripButton_Click");
+                Assert.AreEqual(new[] { "Saved successfully", "Saved successfully" }, boxes.Texts);
                 Assert.IsFalse(Ctl<ToolStripItem>(form, "saveToolStripButton").Enabled);
             }
             foreach (int pc in new[] { a, c })
@@ -279,6 +284,7 @@ namespace secMng.Tests
         {
             int a = AddPc("ADMTEST-A");
             for (int order = 1; order <= 5; order++) AddRow(a, order, order == 1 ? 1 : 2, 1);
+            Sql("update AdminQueue set RetryCount=0 where PcID=@p0", a);   // as a failed run leaves them
             AddRow(AddPc("ADMTEST-C"), 1, 1, 3);
             AddPc("ADMTEST-D");
             using (var form = Open())
@@ -381,6 +387,7 @@ namespace secMng.Tests
                 Ctl<CheckBox>(form, "showExeStausCheckBox").Checked = true;
                 Assert.IsTrue(Grid(form).Columns["App status"].Visible);
                 Assert.AreEqual("V 3.1", Row(form, "ADMTEST-A").Cells["App status"].Value);
+                Assert.AreEqual(Color.Green, Row(form, "ADMTEST-A").Cells["App status"].Style.BackColor);
                 Assert.AreEqual("X", Row(form, "ADMTEST-B").Cells["App status"].Value);
 
                 Ctl<CheckBox>(form, "showAllRowsCheckBox").Checked = true;
@@ -540,46 +547,6 @@ namespace secMng.Tests
         }
 
         [Test]
-        public void FormValidationMarksTheFirstMissingFieldAqua()
-        {
-            AddPc("ADMTEST-A");
-            using (var form = Open())
-            using (var boxes = new Boxes())
-            {
-                var setup = Ctl<MaskedTextBox>(form, "setupNameMaskedTextBox");
-                Func<MaskedTextBox, string, bool> check = (box, part) => (bool)Call(form, "checkFielsValid", box, part);
-                setup.Text = "  ";
-                Assert.IsFalse(check(setup, ""));
-                Assert.AreEqual(Color.Aqua, setup.BackColor);
-                setup.Text = "setup.msi";
-                Assert.IsFalse(check(setup, ".exe"));
-                setup.Text = "SETUP.EXE";
-                Assert.IsTrue(check(setup, ".exe"));
-                Assert.AreEqual(Color.White, setup.BackColor);
-                Assert.AreEqual(new[] { "Missing value", "Missing value" }, boxes.Texts);
-
-                // isFormValid: a selected PC first, then the fields in form order; Windows
-                // credentials only when a restart is allowed.
-                boxes.Texts.Clear();
-                Grid(form).ClearSelection();
-                Assert.IsFalse((bool)Call(form, "isFormValid"));
-                Choose(form, "ADMTEST-A");
-                FtpSite(form, "setup.exe");
-                form.SetupArguments = "/prm";
-                form.AppNameToStart = "app.exe";
-                form.AppArgumentsToStart = "/a";
-                Assert.IsTrue((bool)Call(form, "isFormValid"));
-                form.EnablePcRestart = true;
-                Assert.IsFalse((bool)Call(form, "isFormValid"));
-                Assert.AreEqual(Color.Aqua, Ctl<MaskedTextBox>(form, "winUserNameMaskedTextBox").BackColor);
-                form.WinUserName = "admin";
-                form.WinPassword = "pw";
-                Assert.IsTrue((bool)Call(form, "isFormValid"));
-                Assert.AreEqual(new[] { "No pc's where selected in the list!", "Missing value" }, boxes.Texts);
-            }
-        }
-
-        [Test]
         public void QueueTextRulesAddSwitchesAndReadInfo1Entries()
         {
             var adm = new clsAdminQueue();
@@ -613,25 +580,6 @@ namespace secMng.Tests
                 new[] { action(1, 1), action(2, 2), action(2, 3), action(6, 4), action(2, 5), action(-1, 0) });
             Assert.AreEqual(new object[] { "", "Idle", "ToDo", "Active", "Done", "Failed", "" },
                 Enumerable.Range(0, 7).Select(id => Call(pc, "getStatusName", id)).ToArray());
-        }
-
-        [Test]
-        public void AppStatusOfAPcFromConnectedHostsAndVersionRows()
-        {
-            var hosts = new DataSet();
-            hosts.Tables.Add().Columns.Add("hostname");
-            hosts.Tables[0].Rows.Add(" admtest-a  ");
-            var versions = new DataSet();
-            versions.Tables.Add().Columns.Add("pcID", typeof(int));
-            versions.Tables[0].Columns.Add("info1");
-            versions.Tables[0].Rows.Add(-1000007, "2.0");
-            var pc = new clsPc();
-            Func<string, int, object> status = (name, id) => Call(pc, "isInDataSet", hosts, name, versions, id);
-            Assert.AreEqual("V 2.0", status("ADMTEST-A", 7));
-            Assert.AreEqual("V ", status("ADMTEST-A", 8));
-            Assert.AreEqual("V ", status("ADMTEST-A", 0));
-            Assert.AreEqual("X", status("ADMTEST-B", 7));
-            Assert.AreEqual("X", Call(pc, "isInDataSet", new DataSet(), "ADMTEST-A", versions, 7));
         }
 
         [Test]
