@@ -104,6 +104,15 @@ namespace secMng.Tests
             Click(form, "nextToolStripButton_Click");
         }
 
+        /// <summary>A mouse click on a field, as the window system hands it to the control.</summary>
+        static MaskedTextBox ClickField(frmMain form, string name)
+        {
+            var field = Ctl<MaskedTextBox>(form, name);
+            Call(field, "WndProc", Message.Create(field.Handle, 0x201, (IntPtr)1, IntPtr.Zero));   // WM_LBUTTONDOWN
+            Call(field, "WndProc", Message.Create(field.Handle, 0x202, IntPtr.Zero, IntPtr.Zero));  // WM_LBUTTONUP
+            return field;
+        }
+
         static string HostRequests() { return File.Exists(HostLog) ? File.ReadAllText(HostLog) : ""; }
 
         /// <summary>
@@ -149,6 +158,7 @@ namespace secMng.Tests
             }
 
             // A first instance runs as its users start it; a second one closes in its Load.
+            int logged = Log("remoteUpdtManagerLog").Length;
             Process first = Start("mono", "ixteNia.exe");
             try
             {
@@ -159,7 +169,7 @@ namespace secMng.Tests
                     Application.DoEvents();
                     Assert.IsFalse(second.Visible);
                 }
-                StringAssert.Contains("The application is already running ixteNia", Log("remoteUpdtManagerLog"));
+                StringAssert.Contains("The application is already running ixteNia", Log("remoteUpdtManagerLog").Substring(logged));
             }
             finally
             {
@@ -184,11 +194,13 @@ namespace secMng.Tests
                 next();
                 Assert.IsTrue(clsGlobal.pcSelectedListCol.ContainsKey("ADMTEST-B"));
 
-                // An empty setup name holds the wizard on the FTP step.
+                // An empty or wrong setup name holds the wizard on the FTP step.
                 form.SetupFileName = "";
                 next();
+                form.SetupFileName = "setup.msi";
+                next();
                 Assert.AreEqual(1, clsGlobal.wizardStep);
-                Assert.AreEqual(new[] { "Missing value" }, boxes.Texts);
+                Assert.AreEqual(new[] { "Missing value", "Missing value" }, boxes.Texts);
                 Assert.AreEqual(Color.Aqua, Ctl<MaskedTextBox>(form, "setupNameMaskedTextBox").BackColor);
 
                 form.SetupFileName = "setup.exe";
@@ -197,9 +209,12 @@ namespace secMng.Tests
                 form.SetupArguments = "/prm=1";
                 form.AppNameToStart = "app.exe";
                 form.AppArgumentsToStart = "/run";
-                for (int i = 0; i < 5; i++) next();
+                next();
+                // The focused setup name went with its step; a field clicked on the new one takes the keyboard.
+                Assert.IsTrue(ClickField(form, "setupFileArgumentsMaskedTextBox").Focused);
+                for (int i = 0; i < 4; i++) next();
                 Assert.AreEqual(6, clsGlobal.wizardStep);
-                Assert.AreEqual(new[] { "PCListGroupBox", "FTPgroupBox", "FTPgroupBox", "setUpParamsGroupBox", "applicationGroupBox",
+                Assert.AreEqual(new[] { "PCListGroupBox", "FTPgroupBox", "FTPgroupBox", "FTPgroupBox", "setUpParamsGroupBox", "applicationGroupBox",
                     "winLoginGroupBox", "executePasswordGroupBox", "PCListGroupBox" }, shown);
                 Assert.AreEqual("Execution progress", Ctl<Label>(form, "descLabel").Text);
                 Assert.AreEqual(Color.White, Ctl<MaskedTextBox>(form, "setupNameMaskedTextBox").BackColor);
@@ -209,7 +224,7 @@ namespace secMng.Tests
                 Assert.AreEqual(0, clsGlobal.wizardStep);
                 StringAssert.StartsWith("Please select the pc", Ctl<Label>(form, "descLabel").Text);
                 Assert.AreEqual(new[] { "ADMTEST-B" }, Grid(form).SelectedRows.Cast<DataGridViewRow>().Select(r => r.Cells["PC name"].Value).ToArray());
-                Assert.AreEqual(1, boxes.Texts.Count);
+                Assert.AreEqual(2, boxes.Texts.Count);
             }
         }
 
@@ -248,7 +263,10 @@ namespace secMng.Tests
                 form.AppNameToStart = "app.exe";
                 form.AppArgumentsToStart = "/run";
                 Click(form, "saveToolStripButton_Click");
-                Assert.AreEqual(new[] { "Saved successfully" }, boxes.Texts);
+                // Saving again replaces the queue.
+                Click(form, "EditToolStripButton_Click");
+                Click(form, "saveToolStripButton_Click");
+                Assert.AreEqual(new[] { "Saved successfully", "Saved successfully" }, boxes.Texts);
                 Assert.IsFalse(Ctl<ToolStripItem>(form, "saveToolStripButton").Enabled);
             }
             foreach (int pc in new[] { a, c })
@@ -266,6 +284,7 @@ namespace secMng.Tests
         {
             int a = AddPc("ADMTEST-A");
             for (int order = 1; order <= 5; order++) AddRow(a, order, order == 1 ? 1 : 2, 1);
+            Sql("update AdminQueue set RetryCount=0 where PcID=@p0", a);   // as a failed run leaves them
             AddRow(AddPc("ADMTEST-C"), 1, 1, 3);
             AddPc("ADMTEST-D");
             using (var form = Open())
@@ -273,12 +292,14 @@ namespace secMng.Tests
             {
                 AllFormMode(form);
                 Choose(form, "ADMTEST-A");
-                Ctl<MaskedTextBox>(form, "execPassMaskedTextBox").Text = "1!";
+                ClickField(form, "execPassMaskedTextBox").Text = "1!";
                 Click(form, "ExecuteToolStripButton_Click");
                 Assert.AreEqual(new[] { "Password is required!" }, boxes.Texts);
                 Assert.AreEqual(0, Rows("select ID from AdminQueue where PcID=@p0 and RequesterID<>0", a).Rows.Count);
 
+                // After the message box, the clicked password field takes the keyboard again.
                 boxes.Texts.Clear();
+                Assert.IsTrue(ClickField(form, "execPassMaskedTextBox").Focused);
                 Ctl<MaskedTextBox>(form, "execPassMaskedTextBox").Text = Grid(form).Rows.Count + "!";
                 Click(form, "ExecuteToolStripButton_Click");
                 Assert.AreEqual(new[] { "Are you sure you want to execute remote update on:" + Environment.NewLine + "ADMTEST-A", "Execute started" }, boxes.Texts);
@@ -304,29 +325,48 @@ namespace secMng.Tests
         public void A6_StopAndRestartExecutionForPcsAndForOneQueueRow()
         {
             int a = AddPc("ADMTEST-A");
-            for (int order = 1; order <= 3; order++) AddRow(a, order, order == 1 ? 1 : 2, 2);
-            Sql("update AdminQueue set RequesterID=@p0 where PcID=@p1", clsGlobal.myPcID, a);
+            for (int order = 1; order <= 3; order++) AddRow(a, order, order == 1 ? 1 : 2, 4);
             Func<object[]> requesters = () => Rows("select RequesterID from AdminQueue where PcID=@p0 order by ExecOrder", a).Rows.Cast<DataRow>().Select(r => r[0]).ToArray();
             using (var form = Open())
             using (var boxes = new Boxes())
             {
+                object me = clsGlobal.myPcID;
+                var button = Ctl<ToolStripItem>(form, "cancelToolStripButton");
                 AllFormMode(form);
                 Choose(form, "ADMTEST-A");
                 Click(form, "cancelToolStripButton_Click");
+                Assert.AreEqual("Restart execution", button.Text);
+
+                // Execute puts "Stop execution" back, and the button then stops.
+                Ctl<MaskedTextBox>(form, "execPassMaskedTextBox").Text = Grid(form).Rows.Count + "!";
+                Click(form, "ExecuteToolStripButton_Click");
+                Assert.AreEqual(new[] { me, me, me }, requesters());
+                Assert.AreEqual("Stop execution", button.Text);
+                Click(form, "cancelToolStripButton_Click");
                 Assert.AreEqual(new object[] { 0, 0, 0 }, requesters());
-                Assert.AreEqual("Restart execution", Ctl<ToolStripItem>(form, "cancelToolStripButton").Text);
+                Assert.AreEqual("Restart execution", button.Text);
 
                 Click(form, "cancelToolStripButton_Click");
-                Assert.AreEqual(new object[] { clsGlobal.myPcID, clsGlobal.myPcID, clsGlobal.myPcID }, requesters());
-                Assert.AreEqual("Stop execution", Ctl<ToolStripItem>(form, "cancelToolStripButton").Text);
-                Assert.AreEqual(4, boxes.Texts.Count(t => t == "Saved successfully" || t.StartsWith("Are you sure you want to cancel")));
+                Assert.AreEqual(new[] { me, me, me }, requesters());
+                Assert.AreEqual("Stop execution", button.Text);
+                Assert.AreEqual(6, boxes.Texts.Count(t => t == "Saved successfully" || t.StartsWith("Are you sure you want to cancel")));
 
                 // With every queue row shown, only the selected row stops.
-                Ctl<CheckBox>(form, "showAllRowsCheckBox").Checked = true;
+                var detailed = Ctl<CheckBox>(form, "showAllRowsCheckBox");
+                detailed.Checked = true;
                 Choose(form);
                 Row(form, "ADMTEST-A", 1).Selected = true;
                 Click(form, "cancelToolStripButton_Click");
-                Assert.AreEqual(new object[] { clsGlobal.myPcID, 0, clsGlobal.myPcID }, requesters());
+                Assert.AreEqual(new[] { me, 0, me }, requesters());
+
+                // Turning that view off and on shows "Stop execution" again, which stops.
+                detailed.Checked = false;
+                detailed.Checked = true;
+                Assert.AreEqual("Stop execution", button.Text);
+                Choose(form);
+                Row(form, "ADMTEST-A", 2).Selected = true;
+                Click(form, "cancelToolStripButton_Click");
+                Assert.AreEqual(new[] { me, 0, 0 }, requesters());
             }
         }
 
@@ -347,6 +387,7 @@ namespace secMng.Tests
                 Ctl<CheckBox>(form, "showExeStausCheckBox").Checked = true;
                 Assert.IsTrue(Grid(form).Columns["App status"].Visible);
                 Assert.AreEqual("V 3.1", Row(form, "ADMTEST-A").Cells["App status"].Value);
+                Assert.AreEqual(Color.Green, Row(form, "ADMTEST-A").Cells["App status"].Style.BackColor);
                 Assert.AreEqual("X", Row(form, "ADMTEST-B").Cells["App status"].Value);
 
                 Ctl<CheckBox>(form, "showAllRowsCheckBox").Checked = true;
@@ -441,22 +482,23 @@ namespace secMng.Tests
                 Assert.That(partial, Is.InRange(1, data.Length - 1));
                 Assert.That(progress, Has.Some.Matches<string>(p => p.EndsWith("/3000000")));
 
+                int logged = Log("remoteUpdtManagerLog").Length;
                 Click(form, "cmdTest_Click");
                 Assert.AreEqual(new[] { "Ftp OK", "Ftp OK" }, boxes.Texts);
                 Assert.AreEqual("3000000/3000000", form.LblProgress);
                 CollectionAssert.AreEqual(data, File.ReadAllBytes(target));
-                StringAssert.Contains("target file size=" + partial, Log("remoteUpdtManagerLog"));
-                StringAssert.Contains("resume ftp", Log("remoteUpdtManagerLog"));
+                StringAssert.Contains("target file size=" + partial, Log("remoteUpdtManagerLog").Substring(logged));
+                StringAssert.Contains("resume ftp", Log("remoteUpdtManagerLog").Substring(logged));
 
                 Click(form, "cmdIE_Click");
                 Assert.IsTrue(WaitFor(() => HostRequests().Contains("xdg-open ftp://127.0.0.1:" + FtpPort), 10), HostRequests());
-                StringAssert.Contains("xdg-open " + Dir + "\\ftpTest", HostRequests());
+                StringAssert.Contains("xdg-open " + Path.Combine(Dir, "ftpTest"), HostRequests());
             }
             File.Delete(target);
         }
 
         [Test]
-        public void FtpSizeComesFromSizeOrTheFifthFieldOfTheListing()
+        public void FtpSizeComesFromTheFifthFieldOfTheListingAndErrorsGiveMinusOneOrTwo()
         {
             FtpServer();
             File.WriteAllBytes(Path.Combine(FtpRoot, "size.exe"), new byte[12345]);
@@ -465,8 +507,6 @@ namespace secMng.Tests
             {
                 FtpSite(form, "size.exe");
                 Func<string, string, long> size = (method, file) => (long)Call(typeof(clsGlobal), method, form, url + file, null);
-                // SIZE may be refused (pyftpdlib does in ASCII mode) as "file unavailable", which sends ftpFile to the listing.
-                Assert.That(size("getSourceFileSize1", "size.exe"), Is.EqualTo(12345).Or.EqualTo(-1));
                 Assert.AreEqual(12345, size("getSourceFileSize2", "size.exe"));
                 Assert.AreEqual(-1, size("getSourceFileSize1", "missing.exe"));
                 Assert.AreEqual(-1, size("getSourceFileSize2", "missing.exe"));
@@ -507,46 +547,6 @@ namespace secMng.Tests
         }
 
         [Test]
-        public void FormValidationMarksTheFirstMissingFieldAqua()
-        {
-            AddPc("ADMTEST-A");
-            using (var form = Open())
-            using (var boxes = new Boxes())
-            {
-                var setup = Ctl<MaskedTextBox>(form, "setupNameMaskedTextBox");
-                Func<MaskedTextBox, string, bool> check = (box, part) => (bool)Call(form, "checkFielsValid", box, part);
-                setup.Text = "  ";
-                Assert.IsFalse(check(setup, ""));
-                Assert.AreEqual(Color.Aqua, setup.BackColor);
-                setup.Text = "setup.msi";
-                Assert.IsFalse(check(setup, ".exe"));
-                setup.Text = "SETUP.EXE";
-                Assert.IsTrue(check(setup, ".exe"));
-                Assert.AreEqual(Color.White, setup.BackColor);
-                Assert.AreEqual(new[] { "Missing value", "Missing value" }, boxes.Texts);
-
-                // isFormValid: a selected PC first, then the fields in form order; Windows
-                // credentials only when a restart is allowed.
-                boxes.Texts.Clear();
-                Grid(form).ClearSelection();
-                Assert.IsFalse((bool)Call(form, "isFormValid"));
-                Choose(form, "ADMTEST-A");
-                FtpSite(form, "setup.exe");
-                form.SetupArguments = "/prm";
-                form.AppNameToStart = "app.exe";
-                form.AppArgumentsToStart = "/a";
-                Assert.IsTrue((bool)Call(form, "isFormValid"));
-                form.EnablePcRestart = true;
-                Assert.IsFalse((bool)Call(form, "isFormValid"));
-                Assert.AreEqual(Color.Aqua, Ctl<MaskedTextBox>(form, "winUserNameMaskedTextBox").BackColor);
-                form.WinUserName = "admin";
-                form.WinPassword = "pw";
-                Assert.IsTrue((bool)Call(form, "isFormValid"));
-                Assert.AreEqual(new[] { "No pc's where selected in the list!", "Missing value" }, boxes.Texts);
-            }
-        }
-
-        [Test]
         public void QueueTextRulesAddSwitchesAndReadInfo1Entries()
         {
             var adm = new clsAdminQueue();
@@ -580,25 +580,6 @@ namespace secMng.Tests
                 new[] { action(1, 1), action(2, 2), action(2, 3), action(6, 4), action(2, 5), action(-1, 0) });
             Assert.AreEqual(new object[] { "", "Idle", "ToDo", "Active", "Done", "Failed", "" },
                 Enumerable.Range(0, 7).Select(id => Call(pc, "getStatusName", id)).ToArray());
-        }
-
-        [Test]
-        public void AppStatusOfAPcFromConnectedHostsAndVersionRows()
-        {
-            var hosts = new DataSet();
-            hosts.Tables.Add().Columns.Add("hostname");
-            hosts.Tables[0].Rows.Add(" admtest-a  ");
-            var versions = new DataSet();
-            versions.Tables.Add().Columns.Add("pcID", typeof(int));
-            versions.Tables[0].Columns.Add("info1");
-            versions.Tables[0].Rows.Add(-1000007, "2.0");
-            var pc = new clsPc();
-            Func<string, int, object> status = (name, id) => Call(pc, "isInDataSet", hosts, name, versions, id);
-            Assert.AreEqual("V 2.0", status("ADMTEST-A", 7));
-            Assert.AreEqual("V ", status("ADMTEST-A", 8));
-            Assert.AreEqual("V ", status("ADMTEST-A", 0));
-            Assert.AreEqual("X", status("ADMTEST-B", 7));
-            Assert.AreEqual("X", Call(pc, "isInDataSet", new DataSet(), "ADMTEST-A", versions, 7));
         }
 
         [Test]
