@@ -379,8 +379,11 @@ namespace secMngServiceUI
             {
                 if (Environment.OSVersion.Platform == PlatformID.Unix)
                 {
-                    // The service's host on Mono, with the lock file that the README's start command uses.
-                    System.Diagnostics.Process.Start("mono-service", "-l:" + Path.GetTempPath() + oService + ".lock -d:" + appPath + " " + oService + ".exe");
+                    // The service's host on Mono, with the lock file that start.sh uses; mono-service
+                    // refuses to start while the file that a stopped service left is there.
+                    String lockFile = Path.GetTempPath() + oService + ".lock";
+                    File.Delete(lockFile);
+                    System.Diagnostics.Process.Start("mono-service", "-l:" + lockFile + " -d:" + appPath + " " + oService + ".exe");
                 }
                 else
                 {

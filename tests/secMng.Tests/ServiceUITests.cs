@@ -143,17 +143,21 @@ namespace secMng.Tests
             }
         }
 
-        /// <summary>On Mono the service runs in mono-service: the watchdog starts it there when it is stopped and leaves it alone while it runs.</summary>
+        /// <summary>
+        /// On Mono the service runs in mono-service: the watchdog starts it there when it is stopped
+        /// (past the lock file that a killed service left) and leaves it alone while it runs.
+        /// </summary>
         [Test]
         public void WatchdogStartsAStoppedServiceAndLeavesARunningOne()
         {
             Assert.IsTrue(WaitFor(() => !UI.clsGlobal.IsProcessExist("secMngService"), 20));
+            string lockFile = Path.Combine(Path.GetTempPath(), "secMngService.lock");
+            File.WriteAllText(lockFile, "99999");
             var main = new UI.clsMain();
             int logged = Log("secMngServiceLog").Length;
             UI.clsGlobal.runEveryCount = 1;
             UI.clsGlobal.runOnceBeginDate = DateTime.Now.AddMinutes(-11);
             Call(main, "runEvery");
-            string lockFile = Path.Combine(Path.GetTempPath(), "secMngService.lock");
             try
             {
                 Assert.IsTrue(WaitFor(() => Log("secMngServiceLog").Substring(logged).Contains("-- Start"), 60));
