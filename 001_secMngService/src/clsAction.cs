@@ -428,9 +428,10 @@ namespace secMngService
             }
 
             clsRegistry oRegistry = new clsRegistry((int)clsRegistry.RegistryType.LocalMachine_SoftwareMicrosoftWindowsNTCurrentVersionWinlogon);
+            // The password goes to the LSA secret that Winlogon reads, and no clear text stays here.
+            clsApi.storeAutoLogonPassword(WinP);
             oRegistry.key = "DefaultPassword";
-            oRegistry.value = WinP;
-            oRegistry.write();
+            oRegistry.delete();
             oRegistry.key = "DefaultUsername";
             oRegistry.value = WinU;
             oRegistry.write();
@@ -553,6 +554,7 @@ namespace secMngService
             {
                 nPos = nPos + oParam.Length + 2;
                 int nPosEnd = Info1.IndexOf(';', nPos);
+                if (nPosEnd < 0) nPosEnd = Info1.Length;
                 return Convert.ToInt32(Info1.Substring(nPos, nPosEnd - nPos).Trim());
             }
             return oDefValue;
@@ -748,6 +750,7 @@ namespace secMngService
                 ret = waitUntilProcessComplete(process, psi);
             }
             Thread.Sleep(3000);
+            if (process != null) process.Dispose();
 
             return ret;
         }
@@ -877,6 +880,9 @@ namespace secMngService
         private bool ftpFile()
         {
             bool ret = false;
+            FileStream fs = null;
+            FtpWebResponse response = null;
+            Stream fileStream = null;
             try
             {
                 // Create directory
@@ -898,13 +904,13 @@ namespace secMngService
                     srcFileSize = getSourceFileSize2();
                 }
 
-                FileStream fs;
                 long curFileSize = 0;
                 if (File.Exists(strExecFullName))
                 {
                     FileInfo fileInfo = new FileInfo(strExecFullName);
                     curFileSize = fileInfo.Length;
-                    if (curFileSize == 0)
+                    // Empty, or longer than the file on the server (replaced by a shorter one): start over.
+                    if (curFileSize == 0 || (curFileSize > srcFileSize && srcFileSize > 0))
                     {
                         File.Delete(strExecFullName);
                         fs = new FileStream(strExecFullName, FileMode.Create);
@@ -931,8 +937,8 @@ namespace secMngService
                 if (UserName.Length > 0) { request.Credentials = new NetworkCredential(UserName, UserPassword); }
                 request.ContentOffset = curFileSize;
 
-                FtpWebResponse response = (FtpWebResponse)request.GetResponse();
-                Stream fileStream = response.GetResponseStream();
+                response = (FtpWebResponse)request.GetResponse();
+                fileStream = response.GetResponseStream();
                 int bufferSize = 2048;
                 int readCount;
                 byte[] buffer = new byte[bufferSize];
@@ -953,6 +959,10 @@ namespace secMngService
             {
                 clsGlobal.logErr("Ftp Error", exp.Message);
                 ret = false;
+                // A failed request or a broken transfer must not keep the local file open for the retry.
+                if (fileStream != null) fileStream.Close();
+                if (fs != null) fs.Close();
+                if (response != null) response.Close();
             }
             return ret;
         }
@@ -968,13 +978,17 @@ namespace secMngService
 
             try
             {
-                FtpWebResponse response = (FtpWebResponse)request.GetResponse();
-                return response.ContentLength;
+                using (FtpWebResponse response = (FtpWebResponse)request.GetResponse())
+                {
+                    return response.ContentLength;
+                }
             }
             catch (System.Net.WebException exp)
             {
                 clsGlobal.logErr("Get ftp file size1", exp.Message);
                 FtpWebResponse responseError = exp.Response as FtpWebResponse;
+                // No answer at all (timeout, unknown host, refused connection): no response.
+                if (responseError == null) return -2;
                 clsGlobal.logErr("Get ftp file size1 FtpWebResponse", responseError.StatusDescription);
                 if (responseError.StatusCode == FtpStatusCode.ActionNotTakenFileUnavailable)
                 {
@@ -1004,7 +1018,8 @@ namespace secMngService
                     filesDateSize.Add(sr.ReadLine());
                 }
                 sr.Close();
-                string[] strLine = filesDateSize[0].Split(' ');
+                // An empty listing has no size field.
+                string[] strLine = (filesDateSize.Count > 0 ? filesDateSize[0] : "").Split(' ');
                 int j = 0;
 
                 for (int i = 0; i < strLine.Length; i++)
@@ -1014,8 +1029,8 @@ namespace secMngService
                         j = j + 1;
                         if (j == 5) //index of file size
                         {
-                            ret = Convert.ToInt32(strLine[i].Trim());
-                            return ret;
+                            // Sizes past 2 GB need a long; a field that is no number gives -1.
+                            return long.TryParse(strLine[i].Trim(), out ret) ? ret : -1;
                         }
                     }
                 }
@@ -1025,6 +1040,7 @@ namespace secMngService
             {
                 clsGlobal.logErr("Get ftp file size2", exp.Message);
                 FtpWebResponse responseError = exp.Response as FtpWebResponse;
+                if (responseError == null) return -2;
                 clsGlobal.logErr("Get ftp file size2 FtpWebResponse", responseError.StatusDescription);
 
                 if (responseError.StatusCode == FtpStatusCode.ActionNotTakenFileUnavailable)

@@ -217,7 +217,7 @@ namespace secMngService
             {
                 // Falls back to 60000 ms when the failure came before an interval was chosen, so
                 // the constructor's conversion has a number.
-                if (adminQueueInterval.Length == 0)
+                if (string.IsNullOrEmpty(adminQueueInterval))
                 {
                     adminQueueInterval = (60 * 1000).ToString();
                 }
@@ -499,8 +499,8 @@ namespace secMngService
             return oStr.Substring(oStr.Length - oLenth);
         }
         /// <summary>
-        /// Clears the stored logon values and sets AutoAdminLogon to 0. The first write that fails
-        /// skips the rest and makes the method return false.
+        /// Clears the stored logon values (the password's LSA secret last) and sets AutoAdminLogon
+        /// to 0. The first write that fails skips the rest and makes the method return false.
         /// </summary>
         public static bool deleteAutoLogon()
         {
@@ -523,7 +523,8 @@ namespace secMngService
                 oRegistry.key = "DefaultDomainName";
                 oRegistry.value = string.Empty;
                 oRegistry.write();
-                res = true;
+                // The password itself is kept as the LSA secret DefaultPassword (regAutoLogon).
+                res = clsApi.storeAutoLogonPassword(string.Empty);
             }
             catch (Exception)
             {

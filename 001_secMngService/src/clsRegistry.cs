@@ -62,6 +62,16 @@ namespace secMngService
             // write rights.
             RegistryKey sk = baseRegistryKey.CreateSubKey(keyPath);
             sk.SetValue(key, Convert.ToString(value), RegistryValueKind.String);
+            sk.Close();
+        }
+        /// <summary>
+        /// Delete: removes the value named key, if it is there.
+        /// </summary>
+        public void delete()
+        {
+            RegistryKey sk = Registry.LocalMachine.CreateSubKey(keyPath);
+            sk.DeleteValue(key, false);
+            sk.Close();
         }
         /// <summary>
         /// Read
@@ -76,6 +86,7 @@ namespace secMngService
             // The name is upper-cased here but write() stores it as given, so a mixed-case name
             // still reads back because registry value names ignore case.
             string ret = (string)sk.GetValue(key.ToUpper());
+            sk.Close();
             return ret;
         }
         #endregion

@@ -175,7 +175,7 @@ namespace secMngService
                     }
                 }
                 DirectoryInfo di = new DirectoryInfo(clsGlobal.queuePathService);
-                if (di.GetFiles().Any())
+                if (di.GetFiles("service*.toDo").Any())
                 {
                     // The file with the oldest access time goes first. Only one file is handled
                     // per tick.
@@ -197,8 +197,8 @@ namespace secMngService
                         }
                         DateTime lastModifiTime = System.IO.File.GetLastWriteTime(fileFullName);
                         // The file must be unchanged for 600 seconds (ten minutes) before it is
-                        // run.
-                        if (clsGlobal.DateDiff(lastModifiTime, DateTime.Now) > 600 && oCommand.Length > 0)
+                        // run. A file without a command fails like an unknown command.
+                        if (clsGlobal.DateDiff(lastModifiTime, DateTime.Now) > 600)
                         {
                             //commands:
                             //deleteAutoLogon
@@ -214,8 +214,9 @@ namespace secMngService
                     }
                 }
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                clsGlobal.logErr("ERROR checkQueueActions", ex.Message);
                 res = false;
             }
             return res;

@@ -1,16 +1,18 @@
 /*
- * Stand-in for the few Windows API functions (user32, kernel32) that the project calls
+ * Stand-in for the few Windows API functions (user32, kernel32, advapi32) that the project calls
  * through DllImport/Declare, built to libwin32.so and mapped by <dllmap> in the exes' .config.
- * Each does the plain local equivalent, with the signature its Declare gives (VB Long = 64-bit).
+ * Each does the plain local equivalent, with the signature its Declare gives.
  * Ws2_32 inet_addr is mapped straight to libc's.
  */
 #define _GNU_SOURCE
 #include <errno.h>
+#include <fcntl.h>
 #include <signal.h>
 #include <stdint.h>
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
+#include <sys/stat.h>
 #include <sys/time.h>
 #include <sys/wait.h>
 #include <time.h>
@@ -84,18 +86,18 @@ static int exited(pid_t pid)
     return state == 'Z' || state == 'X';
 }
 
-int64_t OpenProcess(int64_t access, int64_t inherit, int64_t pid)
+intptr_t OpenProcess(uint32_t access, int32_t inherit, uint32_t pid)
 {
     (void)access; (void)inherit;
-    return pid > 0 && !exited((pid_t)pid) ? pid : 0;
+    return pid > 0 && pid <= INT32_MAX && !exited((pid_t)pid) ? (intptr_t)pid : 0;
 }
 
-/* lpExitCode is where the exit code goes (0 fails, as a null pointer does): 259 while running. */
-int64_t GetExitCodeProcess(int64_t h, int64_t lpExitCode)
+/* The exit code goes to *lpExitCode: 259 (STILL_ACTIVE) while the process runs. */
+int32_t GetExitCodeProcess(intptr_t h, uint32_t *lpExitCode)
 {
     siginfo_t si;
     uint32_t code = 259;
-    if (h <= 0 || lpExitCode == 0)
+    if (h <= 0 || lpExitCode == NULL)
         return 0;
     if (exited((pid_t)h)) {
         memset(&si, 0, sizeof si);
@@ -103,11 +105,52 @@ int64_t GetExitCodeProcess(int64_t h, int64_t lpExitCode)
         if (waitid(P_PID, (id_t)h, &si, WEXITED | WNOHANG | WNOWAIT) == 0 && si.si_pid == h)
             code = si.si_code == CLD_EXITED ? (uint32_t)si.si_status : 1;
     }
-    *(uint32_t *)(intptr_t)lpExitCode = code;
+    *lpExitCode = code;
     return 1;
 }
 
-int64_t CloseHandle(int64_t h)
+int32_t CloseHandle(intptr_t h)
 {
     return h > 0;
+}
+
+/* advapi32 LSA private data (001 clsApi.storeAutoLogonPassword). The LSA keeps its secrets apart
+ * from the registry, for the system alone: here each secret is a file named after its key that
+ * holds the UTF-16 data, readable by its owner only, in $WIN32_LSA_DIR (default /var/lib/win32-lsa). */
+typedef struct { uint16_t Length, MaximumLength; uint16_t *Buffer; } LSA_UNICODE_STRING;
+#define STATUS_ACCESS_DENIED 0xC0000022u
+
+static const char *lsa_dir(void)
+{
+    const char *dir = getenv("WIN32_LSA_DIR");
+    return dir && *dir ? dir : "/var/lib/win32-lsa";
+}
+
+uint32_t LsaOpenPolicy(void *system, void *attributes, uint32_t access, void **policy)
+{
+    (void)system; (void)attributes; (void)access;
+    if (mkdir(lsa_dir(), 0700) == -1 && errno != EEXIST)
+        return STATUS_ACCESS_DENIED;
+    *policy = (void *)lsa_dir();
+    return 0;
+}
+
+uint32_t LsaStorePrivateData(void *policy, LSA_UNICODE_STRING *key, LSA_UNICODE_STRING *data)
+{
+    char path[4200];
+    int n = snprintf(path, sizeof path, "%s/", (const char *)policy), fd, ok;
+    for (int i = 0; i < key->Length / 2 && n < (int)sizeof path - 1; i++)
+        path[n++] = key->Buffer[i] < 128 && key->Buffer[i] != '/' ? (char)key->Buffer[i] : '_';
+    path[n] = 0;
+    if ((fd = open(path, O_WRONLY | O_CREAT | O_TRUNC, 0600)) == -1)
+        return STATUS_ACCESS_DENIED;
+    ok = write(fd, data->Buffer, data->Length) == data->Length;
+    close(fd);
+    return ok ? 0 : STATUS_ACCESS_DENIED;
+}
+
+uint32_t LsaClose(void *policy)
+{
+    (void)policy;
+    return 0;
 }

@@ -69,8 +69,12 @@ namespace secMng.Tests
             {
                 WaitFor(() => Listening(2121), 10);
                 int id = AddRow(1, 1, "setupTest.exe", "/VERYSILENT", "TypeID", 1, "SourceIP", "127.0.0.1", "SourcePort", "2121",
-                    "UserName", "ftpuser", "UserPassword", "ftppass", "Info1", ";log=5;");
+                    "UserName", "ftpuser", "UserPassword", "wrong", "Info1", ";log=5;");
 
+                // A refused login costs a retry and leaves the partial file free for the next one.
+                ServiceTests.Tick();
+                Assert.AreEqual(1, Column(id, "RetryCount"));
+                Sql("update AdminQueue set UserPassword='ftppass' where ID=@p0", id);
                 ServiceTests.Tick();
 
                 CollectionAssert.AreEqual(setup, File.ReadAllBytes(target));

@@ -87,9 +87,17 @@ namespace secMng.Tests
         [Test]
         public void QueueFileDeleteAutoLogonClearsWinlogonValues()
         {
-            RegistryKey winlogon = Registry.LocalMachine.CreateSubKey(@"SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon");
-            winlogon.SetValue("DefaultUsername", "someone");
-            winlogon.SetValue("AutoAdminLogon", "1");
+            // Auto logon as a restart sets it up: the password goes to the LSA (its stand-in's folder), not to Winlogon.
+            string lsa = Path.Combine(Dir, "lsa");
+            Environment.SetEnvironmentVariable("WIN32_LSA_DIR", lsa);
+            var action = new Svc.clsAction();
+            foreach (var field in new[] { Tuple.Create("WinU", (object)"someone"), Tuple.Create("WinP", (object)"secret"), Tuple.Create("AutoLogin", (object)true) })
+                typeof(Svc.clsAction).GetField(field.Item1, System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).SetValue(action, field.Item2);
+            Call(action, "regAutoLogon");
+            RegistryKey winlogon = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon");
+            Assert.AreEqual("1", winlogon.GetValue("AutoAdminLogon"));
+            Assert.IsNull(winlogon.GetValue("DefaultPassword"), "no password in clear text");
+            Assert.AreEqual("secret", System.Text.Encoding.Unicode.GetString(File.ReadAllBytes(Path.Combine(lsa, "DefaultPassword"))));
             string file = QueueFile("serviceTest1.toDo", "\r\ndeleteAutoLogon\r\n", 11);
 
             Tick();
@@ -99,6 +107,7 @@ namespace secMng.Tests
             winlogon = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon");
             Assert.AreEqual("", winlogon.GetValue("DefaultUsername"));
             Assert.AreEqual("0", winlogon.GetValue("AutoAdminLogon"));
+            Assert.AreEqual(0, new FileInfo(Path.Combine(lsa, "DefaultPassword")).Length);
         }
 
         [Test]
@@ -112,6 +121,11 @@ namespace secMng.Tests
             file = QueueFile("serviceTest3.toDo", "formatDisk", 11);
             Tick();
             Assert.IsTrue(File.Exists(Path.Combine(Dir, "serviceQueueIn", "filesDone", "servicetest3_Failed.Done")));
+
+            // A file without a command fails too, and no longer holds the queue.
+            QueueFile("serviceTest4.toDo", "\r\n\r\n", 11);
+            Tick();
+            Assert.IsTrue(File.Exists(Path.Combine(Dir, "serviceQueueIn", "filesDone", "servicetest4_Failed.Done")));
         }
 
         [Test]
