@@ -148,6 +148,12 @@ namespace secMngServiceUI
 
             psi = new ProcessStartInfo();
             bProcessRes = executeProcess(ref psi, ref process);
+            if (process != null)
+            {
+                // With WaitOnCompletion the action ends when its program does.
+                if (WaitOnCompletion) process.WaitForExit();
+                process.Dispose();
+            }
 
             Thread.Sleep(3000);
             return bProcessRes;
@@ -278,7 +284,7 @@ namespace secMngServiceUI
                 }
 
                 DirectoryInfo TheFolder = new DirectoryInfo(clsGlobal.queuePath);
-                if (TheFolder.GetFiles().Any())
+                if (TheFolder.GetFiles("serviceUI*.toDo").Any())
                 {                
                     string Pnd = TheFolder.GetFiles("serviceUI*.toDo")
                         .OrderBy(f => f.LastAccessTime)
@@ -300,8 +306,11 @@ namespace secMngServiceUI
                     }
                 }
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                clsGlobal.logErr("ERROR getAction", ex.Message);
+                // A file that cannot be read goes to filesDone as failed, so the files behind it run.
+                if (FullFileOfActionToExecute.Length > 0) renameTheFileToExecute(false);
                 res = false;
             }
 

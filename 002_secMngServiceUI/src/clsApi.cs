@@ -14,6 +14,7 @@ namespace secMngServiceUI
         const Int32 CSIDL_COMMON_STARTMENU = 0x0016;  // All Users\Start Menu
         const Int32 CSIDL_ALTSTARTUP = 0x001d;  // non localized startup
         const Int32 CSIDL_COMMON_ALTSTARTUP = 0x001e;  // non localized common startup
+        const Int32 CSIDL_COMMON_STARTUP = 0x0018;  // All Users\Startup
 
 
         public static string getStartUpFolder()
@@ -22,7 +23,7 @@ namespace secMngServiceUI
             StringBuilder sb = new StringBuilder(260);
             // The return value is ignored, so a failed lookup yields an empty string rather than
             // an error.
-            SHGetSpecialFolderPath(IntPtr.Zero, sb, (int)CSIDL_COMMON_ALTSTARTUP, false);
+            SHGetSpecialFolderPath(IntPtr.Zero, sb, (int)CSIDL_COMMON_STARTUP, false);
             string strFolder = sb.ToString();
             return strFolder;
         }

@@ -349,7 +349,7 @@ namespace secMngServiceUI
                 {
                     return IsProcessExist(oService) ? 1 : 0;
                 }
-                ServiceController myservice = new ServiceController(oService);
+                using (ServiceController myservice = new ServiceController(oService))
                 switch (myservice.Status)
                 {
                     case ServiceControllerStatus.Running:

@@ -177,9 +177,8 @@ namespace secMngServiceUI
                     String currentAppPath = clsGlobal.appPath + @"\secMngService.exe";
                     String newAppPath = clsGlobal.appPath + @"\newSecMngService\secMngService.exe";
 
-                    // When the current exe is missing, isNewerVersion is false and no copy
-                    // happens, so the install uses whatever is already in place.
-                    if (this.isNewerVersion(currentAppPath, newAppPath))
+                    // When the current exe is missing, the staged one is copied in to be installed.
+                    if ((!System.IO.File.Exists(currentAppPath) && System.IO.File.Exists(newAppPath)) || this.isNewerVersion(currentAppPath, newAppPath))
                     {
                         //copy file from /newApp
                         {
@@ -220,12 +219,10 @@ namespace secMngServiceUI
                     {
                         System.Diagnostics.FileVersionInfo newVI = System.Diagnostics.FileVersionInfo.GetVersionInfo(newfName);
 
-                        Int64 newFileVersionInt = 0;
-                        Int64 oldFileVersionInt = 0;
-
-                        newFileVersionInt = newVI.ProductMajorPart * 10000000 + newVI.ProductMinorPart * 10000 + newVI.ProductBuildPart * 10 + newVI.ProductPrivatePart;
-                        oldFileVersionInt = oldVI.ProductMajorPart * 10000000 + oldVI.ProductMinorPart * 10000 + oldVI.ProductBuildPart * 10 + oldVI.ProductPrivatePart;
-                        if (newFileVersionInt > oldFileVersionInt)
+                        // Part by part, so that no part runs into the next (1.0.1.0 is newer than 1.0.0.10).
+                        Version newFileVersion = new Version(newVI.ProductMajorPart, newVI.ProductMinorPart, newVI.ProductBuildPart, newVI.ProductPrivatePart);
+                        Version oldFileVersion = new Version(oldVI.ProductMajorPart, oldVI.ProductMinorPart, oldVI.ProductBuildPart, oldVI.ProductPrivatePart);
+                        if (newFileVersion > oldFileVersion)
                         {
                             bRes = true;
                         }

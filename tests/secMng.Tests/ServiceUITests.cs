@@ -178,6 +178,8 @@ namespace secMng.Tests
             Assert.IsFalse((bool)Call(main, "isNewerVersion", newer, service));
             Assert.IsFalse((bool)Call(main, "isNewerVersion", service, service));
             Assert.IsFalse((bool)Call(main, "isNewerVersion", Path.Combine(Dir, "missing.exe"), newer));
+            string mono = Path.GetDirectoryName(typeof(object).Assembly.Location);
+            Assert.IsTrue((bool)Call(main, "isNewerVersion", Path.Combine(mono, "System.Web.Mvc.dll"), Path.Combine(mono, "System.ServiceModel.Routing.dll")), "3.5.594.0 after 3.0.20107.0");
         }
     }
 }
