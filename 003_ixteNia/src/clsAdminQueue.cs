@@ -138,6 +138,7 @@ namespace ixteNia
                     CreationDate = clsGlobal.oTd(drCurrent["CreationDate"], DateTime.Now);
                     LastUpdateDate = clsGlobal.oTd(drCurrent["LastUpdateDate"], DateTime.Now);
                     info = clsGlobal.oTs(drCurrent["info"]);
+                    info1 = clsGlobal.oTs(drCurrent["info1"]);
 
                     WaitOnCompletion = clsGlobal.oTb(drCurrent["WaitOnCompletion"], false);
                     CmdArguments = clsGlobal.oTs(drCurrent["CmdArguments"]);
@@ -201,9 +202,8 @@ namespace ixteNia
                 //update last-update field
                 drCurrent["LastUpdateDate"] = DateTime.Now;
 
-                // info1 is written but never read in init(), so loading and saving an existing row
-                // replaces the stored info1 with whatever the caller set, an empty string by
-                // default.
+                // init() reads info1 too, so saving a loaded row keeps its flags unless the caller
+                // changed them.
                 drCurrent["info1"] = clsGlobal.sTn(info1);
 
                 drCurrent["WaitOnCompletion"] = WaitOnCompletion;

@@ -486,6 +486,9 @@ namespace ixteNia
         public static bool ftpFile(frmMain oFrmMain)
         {
             bool ret = false;
+            System.IO.FileStream fs = null;
+            System.Net.FtpWebResponse responseFileDownload = null;
+            System.IO.Stream responseStream = null;
             try
             {
                 System.Net.FtpWebRequest requestFileDownload;
@@ -538,17 +541,17 @@ namespace ixteNia
                 }
 
                 long downloadedFileSize = 0;
-                System.IO.FileStream fs;
                 if (File.Exists(targetFileName))
                 {
                     System.IO.FileInfo fileInfo = new System.IO.FileInfo(targetFileName);
                     downloadedFileSize = fileInfo.Length;
                     clsGlobal.logErr("ftpFile - ftp source file size=" + sourceFileSize.ToString()
                            + " target file size=" + downloadedFileSize, targetFileName);
-                    // Start over when the local file is empty or already matches the server size
-                    // from an earlier complete download. Any other length, including one checked
-                    // against an unknown server size, is resumed by appending.
-                    if ((downloadedFileSize == 0) || (((downloadedFileSize == sourceFileSize)) && sourceFileSize > 0))
+                    // Start over when the local file is empty, already matches the server size
+                    // from an earlier complete download, or is longer than the file on the server.
+                    // Any other length, including one checked against an unknown server size, is
+                    // resumed by appending.
+                    if ((downloadedFileSize == 0) || (((downloadedFileSize >= sourceFileSize)) && sourceFileSize > 0))
                     {
                         File.Delete(targetFileName);
                         downloadedFileSize = 0;
@@ -581,8 +584,8 @@ namespace ixteNia
                 // with what is already on disk; zero for a fresh file.
                 requestFileDownload.ContentOffset = downloadedFileSize;
 
-                System.Net.FtpWebResponse responseFileDownload = (System.Net.FtpWebResponse)requestFileDownload.GetResponse();
-                System.IO.Stream responseStream = responseFileDownload.GetResponseStream();
+                responseFileDownload = (System.Net.FtpWebResponse)requestFileDownload.GetResponse();
+                responseStream = responseFileDownload.GetResponseStream();
                 long totalBytesRead = 0;
                 int bufferSize = 2048;
                 byte[] buffer = new byte[bufferSize];
@@ -606,6 +609,9 @@ namespace ixteNia
                 responseStream.Close();
                 fs.Close();
                 responseFileDownload.Close();
+                // A cancelled download is no success: no "Ftp OK" and no folder.
+                if (cancelFtp)
+                    return false;
                 ret = true;
                 MessageBox.Show("Ftp OK", "Ftp OK", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
 
@@ -617,6 +623,10 @@ namespace ixteNia
             }
             catch (Exception ex)
             {
+                // A failed request or a broken transfer must not keep the local file open.
+                if (responseStream != null) responseStream.Close();
+                if (fs != null) fs.Close();
+                if (responseFileDownload != null) responseFileDownload.Close();
                 oFrmMain.LblProgress = "";
                 clsGlobal.logErr("Ftp Error", ex.Message);
                 ret = false;
@@ -646,15 +656,19 @@ namespace ixteNia
             }
             try
             {
-                System.Net.FtpWebResponse responseFileDownload = (System.Net.FtpWebResponse)requestFileSizeDownload.GetResponse();
-                errStr = string.Empty;
-                return responseFileDownload.ContentLength;
+                using (System.Net.FtpWebResponse responseFileDownload = (System.Net.FtpWebResponse)requestFileSizeDownload.GetResponse())
+                {
+                    errStr = string.Empty;
+                    return responseFileDownload.ContentLength;
+                }
             }
             catch (System.Net.WebException ex)
             {
                 clsGlobal.logErr("Get ftp file size1", ex.Message);
                 errStr = ex.Message;
                 System.Net.FtpWebResponse response = (System.Net.FtpWebResponse)ex.Response;
+                // No answer at all (timeout, unknown host, refused connection): no response.
+                if (response == null) return (-2);
                 clsGlobal.logErr("Get ftp file size1 FtpWebResponse", response.StatusDescription);
                 if (response.StatusCode == System.Net.FtpStatusCode.ActionNotTakenFileUnavailable)
                 {
@@ -699,7 +713,8 @@ namespace ixteNia
                 }
                 reader.Close();
                 errStr = string.Empty;
-                string str = (directory[0]);
+                // An empty listing has no size field.
+                string str = (directory.Count > 0 ? directory[0] : "");
                 // Runs of spaces leave empty entries, which the count skips.
                 string[] arr = str.Split(' ');
                 int count = 0;
@@ -710,7 +725,9 @@ namespace ixteNia
                         count++;
                         if (count == 5)
                         {
-                            return Convert.ToInt32(arr[i].Trim());
+                            // Sizes past 2 GB need a long; a field that is no number gives -1.
+                            long size;
+                            return long.TryParse(arr[i].Trim(), out size) ? size : -1;
                         }
                     }
                 }
@@ -721,6 +738,7 @@ namespace ixteNia
                 clsGlobal.logErr("Get ftp file size2", ex.Message);
                 errStr = ex.Message;
                 System.Net.FtpWebResponse response = (System.Net.FtpWebResponse)ex.Response;
+                if (response == null) return (-2);
                 clsGlobal.logErr("Get ftp file size2 FtpWebResponse", response.StatusDescription);
                 if (response.StatusCode == System.Net.FtpStatusCode.ActionNotTakenFileUnavailable)
                 {

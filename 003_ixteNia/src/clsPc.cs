@@ -314,7 +314,8 @@ namespace ixteNia
 
         private string isInDataSet(DataSet oDataSet, string oValue, DataSet oVersionDataSet, int oPcID)
         {
-            if (oDataSet.Tables.Count > 0)
+            // Without a database name or when the query failed there is no data set: "X".
+            if (oDataSet != null && oDataSet.Tables.Count > 0)
             {
                 foreach (DataRow dr in oDataSet.Tables[0].Rows)
                 {
@@ -323,7 +324,7 @@ namespace ixteNia
                     if (clsGlobal.oTs(dr[0]).Trim().ToUpper() == oValue.ToUpper())
                     {
                         string info1str = string.Empty;
-                        if (oVersionDataSet.Tables.Count > 0)
+                        if (oVersionDataSet != null && oVersionDataSet.Tables.Count > 0)
                         {   // Info 1 contains version info
                             if (oPcID > 0)
                             {

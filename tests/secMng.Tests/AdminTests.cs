@@ -468,6 +468,9 @@ namespace secMng.Tests
             using (var boxes = new Boxes())
             using (var cancel = new Timer { Interval = 20 })
             {
+                // A refused login leaves the file free for the next download.
+                FtpSite(form, "admtest.exe", "wrong");
+                Click(form, "cmdTest_Click");
                 FtpSite(form, "admtest.exe");
                 var progress = new List<string>();
                 cancel.Tick += (s, e) =>
@@ -484,7 +487,9 @@ namespace secMng.Tests
 
                 int logged = Log("remoteUpdtManagerLog").Length;
                 Click(form, "cmdTest_Click");
-                Assert.AreEqual(new[] { "Ftp OK", "Ftp OK" }, boxes.Texts);
+                Assert.AreEqual(2, boxes.Texts.Count, "a cancelled download shows no Ftp OK");
+                StringAssert.Contains("(530)", boxes.Texts[0]);
+                Assert.AreEqual("Ftp OK", boxes.Texts[1]);
                 Assert.AreEqual("3000000/3000000", form.LblProgress);
                 CollectionAssert.AreEqual(data, File.ReadAllBytes(target));
                 StringAssert.Contains("target file size=" + partial, Log("remoteUpdtManagerLog").Substring(logged));

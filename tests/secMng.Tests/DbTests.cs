@@ -61,5 +61,26 @@ namespace secMng.Tests
                 Sql("delete from AdminQueue where PcID = @p0 and CmdText = 'dbtest'", pcID);
             }
         }
+
+        [Test]
+        public void AdminQueueStepLoadedByIdKeepsItsFlagsWhenSaved()
+        {
+            int pcID = MyPcID();
+            int id = AddQueueRow(pcID, -1, 6, 4, 0, false);
+            try
+            {
+                Sql("update AdminQueue set Info1=';lock;' where ID=@p0", id);
+                Assert.IsTrue(ixteNia.clsGlobal.reloadParams());
+                var step = new ixteNia.clsAdminQueue();
+                step.init(id, null, null);
+                step.StatusID = 2;
+                step.update();
+                Assert.AreEqual(new object[] { 2, ";lock;" }, Rows("select StatusID, Info1 from AdminQueue where ID = @p0", id).Rows[0].ItemArray);
+            }
+            finally
+            {
+                Sql("delete from AdminQueue where ID = @p0", id);
+            }
+        }
     }
 }
