@@ -17,20 +17,20 @@ Module AsyncShell
 
 
     Private Declare Function OpenProcess Lib "kernel32" ( _
-                        ByVal dwDesiredAccess As Long, _
-                        ByVal bInheritHandle As Long, _
-                        ByVal dwProcessId As Long) As Long
+                        ByVal dwDesiredAccess As Integer, _
+                        ByVal bInheritHandle As Integer, _
+                        ByVal dwProcessId As Integer) As IntPtr
 
     Private Declare Function GetExitCodeProcess Lib "kernel32" ( _
-                        ByVal hProcess As Long, _
-                        ByVal lpExitCode As Long) As Long
+                        ByVal hProcess As IntPtr, _
+                        ByRef lpExitCode As Integer) As Integer
 
     Private Declare Function WaitForSingleObject Lib "kernel32" ( _
-                        ByVal hHandle As Long, _
-                        ByVal dwMilliseconds As Long) As Long
+                        ByVal hHandle As IntPtr, _
+                        ByVal dwMilliseconds As Integer) As Integer
 
     Public Declare Function CloseHandle Lib "Kernel32" ( _
-                        ByVal hObject As Long) As Long
+                        ByVal hObject As IntPtr) As Integer
 
 
     Const PROCESS_ALL_ACCESS = &H1F0FFF
@@ -43,7 +43,7 @@ Module AsyncShell
     Const STILL_ACTIVE = 259
 
 
-    Private Event errortrt(ByVal ErrorNumber As String, ByVal ErrDescription As String, ByVal location As String)
+    Public Event errortrt(ByVal ErrorNumber As String, ByVal ErrDescription As String, ByVal location As String)
 
     Dim ddsErrContext As String
     Dim messageDDSErrContext As String
@@ -65,13 +65,15 @@ Module AsyncShell
     ''' reading the exit code until the process has ended.
     ''' </summary>
     Public Function WaitOnProgram(idProg As Long, Optional WaitDead As Boolean = False) As Long
-        Dim hProgram As Long
-        Dim exitCode As Long
-        Dim lngResult As Long
+        Dim hProgram As IntPtr
+        Dim exitCode As Integer
+        Dim lngResult As Integer
 
         Try
             InitializeErrorContext()
-            hProgram = OpenProcess(PROCESS_ALL_ACCESS, 0&, idProg)
+            hProgram = OpenProcess(PROCESS_ALL_ACCESS, 0, idProg)
+            ' No such process, or no access to it
+            If hProgram = IntPtr.Zero Then Return BasicExitCodes.EXIT_CODE_ERROR
 
             If WaitDead Then
                 ' On a timeout the result is not WAIT_FAILED, so the exit code is read anyway. It
@@ -79,7 +81,7 @@ Module AsyncShell
                 lngResult = WaitForSingleObject(hProgram, 5000)
 
                 If (lngResult = WAIT_FAILED) Then
-                    WaitOnProgram = WAIT_FAILED
+                    exitCode = WAIT_FAILED
                 Else
                     GetExitCodeProcess(hProgram, exitCode)
                 End If
@@ -97,7 +99,7 @@ Module AsyncShell
             CloseHandle(hProgram)
             WaitOnProgram = exitCode
         Catch ex As Exception
-            WaitOnProgram = False
+            WaitOnProgram = BasicExitCodes.EXIT_CODE_ERROR
             ddsErrContext = messageDDSErrContext + System.Reflection.MethodBase.GetCurrentMethod().Name()
             RaiseEvent errortrt(Runtime.InteropServices.Marshal.GetHRForException(ex).ToString(), ex.Message, ddsErrContext)
 

@@ -11,9 +11,10 @@ Public Class CollectionLoop
     Public Function Add(ByVal Key As String, ByVal CtlAddr As Byte, ByVal ModBusFunction As Byte, ByVal TPLCmd As Short, _
         ByVal Length As Short, ByVal maxRetry As Integer, ByVal minSecondError As Integer, ByVal paramValue() As Short, _
         ByVal ReadMemoryOnly As Boolean, ByVal InComError As Boolean, Optional ByVal sKey As String = "") As ClassLoopBuff
-        ' Any failing statement is skipped and execution goes on. For example, a duplicate sKey
-        ' leaves the buffer out of mCol, yet it is still returned and RefCount stays incremented.
+        ' Any failing statement is skipped and execution goes on. A duplicate sKey is refused first:
+        ' nothing is stored or counted, and Nothing is returned.
         On Error Resume Next
+        If Len(sKey) > 0 AndAlso mCol.Contains(sKey) Then Exit Function
         Dim myLoopBuff As New ClassLoopBuff
         Dim myLoopData As ClassLoopData
         Dim i As Integer

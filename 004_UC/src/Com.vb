@@ -6,7 +6,7 @@ Friend Module COM
     ''' Failures in this module are reported through this event with an HRESULT, the message and a
     ''' context string. The function then returns a fallback value instead of throwing.
     ''' </summary>
-    Private Event errortrt(ByVal ErrorNumber As String, ByVal ErrDescription As String, ByVal location As String)
+    Public Event errortrt(ByVal ErrorNumber As String, ByVal ErrDescription As String, ByVal location As String)
 
     Dim weldavikErrContext As String
 

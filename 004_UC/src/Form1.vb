@@ -232,7 +232,7 @@ Public Class Form1
 
     Const NumberOfNets As Short = 4
 
-    Dim UcModbus2 As New UCModbusNet
+    Dim WithEvents UcModbus2 As New UCModbusNet
 
     Dim ucmodbus(4) As UCModbusNet
     ''' <summary>
@@ -251,7 +251,7 @@ Public Class Form1
         UcModbus1.UserControl_InitProperties()
         UcModbus1.NetID = 1
         UcModbus2.NetID = 2
-        UcModbus2.MaxRetry = Me.MaximizeBox
+        UcModbus2.MaxRetry = CInt(txtMaxRetry.Text)
         Dim i As Short
         For i = 1 To NumberOfNets
         Next
@@ -394,7 +394,7 @@ Public Class Form1
     End Sub
 
     Private Sub DebugString(ByVal msg As String)
-        Dim msg2 As String = Format(Now, "yyyy-MM-dd hh-mm-ss") & ":Ed.Net:" & msg
+        Dim msg2 As String = Format(Now, "yyyy-MM-dd HH-mm-ss") & ":Ed.Net:" & msg
         OutputDebugString(msg2)
 
     End Sub
@@ -426,20 +426,20 @@ Public Class Form1
         End If
     End Sub
 
-    Private Sub UcModbus2_dc(ByVal st As String)
+    Private Sub UcModbus2_dc(ByVal st As String) Handles UcModbus2.dc
         SendText("UcModbus2_dc: " & st)
     End Sub
 
-    Private Sub UcModbus2_DebugSent(ByVal st As String)
+    Private Sub UcModbus2_DebugSent(ByVal st As String) Handles UcModbus2.DebugSent
         SendText("UcModbus2_DebugSent: " & st)
     End Sub
 
-    Private Sub UcModbus2_errortrt(ByVal ErrorNumber As String, ByVal ErrDescription As String, ByVal location As String)
+    Private Sub UcModbus2_errortrt(ByVal ErrorNumber As String, ByVal ErrDescription As String, ByVal location As String) Handles UcModbus2.errortrt
         SendText("UcModbus2_errortrt: " & "Error : " & ErrDescription & " location: " & location)
 
     End Sub
 
-    Private Sub UcModbus2_TPLChanged(ByVal Key As String, ByRef Data() As Short)
+    Private Sub UcModbus2_TPLChanged(ByVal Key As String, ByRef Data() As Short) Handles UcModbus2.TPLChanged
         If cbTPLChanged.Checked Then
             Dim l As String
             l = "UcModbus2_TPLChanged: " & "Key : " & Key & " Data: "
@@ -473,7 +473,7 @@ Public Class Form1
             End If
         End If
     End Sub
-    Private Sub UcModbus2_UCDebugInfo(ByVal info As String, ByVal ControllerID As Integer)
+    Private Sub UcModbus2_UCDebugInfo(ByVal info As String, ByVal ControllerID As Integer) Handles UcModbus2.UCDebugInfo
         If Not cbDebugInfo.Checked Then
             Exit Sub
         End If
@@ -612,8 +612,8 @@ Public Class Form1
         End If
     End Sub
 
-    Private Sub UcModbus2_TPLWriteDone(ByVal result As Integer, ByVal MsgDdscomID As String)
-        MessageCollection.Remove(MsgDdscomID)
+    Private Sub UcModbus2_TPLWriteDone(ByVal result As Integer, ByVal MsgDdscomID As String) Handles UcModbus2.TPLWriteDone
+        RemoveFromMSGCollection(MsgDdscomID)
         If cbTPLWriteDone.Checked Then
             SendText("UcModbus2::TPLWriteDone" & " result: " & result & " MsgDdscomID:" & MsgDdscomID & vbCrLf)
         End If

@@ -88,7 +88,7 @@ Module ModuleModBus
                    Alias "CallWindowProcA" _
                   (ByVal lpPrevWndFunc As IntPtr, _
                    ByVal hWnd As IntPtr, _
-                   ByVal Msg As Long, _
+                   ByVal Msg As Integer, _
                    ByVal wParam As Integer, _
                    ByVal lParam As Integer) As IntPtr
 

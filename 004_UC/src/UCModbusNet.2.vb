@@ -362,7 +362,7 @@ Partial Public Class UCModbusNet
     ''' <summary>
     ''' Only the notification message is acted on; all other messages pass through here untouched.
     ''' </summary>
-    Protected Shadows Sub WndProc(ByRef m As System.Windows.Forms.Message)
+    Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
         'WS_NOTIFY is a winsock message
         Dim msg As Int32
         Dim focus As IntPtr
@@ -370,8 +370,8 @@ Partial Public Class UCModbusNet
         Try
             focus = m.HWnd
             msg = m.Msg
-            ' Any other message value is ignored.
-            If msg = &H401 Then
+            ' Any other message value is ignored. Under Mono, WinForms sends &H401 itself (mouse enter).
+            If msg = &H401 And Environment.OSVersion.Platform <> PlatformID.Unix Then
                 'A TCP message was just received
                 currentThId = Thread.CurrentThread.ManagedThreadId
                 DebugString("WndProc ThreadID is " & CStr(currentThId) & vbCrLf, DebugLevelType.Detailed)
@@ -383,6 +383,7 @@ Partial Public Class UCModbusNet
             weldavikErrContext = messageWELDAVIKErrContext & Reflection.MethodBase.GetCurrentMethod().Name
             RaiseEvent errortrt(Runtime.InteropServices.Marshal.GetHRForException(ex).ToString, ex.Message, weldavikErrContext)
         End Try
+        MyBase.WndProc(m)
 
     End Sub
 

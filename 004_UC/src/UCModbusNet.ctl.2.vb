@@ -221,11 +221,10 @@ Partial Public Class UCModbusNet
                 Exit Function
             End If
 
-            ' When neither match has a retry pending, the first match wins only if it sits at
-            ' currentIndex, the request that just answered, otherwise the last match is returned.
-            ' With one match away from currentIndex, retTPlL is still 0, so 0 comes back, the same
-            ' as when nothing matches.
-            If retIndex = currentIndex Then
+            ' When neither match has a retry pending, the first match wins if it sits at
+            ' currentIndex, the request that just answered, or if it is the only one; otherwise the
+            ' last match is returned. 0 comes back only when nothing matches.
+            If retIndex = currentIndex Or TplTPLIndex = 0 Then
                 GetLoopPosition = retTpl
             Else
                 GetLoopPosition = retTPlL

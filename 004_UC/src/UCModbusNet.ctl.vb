@@ -322,8 +322,7 @@ skip2:
         DebugString("ToSend thread ID " & ToSendThreadID & " has ended" & vbCrLf, DebugLevelType.Functional)
         ToSendMutex = Nothing
 
-        ex = New Exception
-
+        'A normal end: completed without an error
         CompletionMethod(ex, TaskCanceled(ToSendasyncOp.UserSuppliedState), _
             ToSendasyncOp, onToSendCompletedDelegate)
         Exit Sub

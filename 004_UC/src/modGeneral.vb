@@ -25,7 +25,7 @@ Public Module modGeneral
     Declare Sub Sleep Lib "kernel32" (ByVal dwMilliseconds As Integer)
     Declare Function timeBeginPeriod Lib "winmm.dll" (ByVal uPeriod As Long) As Long
 
-    Private Event errortrt(ByVal ErrorNumber As String, ByVal ErrDescription As String, ByVal location As String)
+    Public Event errortrt(ByVal ErrorNumber As String, ByVal ErrDescription As String, ByVal location As String)
 
     Dim ddsErrContext As String
     Dim messageDDSErrContext As String

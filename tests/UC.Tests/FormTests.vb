@@ -36,7 +36,7 @@ Public Class FormTests
 
     <Test>
     Public Sub M1_TwoNetworksAreInitialisedAndTheFirstIsSelected()
-        Dim second = CType(GetType(Form1).GetField("UcModbus2", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), UCModbusNet)
+        Dim second = CType(GetType(Form1).GetProperty("UcModbus2", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), UCModbusNet)
         Assert.AreSame(f.UcModbus1, Net)
         Assert.AreEqual(1, f.UcModbus1.NetID)
         Assert.AreEqual(2, second.NetID)
@@ -46,6 +46,8 @@ Public Class FormTests
         Click(f.Button1)
         Assert.AreEqual("Connected", Ask(Function() f.Label7.Text))
         Assert.AreEqual({&H70S}, Read(2, 130, 1))
+        Click(f.Button3)
+        WaitForNoMessage()
     End Sub
 
     <Test>

@@ -13,7 +13,10 @@ Public Class HelperTests
         Assert.AreEqual(0, COM.Hex2Dec("  "))
         Assert.AreEqual("FF", COM.Dec2Hex("255"))
         Assert.AreEqual("100000000", COM.Dec2Hex("4294967296"), "ten digits and more: quotient and remainder by 16")
+        Dim errors As New List(Of String)
+        AddHandler COM.errortrt, Sub(n As String, d As String, l As String) errors.Add(l)
         Assert.IsNull(COM.Dec2Hex("abc"))
+        StringAssert.EndsWith("Dec2Hex", errors.Single(), "the error reaches errortrt")
         Assert.AreEqual("A", COM.Ascii("41"))
     End Sub
 
@@ -53,6 +56,10 @@ Public Class HelperTests
     <Test>
     Public Sub BytesAndByteStrings()
         Dim buffer(1) As Byte
+        Dim errors As New List(Of String)
+        AddHandler modGeneral.errortrt, Sub(n As String, d As String, l As String) errors.Add(l)
+        Assert.AreEqual(0, ByteStr2Byte("0AFF01", buffer), "the buffer is too short")
+        StringAssert.EndsWith("ByteStr2Byte", errors.Single(), "the error reaches errortrt")
         Assert.AreEqual("0AFF", Byte2ByteStr(New Byte() {&HA, &HFF}))
         Assert.AreEqual("0AFF", Byte2ByteStr(New Byte() {&HA, &HFF, 1}, 1), "length is the last index")
         Assert.AreEqual(4, ByteStr2Byte("0AFF", buffer))
@@ -70,7 +77,10 @@ Public Class HelperTests
     <Test>
     Public Sub DatesAndNulls()
         Assert.AreEqual(#1/2/2024 10:00:30 AM#, Str2Date("2024-01-02 10:00:30"))
+        Dim errors As New List(Of String)
+        AddHandler modGeneral.errortrt, Sub(n As String, d As String, l As String) errors.Add(l)
         Assert.AreEqual(New Date, Str2Date("no date"), "no exception, the empty date")
+        StringAssert.EndsWith("Str2Date", errors.Single(), "the error reaches errortrt")
         Assert.AreEqual(CStr(0.5), Date2Str(#12/30/1899 12:00:00 PM#), "OLE Automation day count")
         Assert.AreEqual(#1/2/2024 10:00:30 AM#, Str2Date(Date2Str(#1/2/2024 10:00:30 AM#)), "read back")
         Assert.AreEqual(30, StrCmpDate("2024-01-02 10:00:30", "2024-01-02 10:00:00"))
@@ -81,6 +91,15 @@ Public Class HelperTests
         Assert.AreEqual(1, IIfTrue(True))
         Assert.IsTrue(IsInt("2.5"), "CInt rounds")
         Assert.IsFalse(IsInt("x"))
+    End Sub
+
+    <Test>
+    Public Sub WaitOnProgramWaitsForTheProgramToEnd()
+        Dim program = Process.Start("sleep", "1")
+        Dim t0 = Now
+        Assert.AreEqual(0, AsyncShell.WaitOnProgram(program.Id))
+        Assert.GreaterOrEqual((Now - t0).TotalSeconds, 0.8)
+        Assert.AreEqual(-1, AsyncShell.WaitOnProgram(program.Id), "no such process any more")
     End Sub
 
     <Test>
