@@ -463,12 +463,13 @@ namespace secMng.Tests
             new Random(7).NextBytes(data);
             File.WriteAllBytes(Path.Combine(FtpRoot, "admtest.exe"), data);
             string target = Path.Combine(Dir, "ftpTest", "admtest.exe");
-            File.Delete(target);
+            Directory.CreateDirectory(Path.GetDirectoryName(target));
+            File.WriteAllBytes(target, data.Take(1000).ToArray());
             using (var form = Open())
             using (var boxes = new Boxes())
             using (var cancel = new Timer { Interval = 20 })
             {
-                // A refused login leaves the file free for the next download.
+                // A refused login leaves the partial file free for the next download.
                 FtpSite(form, "admtest.exe", "wrong");
                 Click(form, "cmdTest_Click");
                 FtpSite(form, "admtest.exe");

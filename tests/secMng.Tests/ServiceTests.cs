@@ -123,9 +123,11 @@ namespace secMng.Tests
             Assert.IsTrue(File.Exists(Path.Combine(Dir, "serviceQueueIn", "filesDone", "servicetest3_Failed.Done")));
 
             // A file without a command fails too, and no longer holds the queue.
+            string done = Path.Combine(Dir, "serviceQueueIn", "filesDone", "servicetest4_Failed.Done");
+            File.Delete(done);
             QueueFile("serviceTest4.toDo", "\r\n\r\n", 11);
             Tick();
-            Assert.IsTrue(File.Exists(Path.Combine(Dir, "serviceQueueIn", "filesDone", "servicetest4_Failed.Done")));
+            Assert.IsTrue(File.Exists(done));
         }
 
         [Test]
