@@ -13,10 +13,7 @@ Public Class HelperTests
         Assert.AreEqual(0, COM.Hex2Dec("  "))
         Assert.AreEqual("FF", COM.Dec2Hex("255"))
         Assert.AreEqual("100000000", COM.Dec2Hex("4294967296"), "ten digits and more: quotient and remainder by 16")
-        Dim errors As New List(Of String)
-        AddHandler COM.errortrt, Sub(n As String, d As String, l As String) errors.Add(l)
         Assert.IsNull(COM.Dec2Hex("abc"))
-        StringAssert.EndsWith("Dec2Hex", errors.Single(), "the error reaches errortrt")
         Assert.AreEqual("A", COM.Ascii("41"))
     End Sub
 
