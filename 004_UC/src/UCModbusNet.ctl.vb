@@ -317,13 +317,12 @@ skip2:
 
         Loop
 
-        Dim ex As Exception = Nothing
         ToSendNumber -= 1
         DebugString("ToSend thread ID " & ToSendThreadID & " has ended" & vbCrLf, DebugLevelType.Functional)
         ToSendMutex = Nothing
 
         'A normal end: completed without an error
-        CompletionMethod(ex, TaskCanceled(ToSendasyncOp.UserSuppliedState), _
+        CompletionMethod(Nothing, TaskCanceled(ToSendasyncOp.UserSuppliedState), _
             ToSendasyncOp, onToSendCompletedDelegate)
         Exit Sub
 

@@ -91,8 +91,10 @@ namespace secMng.Tests
             string lsa = Path.Combine(Dir, "lsa");
             Environment.SetEnvironmentVariable("WIN32_LSA_DIR", lsa);
             var action = new Svc.clsAction();
-            foreach (var field in new[] { Tuple.Create("WinU", (object)"someone"), Tuple.Create("WinP", (object)"secret"), Tuple.Create("AutoLogin", (object)true) })
-                typeof(Svc.clsAction).GetField(field.Item1, System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).SetValue(action, field.Item2);
+            Action<string, object> set = (name, value) => typeof(Svc.clsAction).GetField(name, System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).SetValue(action, value);
+            set("WinU", "someone");
+            set("WinP", "secret");
+            set("AutoLogin", true);
             Call(action, "regAutoLogon");
             RegistryKey winlogon = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon");
             Assert.AreEqual("1", winlogon.GetValue("AutoAdminLogon"));
