@@ -150,7 +150,9 @@ namespace secMng.Tests
         [Test]
         public void WatchdogStartsAStoppedServiceAndLeavesARunningOne()
         {
-            Assert.IsTrue(WaitFor(() => !UI.clsGlobal.IsProcessExist("secMngService"), 20));
+            // A host that the test before started comes up late (mono-service's script puts it in the
+            // background): none may be seen for two seconds.
+            Assert.IsTrue(WaitFor(() => !UI.clsGlobal.IsProcessExist("secMngService") && !WaitFor(() => UI.clsGlobal.IsProcessExist("secMngService"), 2), 30));
             string lockFile = Path.Combine(Path.GetTempPath(), "secMngService.lock");
             File.WriteAllText(lockFile, "99999");
             var main = new UI.clsMain();
