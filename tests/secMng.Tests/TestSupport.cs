@@ -127,7 +127,10 @@ namespace secMng.Tests
             string setup = Path.Combine(Dir, "setupTest.exe");
             Directory.CreateDirectory(Path.GetDirectoryName(exe));
             if (exe != setup) File.Copy(setup, exe, true);
-            return Process.Start(new ProcessStartInfo("mono", exe + " /HOLD") { UseShellExecute = false, WorkingDirectory = Path.GetTempPath() });
+            Process p = Process.Start(new ProcessStartInfo("mono", exe + " /HOLD") { UseShellExecute = false, WorkingDirectory = Path.GetTempPath() });
+            // Seen by the programs' lookups only once its command line names the exe.
+            WaitFor(() => File.ReadAllText("/proc/" + p.Id + "/cmdline").Contains(exe), 10);
+            return p;
         }
 
         /// <summary>SIGTERM (or another signal), as the service host is told to stop.</summary>
