@@ -74,14 +74,14 @@ namespace secMngService
         /// </summary>
         public static string getLogErrFileName()
         {
-            string logPart = string.Empty;
-            logPart = appPath + "\\Log";
-            if (!Directory.Exists(logPart))
+            string logPath = string.Empty;
+            logPath = appPath + "\\Log";
+            if (!Directory.Exists(logPath))
             {
-                Directory.CreateDirectory(logPart);
+                Directory.CreateDirectory(logPath);
             }
-            logPart = logPart + "\\secMngServiceLog_" + DateTime.Now.Year.ToString() + "_" + DateTime.Now.Month.ToString() + "_" + DateTime.Now.Day.ToString() + ".txt";
-            return logPart;
+            logPath = logPath + "\\secMngServiceLog_" + DateTime.Now.Year.ToString() + "_" + DateTime.Now.Month.ToString() + "_" + DateTime.Now.Day.ToString() + ".txt";
+            return logPath;
         }
         /// <summary>
         /// A new daily file starts with a timestamp and a version header. All errors are swallowed,
@@ -91,11 +91,11 @@ namespace secMngService
         {
             try
             {
-                string logPart = string.Empty;
-                logPart = getLogErrFileName();
-                if (File.Exists(logPart))
+                string logPath = string.Empty;
+                logPath = getLogErrFileName();
+                if (File.Exists(logPath))
                 {
-                    using (StreamWriter sw = new StreamWriter(logPart, true))
+                    using (StreamWriter sw = new StreamWriter(logPath, true))
                     {
                         string s = string.Empty;
                         s = DateTime.Now.ToString() + "  ActionID="+currentActionID.ToString()+" " + strMain + " -- " + strSecondary;
@@ -104,7 +104,7 @@ namespace secMngService
                 }
                 else
                 {
-                    using (StreamWriter sw = new StreamWriter(logPart))
+                    using (StreamWriter sw = new StreamWriter(logPath))
                     {
                         string s = string.Empty;
                         DateTime sNow = DateTime.Now;
