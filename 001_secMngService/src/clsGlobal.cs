@@ -293,14 +293,14 @@ namespace secMngService
             //first request
             try
             {
-                System.Data.DataSet curActionDataSet = null;
+                System.Data.DataSet pcDataSet = null;
                 // The PC row is matched by machine name, with quotes doubled for the SQL literal.
                 string query = "select ID from PC where PC_Name='" + getMyName().Replace("'", "''") + "'";
                 clsDB oDB = new clsDB();
-                curActionDataSet = oDB.getDataSetBySql(query);
-                if (curActionDataSet.Tables.Count > 0 && curActionDataSet.Tables[0].Rows.Count > 0)
+                pcDataSet = oDB.getDataSetBySql(query);
+                if (pcDataSet.Tables.Count > 0 && pcDataSet.Tables[0].Rows.Count > 0)
                 {
-                    resPcID = oTi(curActionDataSet.Tables[0].Rows[0]["ID"]);
+                    resPcID = oTi(pcDataSet.Tables[0].Rows[0]["ID"]);
                     pcID = resPcID;
                     return pcID;
                 }
