@@ -264,9 +264,9 @@ namespace secMngService
             bool ret = false;
             try
             {
-                string msg = @"serviceUI" + System.DateTime.Now.Ticks.ToString() + @".toDo";
-                msg = clsGlobal.queuePathUI + @"\" + msg;
-                clsGlobal.logErr("Write file to UI queue", msg);
+                string fileName = @"serviceUI" + System.DateTime.Now.Ticks.ToString() + @".toDo";
+                fileName = clsGlobal.queuePathUI + @"\" + fileName;
+                clsGlobal.logErr("Write file to UI queue", fileName);
 
                 if (!Directory.Exists(clsGlobal.queuePathUI)) { Directory.CreateDirectory(clsGlobal.queuePathUI); }
                 DataSet acDataSetUI = acDataSet.Copy();
@@ -275,7 +275,7 @@ namespace secMngService
                     acDataSetUI.Tables[0].Columns.Remove("Info");
                     acDataSetUI.Tables[0].Columns.Remove("Info2");
                 }
-                acDataSetUI.WriteXml(msg);
+                acDataSetUI.WriteXml(fileName);
                 runOnStartupByRegistry(true);
                 ret = true;
             }
