@@ -1121,14 +1121,14 @@ namespace secMngService
 
             string strLogErrFileName = clsGlobal.getLogErrFileName();
 
-            int samplePerMin = paramValueFromString("log", 25);
-            Info = getTextLastLines(strLogErrFileName, samplePerMin);
+            int numOfLines = paramValueFromString("log", 25);
+            Info = getTextLastLines(strLogErrFileName, numOfLines);
             if (actionID == Convert.ToInt32(clsGlobal.Action.InstallNewVersion))
             {
                 string strShortLogName = clsGlobal.appPath + @"\Log\setupShortLog.txt";
-                ShortInfo = getTextLastLines(strShortLogName, samplePerMin);
+                ShortInfo = getTextLastLines(strShortLogName, numOfLines);
                 string fileName = clsGlobal.getInstallLogFileName(strShortLogName);
-                Info2 = getTextLastLines(fileName, samplePerMin);
+                Info2 = getTextLastLines(fileName, numOfLines);
             }
 
             update();
