@@ -810,14 +810,14 @@ namespace secMngService
         private bool waitExeToShutDown(string exeName)
         {
             bool ret = false;
-            int nGraceMinutes = 300;
+            int limitToWaitInSeconds = 300;
             try
             {
                 DateTime dtStart = DateTime.Now;
                 while (IsProcessExist(exeName))
                 {
                     Thread.Sleep(500);
-                    if (clsGlobal.DateDiff(dtStart, DateTime.Now) > nGraceMinutes)
+                    if (clsGlobal.DateDiff(dtStart, DateTime.Now) > limitToWaitInSeconds)
                     {
                         return false;
                     }
