@@ -1227,11 +1227,11 @@ namespace secMngService
             if (drCurrent != null)
             {
                 drCurrent.BeginEdit();
-                drCurrent["StatusID"] = Convert.ToInt32(StatusID);
+                drCurrent["StatusID"] = StatusID;
                 drCurrent["ShortInfo"] = clsGlobal.sTn(ShortInfo);
                 drCurrent["Info"] = clsGlobal.sTn(Info);
                 drCurrent["Info2"] = clsGlobal.sTn(Info2);
-                drCurrent["RetryCount"] = Convert.ToInt32(RetryCount);
+                drCurrent["RetryCount"] = RetryCount;
                 drCurrent["LastUpdateDate"] = DateTime.Now;
                 drCurrent.EndEdit();
 

@@ -445,7 +445,7 @@ namespace secMngService
         /// </summary>
         public static double DateDiff(DateTime fromDate, DateTime toDate)
         {
-            return Math.Abs(Convert.ToDouble(toDate.Subtract(fromDate).TotalSeconds));
+            return Math.Abs(toDate.Subtract(fromDate).TotalSeconds);
         }
         /// <summary>
         /// Reads the "tmpDir=" line, drops its last path segment, and returns today's newest "Setup

@@ -79,7 +79,7 @@ namespace secMngService
             if (drCurrent != null)
             {
                 drCurrent.BeginEdit();
-                drCurrent["ID"] = Convert.ToInt32(ID);
+                drCurrent["ID"] = ID;
                 // Empty strings are stored as NULL.
                 drCurrent["Descr"] = clsGlobal.sTn(DescrStr);
                 drCurrent["Value"] = clsGlobal.sTn(ValueStr);

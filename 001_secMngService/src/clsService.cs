@@ -140,7 +140,7 @@ namespace secMngService
                         // After an action has run, poll again in one minute. When there is none,
                         // go back to the configured interval. If init fails, the interval is left
                         // unchanged.
-                        serviceTimer.Interval = Convert.ToInt32(1 * 60 * 1000);
+                        serviceTimer.Interval = 1 * 60 * 1000;
                     }
                     else
                     {
@@ -152,7 +152,7 @@ namespace secMngService
             catch (Exception ex)
             {
                 // After any failure, retry in one minute.
-                serviceTimer.Interval = Convert.ToInt32(1 * 60 * 1000);
+                serviceTimer.Interval = 1 * 60 * 1000;
                 serviceTimer.Enabled = true;
                 clsGlobal.logErr("ERROR TimerEvent", ex.Message);
                 clsGlobal.logErr("StackTrace", ex.StackTrace);
