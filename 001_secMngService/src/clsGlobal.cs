@@ -507,7 +507,7 @@ namespace secMngService
             bool res = false;
             try
             {
-                clsRegistry oRegistry = new clsRegistry(3);
+                clsRegistry oRegistry = new clsRegistry((int)clsRegistry.RegistryType.LocalMachine_SoftwareMicrosoftWindowsNTCurrentVersionWinlogon);
                 oRegistry.key = "DefaultPassword";
                 oRegistry.value = string.Empty; ;
                 oRegistry.write();

@@ -198,7 +198,7 @@ namespace secMngService
                         DateTime lastModifiTime = System.IO.File.GetLastWriteTime(fileFullName);
                         // The file must be unchanged for 600 seconds (ten minutes) before it is
                         // run. A file without a command fails like an unknown command.
-                        if (clsGlobal.DateDiff(lastModifiTime, DateTime.Now) > 600)
+                        if (clsGlobal.DateDiff(lastModifiTime, DateTime.Now) > tenMinInSec)
                         {
                             //commands:
                             //deleteAutoLogon
