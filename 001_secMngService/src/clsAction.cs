@@ -264,9 +264,9 @@ namespace secMngService
             bool ret = false;
             try
             {
-                string msg = @"serviceUI" + System.DateTime.Now.Ticks.ToString() + @".toDo";
-                msg = clsGlobal.queuePathUI + @"\" + msg;
-                clsGlobal.logErr("Write file to UI queue", msg);
+                string fileName = @"serviceUI" + System.DateTime.Now.Ticks.ToString() + @".toDo";
+                fileName = clsGlobal.queuePathUI + @"\" + fileName;
+                clsGlobal.logErr("Write file to UI queue", fileName);
 
                 if (!Directory.Exists(clsGlobal.queuePathUI)) { Directory.CreateDirectory(clsGlobal.queuePathUI); }
                 DataSet acDataSetUI = acDataSet.Copy();
@@ -275,7 +275,7 @@ namespace secMngService
                     acDataSetUI.Tables[0].Columns.Remove("Info");
                     acDataSetUI.Tables[0].Columns.Remove("Info2");
                 }
-                acDataSetUI.WriteXml(msg);
+                acDataSetUI.WriteXml(fileName);
                 runOnStartupByRegistry(true);
                 ret = true;
             }
@@ -810,14 +810,14 @@ namespace secMngService
         private bool waitExeToShutDown(string exeName)
         {
             bool ret = false;
-            int nGraceMinutes = 300;
+            int limitToWaitInSeconds = 300;
             try
             {
                 DateTime dtStart = DateTime.Now;
                 while (IsProcessExist(exeName))
                 {
                     Thread.Sleep(500);
-                    if (clsGlobal.DateDiff(dtStart, DateTime.Now) > nGraceMinutes)
+                    if (clsGlobal.DateDiff(dtStart, DateTime.Now) > limitToWaitInSeconds)
                     {
                         return false;
                     }
@@ -1121,14 +1121,14 @@ namespace secMngService
 
             string strLogErrFileName = clsGlobal.getLogErrFileName();
 
-            int samplePerMin = paramValueFromString("log", 25);
-            Info = getTextLastLines(strLogErrFileName, samplePerMin);
+            int numOfLines = paramValueFromString("log", 25);
+            Info = getTextLastLines(strLogErrFileName, numOfLines);
             if (actionID == Convert.ToInt32(clsGlobal.Action.InstallNewVersion))
             {
                 string strShortLogName = clsGlobal.appPath + @"\Log\setupShortLog.txt";
-                ShortInfo = getTextLastLines(strShortLogName, samplePerMin);
+                ShortInfo = getTextLastLines(strShortLogName, numOfLines);
                 string fileName = clsGlobal.getInstallLogFileName(strShortLogName);
-                Info2 = getTextLastLines(fileName, samplePerMin);
+                Info2 = getTextLastLines(fileName, numOfLines);
             }
 
             update();
@@ -1227,11 +1227,11 @@ namespace secMngService
             if (drCurrent != null)
             {
                 drCurrent.BeginEdit();
-                drCurrent["StatusID"] = Convert.ToInt32(StatusID);
+                drCurrent["StatusID"] = StatusID;
                 drCurrent["ShortInfo"] = clsGlobal.sTn(ShortInfo);
                 drCurrent["Info"] = clsGlobal.sTn(Info);
                 drCurrent["Info2"] = clsGlobal.sTn(Info2);
-                drCurrent["RetryCount"] = Convert.ToInt32(RetryCount);
+                drCurrent["RetryCount"] = RetryCount;
                 drCurrent["LastUpdateDate"] = DateTime.Now;
                 drCurrent.EndEdit();
 

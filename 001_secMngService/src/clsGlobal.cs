@@ -74,14 +74,14 @@ namespace secMngService
         /// </summary>
         public static string getLogErrFileName()
         {
-            string logPart = string.Empty;
-            logPart = appPath + "\\Log";
-            if (!Directory.Exists(logPart))
+            string logPath = string.Empty;
+            logPath = appPath + "\\Log";
+            if (!Directory.Exists(logPath))
             {
-                Directory.CreateDirectory(logPart);
+                Directory.CreateDirectory(logPath);
             }
-            logPart = logPart + "\\secMngServiceLog_" + DateTime.Now.Year.ToString() + "_" + DateTime.Now.Month.ToString() + "_" + DateTime.Now.Day.ToString() + ".txt";
-            return logPart;
+            logPath = logPath + "\\secMngServiceLog_" + DateTime.Now.Year.ToString() + "_" + DateTime.Now.Month.ToString() + "_" + DateTime.Now.Day.ToString() + ".txt";
+            return logPath;
         }
         /// <summary>
         /// A new daily file starts with a timestamp and a version header. All errors are swallowed,
@@ -91,11 +91,11 @@ namespace secMngService
         {
             try
             {
-                string logPart = string.Empty;
-                logPart = getLogErrFileName();
-                if (File.Exists(logPart))
+                string logPath = string.Empty;
+                logPath = getLogErrFileName();
+                if (File.Exists(logPath))
                 {
-                    using (StreamWriter sw = new StreamWriter(logPart, true))
+                    using (StreamWriter sw = new StreamWriter(logPath, true))
                     {
                         string s = string.Empty;
                         s = DateTime.Now.ToString() + "  ActionID="+currentActionID.ToString()+" " + strMain + " -- " + strSecondary;
@@ -104,7 +104,7 @@ namespace secMngService
                 }
                 else
                 {
-                    using (StreamWriter sw = new StreamWriter(logPart))
+                    using (StreamWriter sw = new StreamWriter(logPath))
                     {
                         string s = string.Empty;
                         DateTime sNow = DateTime.Now;
@@ -293,14 +293,14 @@ namespace secMngService
             //first request
             try
             {
-                System.Data.DataSet curActionDataSet = null;
+                System.Data.DataSet pcDataSet = null;
                 // The PC row is matched by machine name, with quotes doubled for the SQL literal.
                 string query = "select ID from PC where PC_Name='" + getMyName().Replace("'", "''") + "'";
                 clsDB oDB = new clsDB();
-                curActionDataSet = oDB.getDataSetBySql(query);
-                if (curActionDataSet.Tables.Count > 0 && curActionDataSet.Tables[0].Rows.Count > 0)
+                pcDataSet = oDB.getDataSetBySql(query);
+                if (pcDataSet.Tables.Count > 0 && pcDataSet.Tables[0].Rows.Count > 0)
                 {
-                    resPcID = oTi(curActionDataSet.Tables[0].Rows[0]["ID"]);
+                    resPcID = oTi(pcDataSet.Tables[0].Rows[0]["ID"]);
                     pcID = resPcID;
                     return pcID;
                 }
@@ -445,7 +445,7 @@ namespace secMngService
         /// </summary>
         public static double DateDiff(DateTime fromDate, DateTime toDate)
         {
-            return Math.Abs(Convert.ToDouble(toDate.Subtract(fromDate).TotalSeconds));
+            return Math.Abs(toDate.Subtract(fromDate).TotalSeconds);
         }
         /// <summary>
         /// Reads the "tmpDir=" line, drops its last path segment, and returns today's newest "Setup
@@ -507,7 +507,7 @@ namespace secMngService
             bool res = false;
             try
             {
-                clsRegistry oRegistry = new clsRegistry(3);
+                clsRegistry oRegistry = new clsRegistry((int)clsRegistry.RegistryType.LocalMachine_SoftwareMicrosoftWindowsNTCurrentVersionWinlogon);
                 oRegistry.key = "DefaultPassword";
                 oRegistry.value = string.Empty; ;
                 oRegistry.write();

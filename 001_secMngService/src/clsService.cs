@@ -140,7 +140,7 @@ namespace secMngService
                         // After an action has run, poll again in one minute. When there is none,
                         // go back to the configured interval. If init fails, the interval is left
                         // unchanged.
-                        serviceTimer.Interval = Convert.ToInt32(1 * 60 * 1000);
+                        serviceTimer.Interval = 1 * 60 * 1000;
                     }
                     else
                     {
@@ -152,7 +152,7 @@ namespace secMngService
             catch (Exception ex)
             {
                 // After any failure, retry in one minute.
-                serviceTimer.Interval = Convert.ToInt32(1 * 60 * 1000);
+                serviceTimer.Interval = 1 * 60 * 1000;
                 serviceTimer.Enabled = true;
                 clsGlobal.logErr("ERROR TimerEvent", ex.Message);
                 clsGlobal.logErr("StackTrace", ex.StackTrace);
@@ -198,7 +198,7 @@ namespace secMngService
                         DateTime lastModifiTime = System.IO.File.GetLastWriteTime(fileFullName);
                         // The file must be unchanged for 600 seconds (ten minutes) before it is
                         // run. A file without a command fails like an unknown command.
-                        if (clsGlobal.DateDiff(lastModifiTime, DateTime.Now) > 600)
+                        if (clsGlobal.DateDiff(lastModifiTime, DateTime.Now) > tenMinInSec)
                         {
                             //commands:
                             //deleteAutoLogon
