@@ -286,14 +286,14 @@ namespace secMngServiceUI
                 DirectoryInfo TheFolder = new DirectoryInfo(clsGlobal.queuePath);
                 if (TheFolder.GetFiles("serviceUI*.toDo").Any())
                 {                
-                    string Pnd = TheFolder.GetFiles("serviceUI*.toDo")
+                    string nextFileName = TheFolder.GetFiles("serviceUI*.toDo")
                         .OrderBy(f => f.LastAccessTime)
                           .First().Name;
 
-                    if (Pnd.Length > 0)
+                    if (nextFileName.Length > 0)
                     {
-                        FileOfActionToExecute = Pnd;
-                        FullFileOfActionToExecute = clsGlobal.queuePath + "\\" + Pnd;
+                        FileOfActionToExecute = nextFileName;
+                        FullFileOfActionToExecute = clsGlobal.queuePath + "\\" + nextFileName;
 
                         DataSet ds = new DataSet();
                         ds.ReadXml(FullFileOfActionToExecute);
