@@ -457,7 +457,7 @@ namespace secMngServiceUI
 
         private bool waitExeToShutDown(string exeName)
         {
-            bool bos = false;
+            bool res = false;
             int limitToWaitInSeconds = 60 * 3;  //3 minutes
             try
             {
@@ -471,13 +471,13 @@ namespace secMngServiceUI
                         return false; 
                     }                   
                 } 
-                bos = true; 
+                res = true; 
             }
             catch (Exception ex)
             {
                 clsGlobal.logErr("ERROR waitExeToShutDown", ex.Message);
             }
-            return bos;
+            return res;
         }
     }
 
