@@ -58,8 +58,7 @@ namespace secMngServiceUI
                     {
                         String formattedLine = String.Empty;
 
-                        DateTime ics = DateTime.Now;
-                        formattedLine = ics.ToString();
+                        formattedLine = DateTime.Now.ToString();
                         w.WriteLine(formattedLine);
 
                         formattedLine = "secMngServiceUI ver:" + System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString();
