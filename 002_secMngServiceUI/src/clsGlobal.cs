@@ -242,13 +242,13 @@ namespace secMngServiceUI
         /// </summary>
         public static void IsProcessExistThenKill(String exeName)
         {
-            int currentPcId = System.Diagnostics.Process.GetCurrentProcess().Id;
+            int currentProcessId = System.Diagnostics.Process.GetCurrentProcess().Id;
             System.Diagnostics.Process[] pName = System.Diagnostics.Process.GetProcesses();
             foreach (System.Diagnostics.Process p in pName)
             {
                 if (isProcessOf(p, exeName))
                 {
-                    if (p.Id != currentPcId)
+                    if (p.Id != currentProcessId)
                     {
                         clsGlobal.logErr("Kill", p.ProcessName);
                         p.Kill();
