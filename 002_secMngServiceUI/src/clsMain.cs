@@ -97,7 +97,7 @@ namespace secMngServiceUI
         private void runEvery()
         {
             //RUN ONLY ONCE EVERY 10 MINUTE
-            if (clsGlobal.DateDiff(clsGlobal.runOnceBeginDate, DateTime.Now) <= 600)
+            if (clsGlobal.DateDiff(clsGlobal.runOnceBeginDate, DateTime.Now) <= tenMinInSec)
             {
                 return;
             }
