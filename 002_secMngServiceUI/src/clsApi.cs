@@ -23,7 +23,7 @@ namespace secMngServiceUI
             StringBuilder sb = new StringBuilder(260);
             // The return value is ignored, so a failed lookup yields an empty string rather than
             // an error.
-            SHGetSpecialFolderPath(IntPtr.Zero, sb, (int)CSIDL_COMMON_STARTUP, false);
+            SHGetSpecialFolderPath(IntPtr.Zero, sb, CSIDL_COMMON_STARTUP, false);
             string strFolder = sb.ToString();
             return strFolder;
         }
