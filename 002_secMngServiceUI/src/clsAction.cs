@@ -286,14 +286,14 @@ namespace secMngServiceUI
                 DirectoryInfo TheFolder = new DirectoryInfo(clsGlobal.queuePath);
                 if (TheFolder.GetFiles("serviceUI*.toDo").Any())
                 {                
-                    string Pnd = TheFolder.GetFiles("serviceUI*.toDo")
+                    string nextFileName = TheFolder.GetFiles("serviceUI*.toDo")
                         .OrderBy(f => f.LastAccessTime)
                           .First().Name;
 
-                    if (Pnd.Length > 0)
+                    if (nextFileName.Length > 0)
                     {
-                        FileOfActionToExecute = Pnd;
-                        FullFileOfActionToExecute = clsGlobal.queuePath + "\\" + Pnd;
+                        FileOfActionToExecute = nextFileName;
+                        FullFileOfActionToExecute = clsGlobal.queuePath + "\\" + nextFileName;
 
                         DataSet ds = new DataSet();
                         ds.ReadXml(FullFileOfActionToExecute);
@@ -457,7 +457,7 @@ namespace secMngServiceUI
 
         private bool waitExeToShutDown(string exeName)
         {
-            bool bos = false;
+            bool res = false;
             int limitToWaitInSeconds = 60 * 3;  //3 minutes
             try
             {
@@ -471,13 +471,13 @@ namespace secMngServiceUI
                         return false; 
                     }                   
                 } 
-                bos = true; 
+                res = true; 
             }
             catch (Exception ex)
             {
                 clsGlobal.logErr("ERROR waitExeToShutDown", ex.Message);
             }
-            return bos;
+            return res;
         }
     }
 

@@ -58,8 +58,7 @@ namespace secMngServiceUI
                     {
                         String formattedLine = String.Empty;
 
-                        DateTime ics = DateTime.Now;
-                        formattedLine = ics.ToString();
+                        formattedLine = DateTime.Now.ToString();
                         w.WriteLine(formattedLine);
 
                         formattedLine = "secMngServiceUI ver:" + System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString();
@@ -243,13 +242,13 @@ namespace secMngServiceUI
         /// </summary>
         public static void IsProcessExistThenKill(String exeName)
         {
-            int currentPcId = System.Diagnostics.Process.GetCurrentProcess().Id;
+            int currentProcessId = System.Diagnostics.Process.GetCurrentProcess().Id;
             System.Diagnostics.Process[] pName = System.Diagnostics.Process.GetProcesses();
             foreach (System.Diagnostics.Process p in pName)
             {
                 if (isProcessOf(p, exeName))
                 {
-                    if (p.Id != currentPcId)
+                    if (p.Id != currentProcessId)
                     {
                         clsGlobal.logErr("Kill", p.ProcessName);
                         p.Kill();
