@@ -288,7 +288,7 @@ namespace ixteNia
 
                 adm1.init(-1, null, null);
                 adm1.ExecOrder = 1;
-                adm1.ActionID = 1;
+                adm1.ActionID = Convert.ToInt32(clsGlobal.Action.Install);
                 // Every step starts as Idle and with RequesterID 0, so none runs until
                 // executeRemoteUpdate assigns a requester.
                 adm1.TypeID = 1;
@@ -362,7 +362,7 @@ namespace ixteNia
                 // DataRow.
                 adm2.init(-1, null, null);
                 adm2.ExecOrder = 2;
-                adm2.ActionID = 2;
+                adm2.ActionID = Convert.ToInt32(clsGlobal.Action.RunApp);
                 adm2.TypeID = 1;
 
                 adm2.CmdText = "InstallMngServiceSvc.bat";
@@ -407,7 +407,7 @@ namespace ixteNia
                 adm3.ExecOrder = 3;
                 // ActionID 2 is shared by steps 2, 3 and 5. They differ only in CmdText and
                 // RunWithUI.
-                adm3.ActionID = 2;
+                adm3.ActionID = Convert.ToInt32(clsGlobal.Action.RunApp);
                 adm3.TypeID = 1;
 
                 //AppName to start after setup complete
@@ -451,7 +451,7 @@ namespace ixteNia
 
                 adm4.init(-1, null, null);
                 adm4.ExecOrder = 4;
-                adm4.ActionID = 6;
+                adm4.ActionID = Convert.ToInt32(clsGlobal.Action.LockPc);
                 adm4.TypeID = 1;
                 adm4.CmdText = String.Empty;
                 adm4.PcID = cPcID;
@@ -497,7 +497,7 @@ namespace ixteNia
 
                 adm5.init(-1, null, null);
                 adm5.ExecOrder = 5;
-                adm5.ActionID = 2;
+                adm5.ActionID = Convert.ToInt32(clsGlobal.Action.RunApp);
                 adm5.TypeID = 1;
                 adm5.CmdText = "InstallMngServiceUI.bat";
                 adm5.PcID = cPcID;
