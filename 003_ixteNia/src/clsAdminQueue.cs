@@ -187,7 +187,7 @@ namespace ixteNia
                 drCurrent.BeginEdit();
 
                 // The ID is written back as-is. For new rows it keeps whatever value init() left.
-                drCurrent["ID"] = Convert.ToInt32(ID);
+                drCurrent["ID"] = ID;
 
                 drCurrent["ExecOrder"] = ExecOrder;
                 drCurrent["ActionID"] = ActionID;

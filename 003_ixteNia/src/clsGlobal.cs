@@ -198,7 +198,7 @@ namespace ixteNia
         /// </summary>
         public static double DateDiff(DateTime fromDate, DateTime toDate)
         {
-            return Math.Abs(Convert.ToDouble(toDate.Subtract(fromDate).TotalSeconds));
+            return Math.Abs(toDate.Subtract(fromDate).TotalSeconds);
         }
 
         /// <summary>
@@ -504,7 +504,7 @@ namespace ixteNia
                 string targetFileName = string.Empty;
                 string sourceUrlAndFileName = string.Empty;
                 targetFileName = targetPath + "\\" + oFrmMain.SetupFileName;
-                string sourceFile = oFrmMain.SetupFileName.ToString();
+                string sourceFile = oFrmMain.SetupFileName;
 
                 int portNo = 0;
                 if (oFrmMain.FtpPort.Trim().Length > 0)
@@ -649,10 +649,10 @@ namespace ixteNia
             {
                 requestFileSizeDownload.UsePassive = false;
             }
-            if (oFrmMain.FtpUserName.ToString().Length > 0)
+            if (oFrmMain.FtpUserName.Length > 0)
             {
-                requestFileSizeDownload.Credentials = new System.Net.NetworkCredential(oFrmMain.FtpUserName.ToString(),
-                    oFrmMain.FtpPassword.ToString());
+                requestFileSizeDownload.Credentials = new System.Net.NetworkCredential(oFrmMain.FtpUserName,
+                    oFrmMain.FtpPassword);
             }
             try
             {
@@ -696,10 +696,10 @@ namespace ixteNia
             {
                 requestFileSizeDownload.UsePassive = false;
             }
-            if (oFrmMain.FtpUserName.ToString().Length > 0)
+            if (oFrmMain.FtpUserName.Length > 0)
             {
-                requestFileSizeDownload.Credentials = new System.Net.NetworkCredential(oFrmMain.FtpUserName.ToString(),
-                    oFrmMain.FtpPassword.ToString());
+                requestFileSizeDownload.Credentials = new System.Net.NetworkCredential(oFrmMain.FtpUserName,
+                    oFrmMain.FtpPassword);
             }
             try
             {

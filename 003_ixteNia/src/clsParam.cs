@@ -72,7 +72,7 @@ namespace ixteNia
             {
                 drCurrent.BeginEdit();
 
-                drCurrent["ID"] = Convert.ToInt32(ID);
+                drCurrent["ID"] = ID;
                 drCurrent["Descr"] = clsGlobal.sTn(DescrStr);
                 drCurrent["Value"] = clsGlobal.sTn(ValueStr);
 

@@ -336,7 +336,7 @@ namespace ixteNia
                                     // and ActionID=-1, so these never collide with real PC ids.
                                     if (clsGlobal.oTi(dr2["pcID"]) == (oPcID + 1000000) * -1)
                                     {
-                                        info1str = clsGlobal.oTs(dr2["info1"]).ToString();
+                                        info1str = clsGlobal.oTs(dr2["info1"]);
                                         break;
                                     }
                                 }
