@@ -147,16 +147,13 @@ namespace ixteNia
         /// </summary>
         private static string removeToken(string oConnectString, string oToken)
         {
-            string result = string.Empty;
             int tokenPosStart = (oConnectString.ToUpper().IndexOf(oToken));
             if (tokenPosStart > -1)
             {
                 int tokenPosEnd = oConnectString.IndexOf(";", tokenPosStart);
                 if (tokenPosEnd > -1)
                 {
-                    string tokenValue = string.Empty;
-                    tokenValue = oConnectString.Remove(tokenPosStart, tokenPosEnd - tokenPosStart + 1);
-                    return tokenValue;
+                    return oConnectString.Remove(tokenPosStart, tokenPosEnd - tokenPosStart + 1);
                 }
             }
             return oConnectString;
@@ -170,7 +167,6 @@ namespace ixteNia
         /// </summary>
         private static string getToken(string oConnectString, string oToken)
         {
-            string result = string.Empty;
             int tokenPosStart = (oConnectString.ToUpper().IndexOf(oToken));
             if (tokenPosStart > -1)
             {
@@ -332,8 +328,7 @@ namespace ixteNia
 
         public static string getMyName()
         {
-            string pcName = System.Environment.MachineName;
-            return pcName;
+            return System.Environment.MachineName;
         }
 
         /// <summary>

@@ -408,8 +408,7 @@ namespace ixteNia
             try
             {
                 this.enableToolStrip(false);
-                int pos = oPos;
-                switch (pos)
+                switch (oPos)
                 {
                     case -1:
                         this.showControl("Please select working mode", this.wizardGroupBox, oPos);
@@ -1115,7 +1114,7 @@ namespace ixteNia
                 }
 
                 clsAdminQueue cAdmin = new clsAdminQueue();
-                bool rb = cAdmin.loadData(
+                cAdmin.loadData(
                         clsGlobal.oTi(this.pcListDataGridView.CurrentRow.Cells["ID"].Value),
                         this);
             }
@@ -1326,8 +1325,7 @@ namespace ixteNia
         private bool isValidWiz(int oPos)
         {
             bool br = false;
-            int pos = oPos;
-            switch (pos)
+            switch (oPos)
             {
                 case 0:
                     br = this.isPcListValid();
