@@ -96,24 +96,24 @@ namespace ixteNia
         /// </summary>
         public void init(int? oID, int? oPcID, int? oOrder)
         {
-            string w = string.Empty;
+            string sqlStr = string.Empty;
 
             if (oID.HasValue)
             {
                 ID = Convert.ToInt32(oID);
                 // Passing -1 as the ID matches no row, so callers use init(-1, null, null) to
                 // start a new record.
-                w = "select top 1 * from AdminQueue where ID=" + ID.ToString();
+                sqlStr = "select top 1 * from AdminQueue where ID=" + ID.ToString();
             }
             else
             {
                 // Both oPcID and oOrder are needed here. A null value turns into an empty string
                 // and leaves the SQL without a value.
-                w = "select top 1 * from AdminQueue where PcID=" + oPcID.ToString() + " And ExecOrder=" + oOrder.ToString();
+                sqlStr = "select top 1 * from AdminQueue where PcID=" + oPcID.ToString() + " And ExecOrder=" + oOrder.ToString();
             }
 
             clsDB acDB = new clsDB();
-            acDataSet = acDB.getDataSetBySql(w);
+            acDataSet = acDB.getDataSetBySql(sqlStr);
 
             // If the query returns no table, drCurrent stays null and update() later does nothing.
             if (acDataSet.Tables.Count > 0)

@@ -44,9 +44,9 @@ namespace ixteNia
 
             clsDB acDB = new clsDB();
 
-            string w = "select top 1 * from Param where ID=" + ID.ToString();
+            string sqlStr = "select top 1 * from Param where ID=" + ID.ToString();
 
-            acDataSet = acDB.getDataSetBySql(w);
+            acDataSet = acDB.getDataSetBySql(sqlStr);
 
             if (acDataSet.Tables.Count > 0)
             {
