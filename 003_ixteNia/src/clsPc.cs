@@ -220,18 +220,18 @@ namespace ixteNia
                             }
                             foreach (DataRow dr in acDataSet.Tables[0].Rows)
                             {
-                                int dbPcID = 0;
+                                int dbPcOrAdminID = 0;
                                 if (clsGlobal.showAllRows)
                                 {
                                     // A PC with no queue rows has a DBNull AdminID after the left
                                     // join; it reads as 0 and matches no grid row.
-                                    dbPcID = clsGlobal.oTi(dr["AdminID"]);
+                                    dbPcOrAdminID = clsGlobal.oTi(dr["AdminID"]);
                                 }
                                 else
                                 {
-                                    dbPcID = Convert.ToInt32(dr["ID"]);
+                                    dbPcOrAdminID = Convert.ToInt32(dr["ID"]);
                                 }
-                                if (dbPcID == pcOrAdminID && dbPcID > 0)
+                                if (dbPcOrAdminID == pcOrAdminID && dbPcOrAdminID > 0)
                                 {
                                     foreach (DataColumn dc in acDataSet.Tables[0].Columns)
                                     {
