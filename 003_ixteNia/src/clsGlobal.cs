@@ -147,16 +147,13 @@ namespace ixteNia
         /// </summary>
         private static string removeToken(string oConnectString, string oToken)
         {
-            string result = string.Empty;
             int tokenPosStart = (oConnectString.ToUpper().IndexOf(oToken));
             if (tokenPosStart > -1)
             {
                 int tokenPosEnd = oConnectString.IndexOf(";", tokenPosStart);
                 if (tokenPosEnd > -1)
                 {
-                    string tokenValue = string.Empty;
-                    tokenValue = oConnectString.Remove(tokenPosStart, tokenPosEnd - tokenPosStart + 1);
-                    return tokenValue;
+                    return oConnectString.Remove(tokenPosStart, tokenPosEnd - tokenPosStart + 1);
                 }
             }
             return oConnectString;
@@ -170,7 +167,6 @@ namespace ixteNia
         /// </summary>
         private static string getToken(string oConnectString, string oToken)
         {
-            string result = string.Empty;
             int tokenPosStart = (oConnectString.ToUpper().IndexOf(oToken));
             if (tokenPosStart > -1)
             {
@@ -198,7 +194,7 @@ namespace ixteNia
         /// </summary>
         public static double DateDiff(DateTime fromDate, DateTime toDate)
         {
-            return Math.Abs(Convert.ToDouble(toDate.Subtract(fromDate).TotalSeconds));
+            return Math.Abs(toDate.Subtract(fromDate).TotalSeconds);
         }
 
         /// <summary>
@@ -332,8 +328,7 @@ namespace ixteNia
 
         public static string getMyName()
         {
-            string pcName = System.Environment.MachineName;
-            return pcName;
+            return System.Environment.MachineName;
         }
 
         /// <summary>
@@ -504,7 +499,7 @@ namespace ixteNia
                 string targetFileName = string.Empty;
                 string sourceUrlAndFileName = string.Empty;
                 targetFileName = targetPath + "\\" + oFrmMain.SetupFileName;
-                string sourceFile = oFrmMain.SetupFileName.ToString();
+                string sourceFile = oFrmMain.SetupFileName;
 
                 int portNo = 0;
                 if (oFrmMain.FtpPort.Trim().Length > 0)
@@ -649,10 +644,10 @@ namespace ixteNia
             {
                 requestFileSizeDownload.UsePassive = false;
             }
-            if (oFrmMain.FtpUserName.ToString().Length > 0)
+            if (oFrmMain.FtpUserName.Length > 0)
             {
-                requestFileSizeDownload.Credentials = new System.Net.NetworkCredential(oFrmMain.FtpUserName.ToString(),
-                    oFrmMain.FtpPassword.ToString());
+                requestFileSizeDownload.Credentials = new System.Net.NetworkCredential(oFrmMain.FtpUserName,
+                    oFrmMain.FtpPassword);
             }
             try
             {
@@ -696,10 +691,10 @@ namespace ixteNia
             {
                 requestFileSizeDownload.UsePassive = false;
             }
-            if (oFrmMain.FtpUserName.ToString().Length > 0)
+            if (oFrmMain.FtpUserName.Length > 0)
             {
-                requestFileSizeDownload.Credentials = new System.Net.NetworkCredential(oFrmMain.FtpUserName.ToString(),
-                    oFrmMain.FtpPassword.ToString());
+                requestFileSizeDownload.Credentials = new System.Net.NetworkCredential(oFrmMain.FtpUserName,
+                    oFrmMain.FtpPassword);
             }
             try
             {

@@ -44,9 +44,9 @@ namespace ixteNia
 
             clsDB acDB = new clsDB();
 
-            string w = "select top 1 * from Param where ID=" + ID.ToString();
+            string sqlStr = "select top 1 * from Param where ID=" + ID.ToString();
 
-            acDataSet = acDB.getDataSetBySql(w);
+            acDataSet = acDB.getDataSetBySql(sqlStr);
 
             if (acDataSet.Tables.Count > 0)
             {
@@ -72,7 +72,7 @@ namespace ixteNia
             {
                 drCurrent.BeginEdit();
 
-                drCurrent["ID"] = Convert.ToInt32(ID);
+                drCurrent["ID"] = ID;
                 drCurrent["Descr"] = clsGlobal.sTn(DescrStr);
                 drCurrent["Value"] = clsGlobal.sTn(ValueStr);
 
