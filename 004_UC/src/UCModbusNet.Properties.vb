@@ -8,7 +8,7 @@ Partial Public Class UCModbusNet
 
     'Event Definition
     ''' <summary>
-    ''' Raised by Delay, RetryDelay, ShouldPause and ResetTibbo here, and by NetID (UCModbusNet.3.vb).
+    ''' Raised by Delay, RetryDelay, ShouldPause and ResetTibbo here, and by NetID (UCModbusNet.Communication.vb).
     ''' </summary>
     Public Event PropertyChanged As PropertyChangedEventHandler _
            Implements INotifyPropertyChanged.PropertyChanged
