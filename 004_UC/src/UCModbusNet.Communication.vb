@@ -1019,7 +1019,7 @@ Partial Public Class UCModbusNet
             ' The defaults come from the constants, 20 and 500, and WaitFirstPing starts at 5.
             options.WaitNextPing = DefaultWaitNextPing 'Default value during the init. 
             options.PingTimeout = DefaultPingTimeout
-            options.WaitFirstPing = 5
+            options.WaitFirstPing = defaultWaitFirstPing
 
 
         Catch ex As Exception

@@ -371,7 +371,7 @@ Partial Public Class UCModbusNet
             focus = m.HWnd
             msg = m.Msg
             ' Any other message value is ignored. Under Mono, WinForms sends &H401 itself (mouse enter).
-            If msg = &H401 And Environment.OSVersion.Platform <> PlatformID.Unix Then
+            If msg = MODBUSDLL_RESPONSE_MSG And Environment.OSVersion.Platform <> PlatformID.Unix Then
                 'A TCP message was just received
                 currentThId = Thread.CurrentThread.ManagedThreadId
                 DebugString("WndProc ThreadID is " & CStr(currentThId) & vbCrLf, DebugLevelType.Detailed)

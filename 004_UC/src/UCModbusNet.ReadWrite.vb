@@ -98,7 +98,7 @@ Partial Public Class UCModbusNet
 
     Private Sub EnableTimer1(ByVal state As Boolean)
         Try
-            If False Then
+            If UseTimer1 Then
                 Me.timer1.Enabled = state
             End If
         Catch ex As Exception
