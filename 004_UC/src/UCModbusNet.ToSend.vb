@@ -84,7 +84,7 @@ Partial Public Class UCModbusNet
                 'to debug
                 newTimeout = 1
             End If
-            millisecondsTimeout = CLng(newTimeout)
+            millisecondsTimeout = newTimeout
         Catch ex As Exception
             ddsErrContext = messageDDSErrContext & Reflection.MethodBase.GetCurrentMethod.Name
             RaiseEvent errortrt(Marshal.GetHRForException(ex).ToString, ex.Message, ddsErrContext)
@@ -133,7 +133,7 @@ Partial Public Class UCModbusNet
         Dim threadId As Integer
         Try
             threadId = CurrentThread.ManagedThreadId
-            Select Case CInt(threadId)
+            Select Case threadId
                 Case ToSendThreadID
                     RaiseEventAsync(New errortrtClass(number, Desc, Context), ToSendasyncOp)
                 Case Else
@@ -149,7 +149,7 @@ Partial Public Class UCModbusNet
         Dim threadId As Integer
         Try
             threadId = CurrentThread.ManagedThreadId
-            Select Case CInt(threadId)
+            Select Case threadId
                 Case ToSendThreadID
                     AddEventToCollection(ClassEventToRaise.RaiseTypes.UCDebugInfo, Nothing, msg, NetID, "", "", "")
                 Case Else
@@ -380,7 +380,7 @@ Error_ToSend:
             Dim TickCount As SYSTEMTIME
             GetSystemTime(TickCount)
             Dim tmpDate As Date = Now
-            EllapsedMs = Math.Abs(DateDiff("s", CStr(LastPollingDate), CStr(tmpDate)) * 1000 + (CDbl(TickCount.wMilliseconds) - CDbl(LastPollingDateMs)))
+            EllapsedMs = Math.Abs(DateDiff("s", CStr(LastPollingDate), CStr(tmpDate)) * 1000 + (CDbl(TickCount.wMilliseconds) - LastPollingDateMs))
         Catch ex As Exception
             EllapsedMs = 0
             ddsErrContext = messageDDSErrContext & Reflection.MethodBase.GetCurrentMethod.Name
