@@ -190,7 +190,7 @@ Partial Public Class UCModbusNet
         Try 'return the position of the tpl command, correspondant to the Collection Key (was the property ToString) 
             Dim retIndex, retTpl, retTPlL As Integer
             Dim retRetry, retRetryL As Boolean
-            Dim TplIndex, TplTPLIndex As Integer
+            Dim TplIndex, retIndexL As Integer
 
             If cl Is Nothing Then
                 GetLoopPosition = 0
@@ -205,7 +205,7 @@ Partial Public Class UCModbusNet
                         retTpl = cl.Item(TplIndex).TPLCmd
                         retRetry = cl.Item(TplIndex).ToRetry
                     Else
-                        TplTPLIndex = TplIndex
+                        retIndexL = TplIndex
                         retTPlL = cl.Item(TplIndex).TPLCmd
                         retRetryL = cl.Item(TplIndex).ToRetry
                     End If
@@ -224,7 +224,7 @@ Partial Public Class UCModbusNet
             ' When neither match has a retry pending, the first match wins if it sits at
             ' currentIndex, the request that just answered, or if it is the only one; otherwise the
             ' last match is returned. 0 comes back only when nothing matches.
-            If retIndex = currentIndex Or TplTPLIndex = 0 Then
+            If retIndex = currentIndex Or retIndexL = 0 Then
                 GetLoopPosition = retTpl
             Else
                 GetLoopPosition = retTPlL

@@ -194,7 +194,7 @@ Partial Public Class UCModbusNet
         Me.DebugString("ToSend:: Entered, for Network: " & m_NetID & " On ThreadID " & ToSendThreadID & vbCrLf, DebugLevelType.Functional)
         Dim EllapsedTime As Double
         Dim Delay As Integer
-        Dim maxThreads As Integer
+        Dim availableIOThreads As Integer
         Dim availableThreads As Integer
         Dim result As Long
         SetTimeout(-1)
@@ -203,7 +203,7 @@ Partial Public Class UCModbusNet
             If LoopCounter < 20 Then LoopCounter += 1
             'That's a kind of a loop
             Me.DebugString("WriteOnceBug.counter " & WriteOnceBuff.Count & " colSyncToSend.Count:" & colSyncToSend.Count & "  ColEventsToRaise.Count : " & ColEventsToRaise.Count & " ReadOnceBuff " & ReadOnceBuff.Count & vbCrLf, DebugLevelType.Detailed)
-            System.Threading.ThreadPool.GetAvailableThreads(availableThreads, maxThreads)
+            System.Threading.ThreadPool.GetAvailableThreads(availableThreads, availableIOThreads)
             If availableThreads < 5 Then DebugString(vbCrLf & " ********WARNING: workerThreads:" & availableThreads & vbCrLf, DebugLevelType.Functional)
             DebugString("ToSend:: Waiting for signaling of mutex for " & millisecondsTimeout & " milliseconds...." & vbCrLf, DebugLevelType.Detailed)
             DebugString("ToSend ThreadID is " & ToSendThreadID & vbCrLf, DebugLevelType.Detailed)
@@ -377,10 +377,10 @@ Error_ToSend:
 
     Private Function EllapsedMs() As Double
         Try
-            Dim TickCount As SYSTEMTIME
-            GetSystemTime(TickCount)
+            Dim st As SYSTEMTIME
+            GetSystemTime(st)
             Dim tmpDate As Date = Now
-            EllapsedMs = Math.Abs(DateDiff("s", CStr(LastPollingDate), CStr(tmpDate)) * 1000 + (CDbl(TickCount.wMilliseconds) - LastPollingDateMs))
+            EllapsedMs = Math.Abs(DateDiff("s", CStr(LastPollingDate), CStr(tmpDate)) * 1000 + (CDbl(st.wMilliseconds) - LastPollingDateMs))
         Catch ex As Exception
             EllapsedMs = 0
             ddsErrContext = messageDDSErrContext & Reflection.MethodBase.GetCurrentMethod.Name
