@@ -13,7 +13,7 @@ Public Class Form1
         Dim s As String
         Dim i As Integer
         Dim OK As Boolean
-        Dim port As Integer, comNumber As Short
+        Dim baudRate As Integer, comNumber As Short
         For i = 1 To 4
             s = "203.0.113." & (i + 30)
         Next i
@@ -41,8 +41,8 @@ Public Class Form1
                 ' ports fit.
                 comNumber = Mid(ListBox1.Text, 4, 1)
                 ' CLng throws on empty or non-numeric baud text.
-                port = CLng(txtBaud.Text)
-                OK = k.Connect(comNumber, port, 0, 8, 2, Timeout, 64)
+                baudRate = CLng(txtBaud.Text)
+                OK = k.Connect(comNumber, baudRate, 0, 8, 2, Timeout, 64)
             Else
                 If RadioButton1.Checked Then
                     OK = k.ConnectTCP(TextBox2.Text, TextBox3.Text, txtTimeout.Text, 64)
