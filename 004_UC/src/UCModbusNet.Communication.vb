@@ -1072,8 +1072,6 @@ Partial Public Class UCModbusNet
             'Initialize context switching mecanism
             ToSendasyncOp = AsyncOperationManager.CreateOperation(GenerateGUID)
 
-            Dim t As New WorkerEventHandler(AddressOf ToSend)
-
             'Start the ToSend() Thread
             myThread = New System.Threading.Thread(AddressOf ToSend)
             ' This thread has no name and is not a background thread, so it keeps the process

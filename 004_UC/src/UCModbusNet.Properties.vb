@@ -217,8 +217,6 @@ Partial Public Class UCModbusNet
                     ' Only leaving the paused state triggers ConditionalToSend; pausing sends
                     ' nothing.
                     If (pShouldPause = False) Then
-                        Dim str As String
-                        str = GenerateGUID()
                         ConditionalToSend(False)
                     End If
                 End If
@@ -365,10 +363,8 @@ Partial Public Class UCModbusNet
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
         'WS_NOTIFY is a winsock message
         Dim msg As Int32
-        Dim focus As IntPtr
         Dim currentThId As Int32
         Try
-            focus = m.HWnd
             msg = m.Msg
             ' Any other message value is ignored. Under Mono, WinForms sends &H401 itself (mouse enter).
             If msg = MODBUSDLL_RESPONSE_MSG And Environment.OSVersion.Platform <> PlatformID.Unix Then
