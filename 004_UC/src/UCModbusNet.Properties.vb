@@ -8,7 +8,7 @@ Partial Public Class UCModbusNet
 
     'Event Definition
     ''' <summary>
-    ''' Raised by Delay, RetryDelay, ShouldPause and ResetTibbo here, and by NetID (UCModbusNet.3.vb).
+    ''' Raised by Delay, RetryDelay, ShouldPause and ResetTibbo here, and by NetID (UCModbusNet.Communication.vb).
     ''' </summary>
     Public Event PropertyChanged As PropertyChangedEventHandler _
            Implements INotifyPropertyChanged.PropertyChanged
@@ -217,8 +217,6 @@ Partial Public Class UCModbusNet
                     ' Only leaving the paused state triggers ConditionalToSend; pausing sends
                     ' nothing.
                     If (pShouldPause = False) Then
-                        Dim str As String
-                        str = GenerateGUID()
                         ConditionalToSend(False)
                     End If
                 End If
@@ -365,13 +363,11 @@ Partial Public Class UCModbusNet
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
         'WS_NOTIFY is a winsock message
         Dim msg As Int32
-        Dim focus As IntPtr
         Dim currentThId As Int32
         Try
-            focus = m.HWnd
             msg = m.Msg
             ' Any other message value is ignored. Under Mono, WinForms sends &H401 itself (mouse enter).
-            If msg = &H401 And Environment.OSVersion.Platform <> PlatformID.Unix Then
+            If msg = MODBUSDLL_RESPONSE_MSG And Environment.OSVersion.Platform <> PlatformID.Unix Then
                 'A TCP message was just received
                 currentThId = Thread.CurrentThread.ManagedThreadId
                 DebugString("WndProc ThreadID is " & CStr(currentThId) & vbCrLf, DebugLevelType.Detailed)
